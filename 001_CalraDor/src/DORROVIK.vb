@@ -57,11 +57,11 @@ Public Class DORROVIK
     ''' 可 使用 Read Configuration 獲得個別設備編號，建議在建立通訊連結前先取得此編號。</remarks>
     Public Property DeviceAddress() As Byte
         Get
-            Return _gNetPlus.CurrentAddress()
+            Return _gNetPlus.CurrentAddress
         End Get
 
         Set(ByVal value As Byte)
-            _gNetPlus.CurrentAddress() = value
+            _gNetPlus.CurrentAddress = value
         End Set
     End Property
 
@@ -85,11 +85,11 @@ Public Class DORROVIK
     ''' <remarks> 使用 retry 設定 GNetPlus 在逾時前重送指令的次數，當指令多次重送亦無法收到 接收端的回應，則 GNetPlus 會傳送 GNetPlus_Error 事件。</remarks>
     Public Property RetryTimes() As Integer
         Get
-            Return _gNetPlus.GNetRetry()
+            Return _gNetPlus.GNetRetry
         End Get
 
         Set(ByVal value As Integer)
-            _gNetPlus.GNetRetry() = value
+            _gNetPlus.GNetRetry = value
         End Set
     End Property
 
@@ -834,7 +834,7 @@ Public Class DORROVIK
                     End If
                 End If
 
-                .GNetEvent() = gnetEvent
+                .GNetEvent = gnetEvent
                 Me.m_bIsSendCommand = False
 
             End With

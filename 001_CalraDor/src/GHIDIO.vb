@@ -75,6 +75,7 @@ Friend Class GHIDIO
     Public Enum USB300HIDDirectConstants
         USB300_HIDEXTO_SERIAL = 1
         USB300_HIDEXTO_PS2 = 0
+        USB300_HIDEX_NULL = 0
     End Enum
 
     Private m_bIsUSB300CmdSetEnabled As Boolean = False

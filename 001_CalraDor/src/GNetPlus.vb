@@ -1901,7 +1901,7 @@ Friend Class GNetPlus
                         iCommMonitorType = CommMonitorType
                         ' The general-data buffer is capped at InBufferSize, but never below 4096
                         ' bytes. Once the cap is reached, further general bytes are dropped and
-                        ' comEventBufferOverflow is posted after the batch.
+                        ' comEventRxOver is posted after the batch.
                         If m_iInBufferSize < &H1000 Then
                             iTmpRxBufferSize = &H1000
                         Else
@@ -2272,7 +2272,7 @@ Friend Class GNetPlus
             ' Check Buffer Size Overflow
             If bIsInBufferOF = True Then
                 ' Posted once per batch no matter how many general bytes were dropped.
-                PostEvent(PostEventArgs.PostEventConstants.OnCommEvent, IMSComm.CommEventConstants.comEventBufferOverflow)
+                PostEvent(PostEventArgs.PostEventConstants.OnCommEvent, IMSComm.CommEventConstants.comEventRxOver)
             End If
 
             ' Call IMSComm OnComm Interface Event
@@ -2595,7 +2595,7 @@ Friend Class GNetPlus
                 iTimeValue = ValueToBCD(Month(dtDateAndTime))
                 bDateTime(5) = CByte(iTimeValue)
 
-                iTimeValue = ValueToBCD(Day(dtDateAndTime))
+                iTimeValue = ValueToBCD(DateAndTime.Day(dtDateAndTime))
                 bDateTime(4) = CByte(iTimeValue)
 
                 iTimeValue = ValueToBCD(Weekday(dtDateAndTime))

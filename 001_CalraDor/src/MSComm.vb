@@ -1187,7 +1187,7 @@ Class MSComm
             If m_oPortsExistStatus.SetPortExistStatus(oPortInfo.PortNumber, True) AndAlso bIsPostEvent Then
                 szPortName = oPortInfo.PortName
                 m_oPortDelayList.AddDelay(szPortName, PortOpenDelay.NEW_PORT_DELAY)
-                PostEvent(PostEventArgs.PostEventConstants.OnPortEvent, IMSComm.CommPortEventConstants.comEvAdd, szPortName)
+                PostEvent(PostEventArgs.PostEventConstants.OnPortEvent, IMSComm.CommPortEventConstants.comEvPlugin, szPortName)
             End If
         Next
 
@@ -1413,11 +1413,11 @@ Class MSComm
         If Mid(szDevice, 1, 3) = "COM" Then
             szPortName = szDevice.Replace(":", "")
             If iAction = WinMsgMgr.DeviceChangeConstants.DBT_DEVICEARRIVAL Then
-                ' Only a real change fires comEvAdd. A port already recorded by the registry
+                ' Only a real change fires comEvPlugin. A port already recorded by the registry
                 ' rescan produces no second event.
                 If m_oPortsExistStatus.SetPortExistStatus(szPortName, True) Then
                     m_oPortDelayList.AddDelay(szPortName, PortOpenDelay.NEW_PORT_DELAY)
-                    PostEvent(PostEventArgs.PostEventConstants.OnPortEvent, IMSComm.CommPortEventConstants.comEvAdd, szPortName)
+                    PostEvent(PostEventArgs.PostEventConstants.OnPortEvent, IMSComm.CommPortEventConstants.comEvPlugin, szPortName)
                 End If
             ElseIf iAction = WinMsgMgr.DeviceChangeConstants.DBT_DEVICEREMOVECOMPLETE Then
                 ' The port is closed before the event is posted, so handlers of the remove

@@ -3,7 +3,7 @@ Imports System.Windows.Forms
 
 ''' <summary>
 ''' Ties a TrackBar to an always-ascending list of distinct values. Slider position N is item N when
-''' Ascending and item Count-1-N when Descending. ItemValueType must support =, &lt; and &lt;=.
+''' Ascending and item Count-1-N when Descending. ItemValueType is ordered by its default Comparer.
 ''' </summary>
 Public Class TrackBarEx(Of ItemValueType)
 
@@ -40,10 +40,10 @@ Public Class TrackBarEx(Of ItemValueType)
         With m_oItemValueList
             Dim iCount As Integer = .Count
             For J As Integer = 0 To iCount - 1
-                If NewValue = .Item(J) Then
+                If Comparer(Of ItemValueType).Default.Compare(NewValue, .Item(J)) = 0 Then
                     bIsFind = True
                     Exit For
-                ElseIf NewValue < .Item(J) Then
+                ElseIf Comparer(Of ItemValueType).Default.Compare(NewValue, .Item(J)) < 0 Then
                     bIsFind = True
                     .Insert(J, NewValue)
                     Exit For
@@ -199,7 +199,7 @@ Public Class TrackBarEx(Of ItemValueType)
                     Dim bIsFind As Boolean
 
                     For iIndex = 0 To iCount - 1
-                        If tValue <= .Item(iIndex) Then
+                        If Comparer(Of ItemValueType).Default.Compare(tValue, .Item(iIndex)) <= 0 Then
                             bIsFind = True
                             Exit For
                         End If

@@ -150,7 +150,7 @@ Friend Class UHFFrequencyList
             ' Int(Count * Rnd) stays within 0 to Count-1 because Rnd returns a value below 1.
             Do While oUHFFrequencyListTemp.Count > 0
                 '隨機挑選每個頻率，將頻率打亂順序
-                oUHFFrequency = oUHFFrequencyListTemp(Int(oUHFFrequencyListTemp.Count * Rnd(Timer)))
+                oUHFFrequency = oUHFFrequencyListTemp(Int(oUHFFrequencyListTemp.Count * Rnd(DateAndTime.Timer)))
                 bytTemp = oUHFFrequency.ToBytes(bIsForRegister, bIsForRegisterTemp)
                 oUHFFrequencyListTemp.Remove(oUHFFrequency)
 
@@ -497,11 +497,11 @@ Friend Class UHFFrequencyList
                 iTempGroupIndex = .Count
                 If iSortOrder = SortOrderConstants.Random Then
                     For iGroupIndex1 = 0 To iTempGroupIndex - 1
-                        iGroupIndex2 = Int(iTempGroupIndex * Rnd(Timer))
+                        iGroupIndex2 = Int(iTempGroupIndex * Rnd(DateAndTime.Timer))
                         If iGroupIndex1 = iGroupIndex2 Then
                             ' A second draw makes it less likely, but still possible, that an
                             ' entry stays in place.
-                            iGroupIndex2 = Int(iTempGroupIndex * Rnd(Timer))
+                            iGroupIndex2 = Int(iTempGroupIndex * Rnd(DateAndTime.Timer))
                         End If
 
                         If iGroupIndex1 <> iGroupIndex2 Then
