@@ -29,7 +29,7 @@ Public Class ParsingOutputRuleBox
     ''' <summary>
     ''' 制御コード名称を取得する
     ''' </summary>
-    Private Shared Function GetASCIIName(ByVal bChar As Byte) As String
+    Friend Shared Function GetASCIIName(ByVal bChar As Byte) As String
         Dim strASCII As String = Nothing
         ' Bytes 0x00 to 0x1F index the table directly. Only that range is passed from the
         ' renderer.

@@ -480,7 +480,7 @@ Public Class frmSample
 
 
         '############ Get decode mode of Track 1 ############
-        returnCode = _dorrovik.GetDecodeMode(CalraDor.Parameters.TrackNumber.Track1)
+        returnCode = _dorrovik.GetDecodeMode(CalraDor.Parameters.TrackNumber.NO_1)
 
         If returnCode >= 0 Then
             CalraDor.ComboBoxItem.SelectItemByValue(cbxTrack1Decode, CInt(returnCode))
@@ -491,7 +491,7 @@ Public Class frmSample
 
 
         '############ Get decode mode of Track 2 ############
-        returnCode = _dorrovik.GetDecodeMode(CalraDor.Parameters.TrackNumber.Track2)
+        returnCode = _dorrovik.GetDecodeMode(CalraDor.Parameters.TrackNumber.NO_2)
 
         If returnCode >= 0 Then
             CalraDor.ComboBoxItem.SelectItemByValue(cbxTrack2Decode, CInt(returnCode))
@@ -502,7 +502,7 @@ Public Class frmSample
 
 
         '############ Get decode mode of Track 3 ############
-        returnCode = _dorrovik.GetDecodeMode(CalraDor.Parameters.TrackNumber.Track3)
+        returnCode = _dorrovik.GetDecodeMode(CalraDor.Parameters.TrackNumber.NO_3)
 
         If returnCode >= 0 Then
             CalraDor.ComboBoxItem.SelectItemByValue(cbxTrack3Decode, CInt(returnCode))
@@ -631,7 +631,7 @@ Public Class frmSample
 
         '############ Set decode mode of Track 1 ############
         value = CalraDor.ComboBoxItem.GetCurrentItemValue(cbxTrack1Decode)
-        returnCode = _dorrovik.SetDecodeMode(CalraDor.Parameters.TrackNumber.Track1, _
+        returnCode = _dorrovik.SetDecodeMode(CalraDor.Parameters.TrackNumber.NO_1, _
                                         value)
 
         If returnCode <> 0 Then
@@ -642,7 +642,7 @@ Public Class frmSample
 
         '############ Set decode mode of Track 2 ############
         value = CalraDor.ComboBoxItem.GetCurrentItemValue(cbxTrack2Decode)
-        returnCode = _dorrovik.SetDecodeMode(CalraDor.Parameters.TrackNumber.Track2, _
+        returnCode = _dorrovik.SetDecodeMode(CalraDor.Parameters.TrackNumber.NO_2, _
                                           value)
 
         If returnCode <> 0 Then
@@ -653,7 +653,7 @@ Public Class frmSample
 
         '############ Set decode mode of Track 3 ############
         value = CalraDor.ComboBoxItem.GetCurrentItemValue(cbxTrack3Decode)
-        returnCode = _dorrovik.SetDecodeMode(CalraDor.Parameters.TrackNumber.Track3, _
+        returnCode = _dorrovik.SetDecodeMode(CalraDor.Parameters.TrackNumber.NO_3, _
                                           value)
 
         If returnCode <> 0 Then
