@@ -41,9 +41,12 @@ Friend Class TCPClientComm
 #Region "Standard Comm Property"
     Public Event OnComm As IMSComm.OnCommEventHandler Implements IMSComm.OnComm
     Public Event OnPort As IMSComm.OnPortEventHandler Implements IMSComm.OnPort
-    Public Event OnError(ByVal sender As Object, ByVal source As String, ByVal e As System.Exception)
-    Public Event OnReceive(ByVal sender As Object, ByVal iBytesToReceive As Integer, ByVal bBuffer As Byte())
-    Public Event OnConnectStatusChanged(ByVal sender As Object, ByVal iStatus As ConnectStatusConstants, ByVal szConnectTo As String)
+    Public Delegate Sub OnErrorHandler(ByVal sender As Object, ByVal source As String, ByVal e As System.Exception)
+    Public Delegate Sub OnReceiveHandler(ByVal sender As Object, ByVal iBytesToReceive As Integer, ByVal bBuffer As Byte())
+    Public Delegate Sub OnConnectStatusChangedHandler(ByVal sender As Object, ByVal iStatus As ConnectStatusConstants, ByVal szConnectTo As String)
+    Public Event OnError As OnErrorHandler
+    Public Event OnReceive As OnReceiveHandler
+    Public Event OnConnectStatusChanged As OnConnectStatusChangedHandler
 
     Public Enum ConnectStatusConstants
         Disconnect = 0
