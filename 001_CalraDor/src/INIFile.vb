@@ -183,7 +183,7 @@ Friend Class INIFile
                 m_oTextFile.Position = 0
                 Do
                     If m_oTextFile.ReadLine(szLine) = False OrElse _
-                        m_oTextFile.ReadLinePos >= m_lSectionPos Then
+                        m_oTextFile.ReadLinePos > m_lSectionPos Then
                         Exit Do
                     End If
                     If IsSectionName(szLine, szNewSectionName) AndAlso _
@@ -268,10 +268,10 @@ Friend Class INIFile
                     ' "\\" is parked as Chr(0) first so "\\n" decodes to a backslash and "n",
                     ' not to a backslash and a newline. Stored "C:\\new" reads as "C:\new". A
                     ' Chr(0) already in the stored text also comes out as "\".
-                    szExtValue.Replace("\\", Chr$(0))
+                    szExtValue.Replace("\\", Chr(0))
                     szExtValue.Replace("\n", vbNewLine)
                     szExtValue.Replace("\t", vbTab)
-                    szExtValue.Replace(Chr$(0), "\")
+                    szExtValue.Replace(Chr(0), "\")
                     szValue = szExtValue.ToString
                 End If
             End If
@@ -310,10 +310,10 @@ Friend Class INIFile
         ' the original backslashes are doubled. "a\b" followed by CRLF is stored as "a\\b\n".
         ' A lone CR or LF is not escaped. A Nothing value is stored as empty.
         szExtValue.Append(szValue)
-        szExtValue.Replace("\", Chr$(0))
+        szExtValue.Replace("\", Chr(0))
         szExtValue.Replace(vbNewLine, "\n")
         szExtValue.Replace(vbTab, "\t")
-        szExtValue.Replace(Chr$(0), "\\")
+        szExtValue.Replace(Chr(0), "\\")
         szExtNewValue = szExtValue.ToString
 
         With m_oTextFile
@@ -745,10 +745,10 @@ Friend Class INIFile
                     If szExtValue.Length > 0 Then szExtValue.Remove(0, szExtValue.Length)
                     With oNewValues
                         szExtValue.Append(.Item(oKeyNames.Item(iCount)))
-                        szExtValue.Replace("\\", Chr$(0))
+                        szExtValue.Replace("\\", Chr(0))
                         szExtValue.Replace("\n", vbNewLine)
                         szExtValue.Replace("\t", vbTab)
-                        szExtValue.Replace(Chr$(0), "\")
+                        szExtValue.Replace(Chr(0), "\")
                         oKeyValues.Add(szExtValue.ToString)
                     End With
                 Next
