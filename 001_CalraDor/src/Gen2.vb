@@ -1697,9 +1697,9 @@ Imports System.ComponentModel
                         If ((bEPCs(3) And &H80) <> 0) Then bSessionIsBatteryAssisted = True
                     End If
 
-                    ' With bit 0x01 set, IsGS1EPCglobalApplication is set and AFI keeps 0. With it
-                    ' clear, the low PC byte is stored as AFI.
-                    If ((iPCByte0 And &H1) <> 0) Then
+                    ' Bit 0x01 is the toggle. Clear, IsGS1EPCglobalApplication is set and AFI keeps
+                    ' 0; set, the low PC byte is stored as AFI.
+                    If ((iPCByte0 And &H1) = 0) Then
                         bSessionIsGS1EPCglobalApplication = True
                     Else
                         iSessionAFI = bEPCs(1)
@@ -1737,7 +1737,7 @@ Imports System.ComponentModel
             End Try
 
             ' On any failure every decoded field goes back to its invalid value. AFI is -1 only
-            ' here, so -1 marks a failed parse, while 0 can mean a parsed AFI of 0 or the bit-0x01
+            ' here, so -1 marks a failed parse, while 0 can mean a parsed AFI of 0 or the GS1
             ' case.
             If (bIsVaild = False) Then
                 szXPC = Nothing
@@ -3261,9 +3261,7 @@ Imports System.ComponentModel
                     ' ************************* XTID *************************
 
                     Me.IsXTIDSupported = True
-                    ' Only the XTID branch masks MDID down to its low nine bits. Outside it, the
-                    ' file and security bits stay in MDID, so designer lookups by MDID only match
-                    ' when those bits are clear.
+                    ' MDID keeps only its low nine bits once the flags are read.
                     Me.MDID = Me.MDID And &H1FF
 
                     iXTIDHeader = 0
@@ -3384,6 +3382,7 @@ Imports System.ComponentModel
                 Else
                     ' ************************* E2 *************************
                     Me.IsValidTID = True
+                    Me.MDID = Me.MDID And &H1FF
                     Dim oModelNumberInfo As Gen2.TIDInfo.ModelNumberInfo
                     Dim oDesignerInfo As Gen2.TIDInfo.DesignerInfo
                     oDesignerInfo = TIDInfoList.Find(Me.MDID)
