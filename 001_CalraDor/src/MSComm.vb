@@ -847,7 +847,7 @@ Class MSComm
         Dim oPortInfoList As New List(Of PortInfo)
         Dim iOSVersion As PlatformID = System.Environment.OSVersion.Platform
         Select Case iOSVersion
-            Case PlatformID.Win32NT 'Windows NT/2000/XP/2003
+            Case PlatformID.Win32NT, PlatformID.Unix 'Windows NT/2000/XP/2003, and Mono's registry on Unix
                 Dim oSubRegKey As RegistryKey = Nothing
                 Dim as1 As String() = Nothing, as2 As String()
                 Dim iEnumCount As Integer, iEnumIndex As Integer
