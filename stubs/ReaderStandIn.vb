@@ -6,7 +6,8 @@
 ''' the raw STX "Y" CR of DumpToRead gets the 256 converter registers as plain bytes.
 ''' The port is made findable the way Windows lists it for MSComm: serial enumerator keys in the
 ''' registry (Mono's own store under Mono) and a link named COMn to the pty in the given folder.
-''' Usage: mono ReaderStandIn.exe [--port COM7] [--dir FOLDER] [--baud 9600]
+''' Usage: mono ReaderStandIn.exe [--port COM7] [--dir FOLDER] [--baud 9600] [--answer no]
+''' (--answer no serves the port but answers nothing, as a converter with no reader behind it).
 ''' It prints "READY COMn" once serving. It stops on a line "quit" on standard input, at the end of
 ''' input from a pipe or terminal, on Ctrl+C, SIGTERM or SIGHUP, and then removes link and keys.
 ''' </summary>
@@ -59,6 +60,7 @@ Module ReaderStandIn
     Private _instance As String
     Private _master As Integer
     Private _stopping As Boolean
+    Private _answer As Boolean = True
     Private ReadOnly _quitLock As New Object
 
     ' Writes go to the working copy; "R" stores it, and a new connection starts from what was
@@ -77,6 +79,7 @@ Module ReaderStandIn
                 Case "--port" : _port = args(i + 1)
                 Case "--dir" : folder = args(i + 1)
                 Case "--baud" : baud = CInt(args(i + 1))
+                Case "--answer" : _answer = args(i + 1) <> "no"
             End Select
         Next
 
@@ -176,6 +179,8 @@ Module ReaderStandIn
                 If buffer(i) = STX Then
                     frame.Clear()
                     inFrame = True
+                ElseIf buffer(i) = CR AndAlso inFrame AndAlso Not _answer Then
+                    inFrame = False
                 ElseIf buffer(i) = CR AndAlso inFrame Then
                     Dim bytes As Byte() = Answer(LATIN1.GetString(frame.ToArray()))
                     write(_master, bytes, New IntPtr(bytes.Length))

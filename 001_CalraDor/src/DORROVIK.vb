@@ -135,7 +135,12 @@ Public Class DORROVIK
             .GNetEvent = GNetPlus.GNetEventConstants.GNetEvent_Both
         End With
 
-        ' The result is PortOpen alone; IsOpenPortError has to be checked separately.
+        ' The port counts as connected only when the reader answers on it; otherwise it is closed
+        ' again. IsOpenPortError has to be checked separately.
+        If isOpen AndAlso Not SendGNetCommand("F").IsSuccessful Then
+            Disconnect()
+            isOpen = False
+        End If
         Return isOpen
     End Function
 #End Region
