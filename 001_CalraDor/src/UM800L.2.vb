@@ -6,12 +6,6 @@ Partial Friend Class UM800L
 #Region "Communication Routines"
 
 
-    Private Const MAX_EEPROM_READ_WRITE_LEN As Integer = 128
-    ''' <summary>
-    ''' Upper bound on the EPC byte count accepted by SelectTag(Byte()).
-    ''' </summary>
-    Public Const UHF_PC_EPC_MAX_BYTE_LENGTH As Integer = 64
-
     ' Copy from TrackIDSDK.cs, 20091103
 
     ''' <summary>
@@ -276,7 +270,6 @@ Partial Friend Class UM800L
 #Region "Select / Inventory Tags"
 
     ' Start Code for UM to synchronous Send & Receive
-    Private Const INVENTORY_TAG_TIMEOUT As Integer = 500
 
     Public Function InventoryTags() As List(Of TagInfo)
         Return InventoryTags(False, INVENTORY_TAG_TIMEOUT, True)

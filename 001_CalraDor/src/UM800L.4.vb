@@ -280,52 +280,6 @@ Partial Friend Class UM800L
 
 #Region " -- UM800L Functions --- "
 
-    Public Enum UntraceableHideTIDConstants As Byte
-        NoHideTID = 0
-        HideTID_PER_ISO18000_3_MODE3 = &B1 '&H1
-        HideTID_SHORT = &B10 '&H2
-    End Enum
-
-    Public Enum UntraceableRangeConstants As Byte
-        Reserved = 0
-        [Zone] = &B1 '&H1
-        [Far] = &B10 '&H2
-        Near = &B11 '&H3
-    End Enum
-
-    ''' <summary>
-    ''' Holds the Untraceable settings. Each field becomes one request byte in UntraceableTag, and
-    ''' the shorter constructor sends 0 for RFU.
-    ''' </summary>
-    Public Class UntraceableInfo
-        Public RFU As Byte
-        Public IsAssertXPCFlagU As Boolean
-        Public IsHideEPC As Boolean
-        Public NewEPCWordLength As Byte
-        Public HideTID As UntraceableHideTIDConstants
-        Public IsHideUserBank As Boolean
-        Public Range As UntraceableRangeConstants
-
-        Sub New()
-        End Sub
-
-        Sub New(ByVal bRFU As Byte, ByVal bIsAssertXPCFlagU As Boolean, ByVal bIsHideEPC As Boolean, ByVal bNewEPCWordLength As Byte, ByVal bHideTID As UntraceableHideTIDConstants, ByVal bIsHideUserBank As Boolean, ByVal bRange As UntraceableRangeConstants)
-            Me.RFU = bRFU
-            Me.IsAssertXPCFlagU = bIsAssertXPCFlagU
-            Me.IsHideEPC = bIsHideEPC
-            Me.NewEPCWordLength = bNewEPCWordLength
-            Me.HideTID = bHideTID
-            Me.IsHideUserBank = bIsHideUserBank
-            Me.Range = bRange
-        End Sub
-
-        Sub New(ByVal bIsAssertXPCFlagU As Boolean, ByVal bIsHideEPC As Boolean, ByVal bNewEPCWordLength As Byte, ByVal bHideTID As UntraceableHideTIDConstants, ByVal bIsHideUserBank As Boolean, ByVal bRange As UntraceableRangeConstants)
-            Me.New(0, bIsAssertXPCFlagU, bIsHideEPC, bNewEPCWordLength, bHideTID, bIsHideUserBank, bRange)
-        End Sub
-
-    End Class
-
-
     Public Function LockTag(ByVal szAccessPassword As String, ByVal szEPC As String, ByVal ParamArray LockInfos() As LockTagInfo) As Boolean
         Dim bResult As Boolean, bTemp() As Byte, iLen As Int32
 

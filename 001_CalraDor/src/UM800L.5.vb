@@ -5,9 +5,6 @@ Partial Friend Class UM800L
     Inherits System.ComponentModel.Component
 
 
-    Public Const UHF_PC_EPC_MAX_BYTE_LENGTH As Integer = 64
-
-
     Public Function SetFrequency(iStoreInMemory As StoreInMemoryConstants, ByVal bProfileID As UHFFrequencyList.FrequencyProfileIDConstants, ByVal oUHFFrequencyList As List(Of UHFFrequency)) As Boolean
         Dim bRet As Boolean = False
 

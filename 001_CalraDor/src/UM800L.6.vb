@@ -3,12 +3,6 @@ Partial Class UM800L
     Inherits Component
 
 #Region "Member Variable"
-    Public Const UHF_PC_EPC_MAX_BYTE_LENGTH As Integer = 64
-    ''' <summary>
-    ''' Besides being a length, this value (&amp;H80) is ORed into tag data types to set bit 7.
-    ''' </summary>
-    Private Const MAX_EEPROM_READ_WRITE_LEN As Integer = &H80
-
 
 #End Region
 

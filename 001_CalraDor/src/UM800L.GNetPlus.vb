@@ -2,7 +2,6 @@ Partial Friend Class UM800L
     Inherits System.ComponentModel.Component
 
 #Region "EEPROM"
-    Private Const MAX_EEPROM_READ_WRITE_LEN As Integer = 128
     ''' <summary>
     ''' Writes bDatas, starting at iOffset, to device address iAddress with command 0x22, in
     ''' pages of at most iMaxEEPRomWriteLen bytes.
