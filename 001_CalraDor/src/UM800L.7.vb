@@ -907,7 +907,7 @@ Partial Friend Class UM800L
         ''' <summary>
         ''' A pin absent from the list reads High. With duplicate pins, the last entry wins.
         ''' </summary>
-        Default Public ReadOnly Property Status(ByVal bPinNo As GPIOPinNoConstants) As GPIOStatusConstants
+        Public ReadOnly Property Status(ByVal bPinNo As GPIOPinNoConstants) As GPIOStatusConstants
             Get
                 Dim bStatus As GPIOStatusConstants = GPIOStatusConstants.High
                 For iIdx As Integer = 0 To Me.Count - 1
