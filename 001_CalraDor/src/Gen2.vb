@@ -97,6 +97,13 @@ Imports System.ComponentModel
         EPC = &H1
         TID = &H2
         User = &H3
+        ''' <summary>
+        ''' Flag bits a reader result carries inside the bank value, and the bank of a result
+        ''' that has none.
+        ''' </summary>
+        Lock = &H20
+        EndOfMemBank = &H40
+        Invalid = &HFF
     End Enum
 
     Public Enum LockMemBank As Byte

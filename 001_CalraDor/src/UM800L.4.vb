@@ -613,7 +613,7 @@ Partial Friend Class UM800L
             Action = SelectTagAction.Not_Match_To_NSL_B
         End If
         'Non multiple reply TagAction
-        Return SearchTag(bIsNewSearch, New SelectTagInfo(QuerySelectFlag.SL, New SelectMemBankInfo() {New SelectMemBankInfo(Action, bMemBank, iMaskStartBit, bMaskDatas)}))
+        Return SearchTag(bIsNewSearch, New SelectTagInfo(QuerySelectFlag.Sel, New SelectMemBankInfo() {New SelectMemBankInfo(Action, bMemBank, iMaskStartBit, bMaskDatas)}))
     End Function
 
     Public Function SearchTag(ByVal bIsNewSearch As Boolean, ByVal bMemBank As MemBank, ByVal bMaskDatas() As Byte) As Boolean

@@ -235,7 +235,7 @@ Partial Friend Class UM800L
                             Select Case oResult.ErrorCode
                                 ' The range is shown as inclusive word addresses: start 4 with
                                 ' length 2 prints "(4~5)".
-                                Case UM800LErrorCode.GEN2_TAG_NOT_SUPPORT_OPERATION, UM800LErrorCode.GEN2_MEMOORY_OVERRUN
+                                Case UM800LErrorCode.GEN2_NO_SUPPORTED, UM800LErrorCode.GEN2_MEMOORY_OVERRUN
                                     oDefaultBuff.Append("(")
                                     oDefaultBuff.Append((oResult.StartWordAddress).ToString())
                                     oDefaultBuff.Append("~")

@@ -8,6 +8,20 @@ Partial Friend Class UM800L
 #Region "API Enum Constants"
 
 #Region "Cmd SubCmd"
+    ''' <summary>
+    ''' GNetPlus command codes. GPIO (&amp;HDC) is the code GPIOConfig sends; its payloads start
+    ''' with two selector bytes.
+    ''' </summary>
+    Private Enum UM800LCommandConstants As Byte
+        SetSelectAntenna = UM800L_SELECT_ANTENNA_MODE
+        WriteTagData = UM800L_WRITE_TAG_DATA
+        ReadTagData = UM800L_READ_TAG_DATA
+        BuzzerControl = UM800L_BUZZER_CONTROL
+        GPIO = &HDC
+        DeviceData = DEVICE_DATA_CMD_CODE
+        ExtraCommand = UM800L_EXTRA_CMD
+    End Enum
+
     Private Enum DeviceDataCmdSubCmdConstants As Byte
         GetData = &H0
         SetData = &H1
@@ -339,6 +353,14 @@ Partial Friend Class UM800L
         SetToRegisterAndEEPROM = &H1
         GetFromRegister = &H2
         GetFromEEPROM = &H3
+        ''' <summary>
+        ''' GPIOConfig reads back with the set mode plus 2: Reset with GetMaxPinNo, Config with
+        ''' GetAllPinConfig.
+        ''' </summary>
+        Reset = SetToRegister
+        Config = SetToRegisterAndEEPROM
+        GetMaxPinNo = GetFromRegister
+        GetAllPinConfig = GetFromEEPROM
     End Enum
 
     Public Enum GPIOInputCircuitOptionConstants As Byte
@@ -402,6 +424,7 @@ Partial Friend Class UM800L
 
     Public Enum ExtraCommandType As Byte
         DirectCommand = &H0
+        OneToOne = &H1
     End Enum
 
 #End Region
@@ -429,6 +452,13 @@ Partial Friend Class UM800L
         SetToRegisterAndEEPROM = &H1
         GetFromRegister = &H2
         GetFromEEPROM = &H3
+        ''' <summary>
+        ''' TriggerSourceConfig reads back with the set mode plus 2: OnlyApplyThisSetting with
+        ''' GetFromRegister, OverwriteEEPROMAndApply with GetOnlyApplySetting.
+        ''' </summary>
+        OnlyApplyThisSetting = SetToRegister
+        OverwriteEEPROMAndApply = SetToRegisterAndEEPROM
+        GetOnlyApplySetting = GetFromEEPROM
     End Enum
 
 #End Region
@@ -467,13 +497,14 @@ Partial Friend Class UM800L
 
 
     ''' <summary>
-    ''' Same values as the first three private SelectAntennaModes, so a cast maps them directly; the
-    ''' set-antenna modes have no public member.
+    ''' Same values as the first four private SelectAntennaModes, so a cast maps them directly;
+    ''' Specify is SetAntenna, and SetAntennaWithAuto has no public member.
     ''' </summary>
     Public Enum SelectAntennaModeConstants As Integer
         Auto = &H0
         FirstAntenna = &H1
         NextAntenna = &H2
+        Specify = &H3
     End Enum
 
     Public Enum SearchTagCommand As Byte
@@ -495,6 +526,13 @@ Partial Friend Class UM800L
         User = &H3
         KillPassword = &H4
         AccessPassword = &H5
+        ''' <summary>
+        ''' The two password results again, which GetErrorDescriptions writes without "Bank".
+        ''' User_2 is the highest of the values 0 to 5 it keeps one text for.
+        ''' </summary>
+        AccessKill = &H4
+        G2X19 = &H5
+        User_2 = &H5
 
         ''' <summary>
         ''' 255 lies outside the bank range 0 to 5 and marks a result with no bank.
