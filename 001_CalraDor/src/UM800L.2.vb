@@ -330,7 +330,7 @@ Partial Friend Class UM800L
                 If (bInvetoryTagMode < 1) OrElse (bInvetoryTagMode > 7) Then
                     bInvetoryTagMode = InvetoryTagModeConstants.XEPC
                 End If
-                If .Query(67, bInvetoryTagMode) Then
+                If .Query(67, CByte(bInvetoryTagMode)) Then
                     ' CurrentAddress after the query is taken as the tag type for every tag in
                     ' this reply set.
                     Dim iTagType As Integer = .CurrentAddress

@@ -151,24 +151,24 @@ Partial Friend Class UM800L
     End Function
 
     Public Function MultiWriteTag(ByVal bMemBank As Gen2.MemBank, ByVal iStartWordAdress As Integer, ByVal bBankDatas As Byte()) As UM800L.MultiResultList
-        Return (MultiWriteTag(False, Nothing, Nothing, New Gen2.MemBankData() {New Gen2.MemBankData(bMemBank, iStartWordAdress, bBankDatas)}))
+        Return (MultiWriteTag(False, Nothing, CStr(Nothing), New Gen2.MemBankData() {New Gen2.MemBankData(bMemBank, iStartWordAdress, bBankDatas)}))
     End Function
     Public Function MultiWriteTag(ByVal ParamArray TagMemBankList As Gen2.MemBankData()) As UM800L.MultiResultList
-        Return (MultiWriteTag(False, Nothing, Nothing, TagMemBankList))
+        Return (MultiWriteTag(False, Nothing, CStr(Nothing), TagMemBankList))
     End Function
     Public Function MultiWriteTag(ByVal TagMemBankList As List(Of Gen2.MemBankData)) As UM800L.MultiResultList
-        Return (MultiWriteTag(False, Nothing, Nothing, TagMemBankList.ToArray))
+        Return (MultiWriteTag(False, Nothing, CStr(Nothing), TagMemBankList.ToArray))
     End Function
 
 
     Public Function MultiWriteTag(ByVal AccessPassword As String, ByVal bMemBank As Gen2.MemBank, ByVal iStartWordAdress As Integer, ByVal bBankDatas As Byte()) As UM800L.MultiResultList
-        Return (MultiWriteTag(False, AccessPassword, Nothing, New Gen2.MemBankData() {New Gen2.MemBankData(bMemBank, iStartWordAdress, bBankDatas)}))
+        Return (MultiWriteTag(False, AccessPassword, CStr(Nothing), New Gen2.MemBankData() {New Gen2.MemBankData(bMemBank, iStartWordAdress, bBankDatas)}))
     End Function
     Public Function MultiWriteTag(ByVal AccessPassword As String, ByVal ParamArray TagMemBankList As Gen2.MemBankData()) As UM800L.MultiResultList
-        Return (MultiWriteTag(False, AccessPassword, Nothing, TagMemBankList))
+        Return (MultiWriteTag(False, AccessPassword, CStr(Nothing), TagMemBankList))
     End Function
     Public Function MultiWriteTag(ByVal AccessPassword As String, ByVal TagMemBankList As List(Of Gen2.MemBankData)) As UM800L.MultiResultList
-        Return (MultiWriteTag(False, AccessPassword, Nothing, TagMemBankList.ToArray))
+        Return (MultiWriteTag(False, AccessPassword, CStr(Nothing), TagMemBankList.ToArray))
     End Function
 
     Public Function MultiWriteTag(ByVal AccessPassword As String, ByVal EPC As String, ByVal bMemBank As Gen2.MemBank, ByVal iStartWordAdress As Integer, ByVal bBankDatas As Byte()) As UM800L.MultiResultList
@@ -193,24 +193,24 @@ Partial Friend Class UM800L
 
     ' Write Check Mode
     Public Function MultiWriteTag(ByVal IsWriteCheckMode As Boolean, ByVal bMemBank As Gen2.MemBank, ByVal iStartWordAdress As Integer, ByVal bBankDatas As Byte()) As UM800L.MultiResultList
-        Return (MultiWriteTag(IsWriteCheckMode, Nothing, Nothing, New Gen2.MemBankData() {New Gen2.MemBankData(bMemBank, iStartWordAdress, bBankDatas)}))
+        Return (MultiWriteTag(IsWriteCheckMode, Nothing, CStr(Nothing), New Gen2.MemBankData() {New Gen2.MemBankData(bMemBank, iStartWordAdress, bBankDatas)}))
     End Function
     Public Function MultiWriteTag(ByVal IsWriteCheckMode As Boolean, ByVal ParamArray TagMemBankList As Gen2.MemBankData()) As UM800L.MultiResultList
-        Return (MultiWriteTag(IsWriteCheckMode, Nothing, Nothing, TagMemBankList))
+        Return (MultiWriteTag(IsWriteCheckMode, Nothing, CStr(Nothing), TagMemBankList))
     End Function
     Public Function MultiWriteTag(ByVal IsWriteCheckMode As Boolean, ByVal TagMemBankList As List(Of Gen2.MemBankData)) As UM800L.MultiResultList
-        Return (MultiWriteTag(IsWriteCheckMode, Nothing, Nothing, TagMemBankList.ToArray))
+        Return (MultiWriteTag(IsWriteCheckMode, Nothing, CStr(Nothing), TagMemBankList.ToArray))
     End Function
 
 
     Public Function MultiWriteTag(ByVal IsWriteCheckMode As Boolean, ByVal AccessPassword As String, ByVal bMemBank As Gen2.MemBank, ByVal iStartWordAdress As Integer, ByVal bBankDatas As Byte()) As UM800L.MultiResultList
-        Return (MultiWriteTag(IsWriteCheckMode, AccessPassword, Nothing, New Gen2.MemBankData() {New Gen2.MemBankData(bMemBank, iStartWordAdress, bBankDatas)}))
+        Return (MultiWriteTag(IsWriteCheckMode, AccessPassword, CStr(Nothing), New Gen2.MemBankData() {New Gen2.MemBankData(bMemBank, iStartWordAdress, bBankDatas)}))
     End Function
     Public Function MultiWriteTag(ByVal IsWriteCheckMode As Boolean, ByVal AccessPassword As String, ByVal ParamArray TagMemBankList As Gen2.MemBankData()) As UM800L.MultiResultList
-        Return (MultiWriteTag(IsWriteCheckMode, AccessPassword, Nothing, TagMemBankList))
+        Return (MultiWriteTag(IsWriteCheckMode, AccessPassword, CStr(Nothing), TagMemBankList))
     End Function
     Public Function MultiWriteTag(ByVal IsWriteCheckMode As Boolean, ByVal AccessPassword As String, ByVal TagMemBankList As List(Of Gen2.MemBankData)) As UM800L.MultiResultList
-        Return (MultiWriteTag(IsWriteCheckMode, AccessPassword, Nothing, TagMemBankList.ToArray))
+        Return (MultiWriteTag(IsWriteCheckMode, AccessPassword, CStr(Nothing), TagMemBankList.ToArray))
     End Function
 
     Public Function MultiWriteTag(ByVal IsWriteCheckMode As Boolean, ByVal AccessPassword As String, ByVal EPC As String, ByVal bMemBank As Gen2.MemBank, ByVal iStartWordAdress As Integer, ByVal bBankDatas As Byte()) As UM800L.MultiResultList

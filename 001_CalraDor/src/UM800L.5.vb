@@ -26,7 +26,7 @@ Partial Friend Class UM800L
                     ' Channels are sent in random order. Each pass picks an index from 0 to
                     ' Count - 1 with Rnd seeded from Timer and removes that entry, so every
                     ' list item is sent once.
-                    oUHFFrequency = oFrequencyOperatingList.Item(CInt(Int(oFrequencyOperatingList.Count * Rnd(Timer))))
+                    oUHFFrequency = oFrequencyOperatingList.Item(CInt(Int(oFrequencyOperatingList.Count * Rnd(DateAndTime.Timer))))
                     oFrequencyOperatingList.Remove(oUHFFrequency)
                     ' With new set-frequency support only the first channel is encoded with
                     ' the profile ID. Later ones use the ToBytes(True) form.

@@ -659,7 +659,7 @@ Partial Friend Class UM800L
         With Me.m_oGNetPlus
             ' Sent to bAddress, not the current address. Only the low byte of the mode is
             ' sent. Returns -1 if the query fails.
-            If .QueryEx(bAddress, &H16, iMode And &HFFS) Then
+            If .QueryEx(bAddress, &H16, CByte(iMode And &HFFS)) Then
                 .GetReplyValue(iReturn)
             End If
         End With
@@ -844,7 +844,7 @@ Partial Friend Class UM800L
                             If bBuffer2 IsNot Nothing AndAlso bBuffer2.Length >= GPIO_DEFAULT_MAX_PINS Then
                                 ReDim oResult(0 To bBuffer2.Length - 1)
                                 For ii = 0 To bBuffer2.Length - 1
-                                    oResult(ii) = New GPIOConfigItem(ii, bBuffer2(ii))
+                                    oResult(ii) = New GPIOConfigItem(CType(ii, GPIOPinNoConstants), bBuffer2(ii))
                                 Next
                                 ' Defaults to 14 pins. A reply with 14 to 256 entries sets the
                                 ' real count and marks the check done. The highest pin number
