@@ -5,9 +5,6 @@ Partial Friend Class UM800L
     Inherits System.ComponentModel.Component
 
 
-    Public Const UHF_PC_EPC_MAX_BYTE_LENGTH As Integer = 64
-
-
     Public Function SetFrequency(iStoreInMemory As StoreInMemoryConstants, ByVal bProfileID As UHFFrequencyList.FrequencyProfileIDConstants, ByVal oUHFFrequencyList As List(Of UHFFrequency)) As Boolean
         Dim bRet As Boolean = False
 
@@ -29,7 +26,7 @@ Partial Friend Class UM800L
                     ' Channels are sent in random order. Each pass picks an index from 0 to
                     ' Count - 1 with Rnd seeded from Timer and removes that entry, so every
                     ' list item is sent once.
-                    oUHFFrequency = oFrequencyOperatingList.Item(CInt(Int(oFrequencyOperatingList.Count * Rnd(Timer))))
+                    oUHFFrequency = oFrequencyOperatingList.Item(CInt(Int(oFrequencyOperatingList.Count * Rnd(DateAndTime.Timer))))
                     oFrequencyOperatingList.Remove(oUHFFrequency)
                     ' With new set-frequency support only the first channel is encoded with
                     ' the profile ID. Later ones use the ToBytes(True) form.

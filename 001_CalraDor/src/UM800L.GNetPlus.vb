@@ -2,7 +2,6 @@ Partial Friend Class UM800L
     Inherits System.ComponentModel.Component
 
 #Region "EEPROM"
-    Private Const MAX_EEPROM_READ_WRITE_LEN As Integer = 128
     ''' <summary>
     ''' Writes bDatas, starting at iOffset, to device address iAddress with command 0x22, in
     ''' pages of at most iMaxEEPRomWriteLen bytes.
@@ -660,7 +659,7 @@ Partial Friend Class UM800L
         With Me.m_oGNetPlus
             ' Sent to bAddress, not the current address. Only the low byte of the mode is
             ' sent. Returns -1 if the query fails.
-            If .QueryEx(bAddress, &H16, iMode And &HFFS) Then
+            If .QueryEx(bAddress, &H16, CByte(iMode And &HFFS)) Then
                 .GetReplyValue(iReturn)
             End If
         End With
@@ -845,7 +844,7 @@ Partial Friend Class UM800L
                             If bBuffer2 IsNot Nothing AndAlso bBuffer2.Length >= GPIO_DEFAULT_MAX_PINS Then
                                 ReDim oResult(0 To bBuffer2.Length - 1)
                                 For ii = 0 To bBuffer2.Length - 1
-                                    oResult(ii) = New GPIOConfigItem(ii, bBuffer2(ii))
+                                    oResult(ii) = New GPIOConfigItem(CType(ii, GPIOPinNoConstants), bBuffer2(ii))
                                 Next
                                 ' Defaults to 14 pins. A reply with 14 to 256 entries sets the
                                 ' real count and marks the check done. The highest pin number
