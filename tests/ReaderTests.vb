@@ -2,6 +2,16 @@ Imports DORROVIKSample
 
 ''' <summary>Connect, Get, Set and Disconnect, through frmSample with the stand-in reader.</summary>
 Public Class ReaderTests
+    Implements IDisposable
+
+    Private ReadOnly oForm As New frmSample
+
+    ''' <summary>Leaves the reader disconnected, so that no receive thread outlives the test.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If oForm.btnConnect.Text = "Disconnect" Then oForm.btnConnect.PerformClick()
+        oForm.Dispose()
+    End Sub
+
     Private Shared Function Connect(ByVal oForm As frmSample, ByVal szPort As String) As frmSample
         If oForm.Visible = False Then oForm.Show()
         oForm.cbxPort.SelectedItem = szPort
@@ -12,7 +22,7 @@ Public Class ReaderTests
 
     <Fact>
     Public Sub ConnectAutoShowsVersionAndReadsSettings()
-        Using oReader As New StandIn(), oForm As New frmSample
+        Using oReader As New StandIn()
             oForm.Show()
             oForm.cbxVolume.Text = "Mute"
             Connect(oForm, "Auto")
@@ -29,7 +39,7 @@ Public Class ReaderTests
 
     <Fact>
     Public Sub DisconnectClosesThePortAndDisablesSettings()
-        Using oReader As New StandIn(), oForm As New frmSample
+        Using oReader As New StandIn()
             Connect(oForm, "COM7").btnConnect.PerformClick()
             Assert.Contains("Disconnect to reader.", oForm.rtbLog.Text)
             Assert.Equal("Connect", oForm.btnConnect.Text)
@@ -41,7 +51,7 @@ Public Class ReaderTests
 
     <Fact>
     Public Sub SetKeepsEverySettingAcrossReconnect()
-        Using oReader As New StandIn(), oForm As New frmSample
+        Using oReader As New StandIn()
             Connect(oForm, "COM7")
             oForm.cbxVolume.Text = "Low"
             oForm.cbxSequence.Text = "TK3-TK2-TK1"
@@ -58,7 +68,7 @@ Public Class ReaderTests
 
     <Fact>
     Public Sub SetBringsTheConverterTo9600()
-        Using oReader As New StandIn("--baud", "19200"), oForm As New frmSample
+        Using oReader As New StandIn("--baud", "19200")
             Connect(oForm, "Auto")
             Assert.Contains("USB Convert Baudrate Setting is 19200 now. Please set once to make it to be 9600.", oForm.rtbLog.Text)
             oForm.btnSet.PerformClick()
@@ -72,7 +82,7 @@ Public Class ReaderTests
 
     <Fact>
     Public Sub ConnectFailsWhenNoReaderAnswers()
-        Using oReader As New StandIn("--answer", "no"), oForm As New frmSample
+        Using oReader As New StandIn("--answer", "no")
             Connect(oForm, "COM7")
             Assert.Contains("Connect Failed! (COM7)", oForm.rtbLog.Text)
             Assert.Equal("Connect", oForm.btnConnect.Text)
