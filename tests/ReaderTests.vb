@@ -89,4 +89,90 @@ Public Class ReaderTests
             Assert.False(oForm.pnlItems.Enabled)
         End Using
     End Sub
+    <Fact>
+    Public Sub SaveWritesTheSettingsFile()
+        Dim szPath As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".ini")
+        Using oReader As New StandIn()
+            Connect(oForm, "COM7")
+            ChooseFile("Save As", szPath, "Save")
+            oForm.btnSave.PerformClick()
+            Dim szLines As String() = IO.File.ReadAllLines(szPath, Text.Encoding.Unicode)
+            IO.File.Delete(szPath)
+            Assert.Contains("Save setting successful.", oForm.rtbLog.Text)
+            Assert.Equal({"Device Name: DORROVIK", "ROM Version: DORROVIK STAND-IN 1.00", "Volume=3", "Sequence of Track Output=0", "Automatic Shutdown Time=300"}, szLines.Take(5))
+            Assert.Contains("Start Sentinel of Track 1=37", szLines)
+            Assert.Contains("Decode Mode of Track 3=2", szLines)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LoadAppliesGoodLinesAndLogsBadOnes()
+        Dim szPath As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".ini")
+        IO.File.WriteAllLines(szPath, {"Device Name: DORROVIK", "Volume=x", "Sequence of Track Output=2", "Start Sentinel of Track 1=2", "Parsing Out Rule=65,37,16"}, Text.Encoding.Unicode)
+        Using oReader As New StandIn()
+            Connect(oForm, "COM7")
+            ChooseFile("Open", szPath, "Open")
+            oForm.btnLoad.PerformClick()
+            IO.File.Delete(szPath)
+            Assert.Contains("Wrong parameter of Volume. parameter = x", oForm.rtbLog.Text)
+            Assert.Contains("Load setting successful.", oForm.rtbLog.Text)
+            Assert.Equal({"High", "TK2-TK1-TK3", "<STX>", "A[TK1]"}, {oForm.cbxVolume.Text, oForm.cbxSequence.Text, oForm.rtbTrack1SS.Text, oForm.rtbParsingOutput.Text})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EditedParsingRuleIsSetAndReadBack()
+        Using oReader As New StandIn()
+            Connect(oForm, "COM7")
+            WhenShown("Parsing Output Rule",
+                Sub(oDialog)
+                    Dim oEditor As frmParsingOutputRuleEditor = oDialog
+                    oEditor.txtText.Text = "A%"
+                    oEditor.btnAddText.PerformClick()
+                    oEditor.cbxToken.SelectedItem = "[TK2-1]"
+                    oEditor.btnInsertToken.PerformClick()
+                    oEditor.btnOK.PerformClick()
+                End Sub)
+            oForm.btnEditParsing.PerformClick()
+            Assert.Equal("A%[TK2-1]", oForm.rtbParsingOutput.Text)
+            WhenShown("Parsing Output Rule",
+                Sub(oDialog)
+                    Dim oEditor As frmParsingOutputRuleEditor = oDialog
+                    oEditor.btnClear.PerformClick()
+                    oEditor.btnCancel.PerformClick()
+                End Sub)
+            oForm.btnEditParsing.PerformClick()
+            Assert.Equal("A%[TK2-1]", oForm.rtbParsingOutput.Text)
+            oForm.btnSet.PerformClick()
+            oForm.rtbParsingOutput.Clear()
+            oForm.btnGet.PerformClick()
+            Assert.Equal("A%[TK2-1]", oForm.rtbParsingOutput.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SentinelsTakeTypedAndSelectedCharacters()
+        Dim oOnKeyPress = GetType(Control).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim oOnDoubleClick = GetType(Control).GetMethod("OnMouseDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Using oReader As New StandIn()
+            Connect(oForm, "COM7")
+            oOnKeyPress.Invoke(oForm.rtbTrack1ES, {New KeyPressEventArgs("#"c)})
+            Assert.Equal("#", oForm.rtbTrack1ES.Text)
+            WhenShown("Select Character",
+                Sub(oDialog)
+                    Dim oSelect As frmInvisibleCharacterSelect = oDialog
+                    oSelect.lstCharacters.SelectedIndex = 2
+                    oSelect.btnOK.PerformClick()
+                End Sub)
+            oOnDoubleClick.Invoke(oForm.rtbTrack2SS, {New MouseEventArgs(MouseButtons.Left, 2, 1, 1, 0)})
+            Assert.Equal("<STX>", oForm.rtbTrack2SS.Text)
+            WhenShown("Select Character", Sub(oDialog) DirectCast(oDialog, frmInvisibleCharacterSelect).btnCancel.PerformClick())
+            oOnDoubleClick.Invoke(oForm.rtbTrack2SS, {New MouseEventArgs(MouseButtons.Left, 2, 1, 1, 0)})
+            Assert.Equal("<STX>", oForm.rtbTrack2SS.Text)
+            oForm.btnSet.PerformClick()
+            oForm.btnConnect.PerformClick()
+            Connect(oForm, "COM7")
+            Assert.Equal({"#", "<STX>"}, {oForm.rtbTrack1ES.Text, oForm.rtbTrack2SS.Text})
+        End Using
+    End Sub
 End Class
