@@ -41,7 +41,13 @@ Public Class Host
             Case IMSComm.CommPortEventConstants.comEvPlugin
                 RaiseEvent OnPortStateChanged(Me, szPortName, PortState.Plug)
             Case IMSComm.CommPortEventConstants.comEvRemove
-                RaiseEvent OnPortStateChanged(Me, szPortName, PortState.Unplug)
+                ' The host never opens its ports: a connection holds its port open in another
+                ' MSComm, as the reader's does.
+                If MSComm.IsPortOpen(szPortName) Then
+                    RaiseEvent OnPortStateChanged(Me, szPortName, PortState.Blocked)
+                Else
+                    RaiseEvent OnPortStateChanged(Me, szPortName, PortState.Unplug)
+                End If
             Case IMSComm.CommPortEventConstants.comEvRemoveClosed
                 RaiseEvent OnPortStateChanged(Me, szPortName, PortState.Blocked)
         End Select

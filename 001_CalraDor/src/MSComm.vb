@@ -294,6 +294,10 @@ Class MSComm
     End Class
     Private m_bIsFireOnCommEvent As Boolean
     Private m_iCommEventList As New List(Of IMSComm.CommEventConstants)
+    ''' <summary>
+    ''' Every MSComm made in this program, for IsPortOpen.
+    ''' </summary>
+    Private Shared ReadOnly m_oInstances As New List(Of MSComm)
     Public Sub New()
         MyBase.New()
         ' The serial port must exist before CheckCommPortsChanged, which reads PortOpen.
@@ -301,7 +305,25 @@ Class MSComm
         m_oSerialPort = New FixSerialPort(m_szCommPort)
         m_oWinMsg = New WinMsgMgr()
         CheckCommPortsChanged(False)
+        SyncLock m_oInstances
+            m_oInstances.Add(Me)
+        End SyncLock
     End Sub
+
+    ''' <summary>
+    ''' True when any MSComm of this program holds the named port open, also when the port
+    ''' closed under it (m_bIsPortOpen), as removal handling reads it.
+    ''' </summary>
+    Friend Shared Function IsPortOpen(ByVal szPortName As String) As Boolean
+        SyncLock m_oInstances
+            For Each oMSComm As MSComm In m_oInstances
+                If (oMSComm.PortOpen OrElse oMSComm.m_bIsPortOpen) AndAlso oMSComm.CommPort = szPortName Then
+                    Return True
+                End If
+            Next
+        End SyncLock
+        Return False
+    End Function
 
     Public Property Break() As Boolean Implements IMSComm.Break
         Get
@@ -1469,7 +1491,7 @@ Class MSComm
         ElseIf oMsg.Msg = 1026 Then
             ' Rebuilds the object from the pointer taken in PostEvent. The reference is still
             ' held until the Release below.
-            Dim oPostEventArgs As PostEventArgs = CType(Marshal.GetTypedObjectForIUnknown(oMsg.LParam, GetType(PostEventArgs)), PostEventArgs)
+            Dim oPostEventArgs As PostEventArgs = CType(Marshal.GetObjectForIUnknown(oMsg.LParam), PostEventArgs)
             Try
                 With oPostEventArgs
                     Select Case .PostEvent
