@@ -64,6 +64,12 @@ Public Class PortTests
             Assert.False(oForm.pnlItems.Enabled)
             Assert.True(oForm.cbxPort.Enabled)
             Assert.DoesNotContain("COM8", oForm.cbxPort.Items.Cast(Of String)())
+            ' The library still holds the vanished port: closing it ends its receive thread,
+            ' which would otherwise outlive the test.
+            Const FLAGS As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+            Dim oDorrovik As Object = GetType(frmSample).GetProperty("_dorrovik", FLAGS).GetValue(oForm)
+            Dim oGNetPlus As Object = GetType(DORROVIK).GetProperty("_gNetPlus", FLAGS).GetValue(oDorrovik)
+            oGNetPlus.GetType().GetProperty("PortOpen").SetValue(oGNetPlus, False)
         End Using
     End Sub
 End Class
