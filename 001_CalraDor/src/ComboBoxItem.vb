@@ -173,6 +173,9 @@ Public Class ComboBoxItem
                 ' empty.
                 If DefaultValue IsNot Nothing Then
                     If [Enum].IsDefined(oEnumType, DefaultValue) Then
+                        If TypeOf DefaultValue Is String Then
+                            DefaultValue = [Enum].Parse(oEnumType, DirectCast(DefaultValue, String))
+                        End If
                         szDefaultItemName = [Enum].GetName(oEnumType, DefaultValue)
                     End If
                 End If
