@@ -979,6 +979,9 @@ Public Class DORROVIK
             Next
 
             setUsbConverterBaudrate = SetToDevice()
+            If (Not setUsbConverterBaudrate) Then
+                _usb300Setting = Nothing
+            End If
 
         End If
     End Function
@@ -997,7 +1000,11 @@ Public Class DORROVIK
             Dim bIsChange As Boolean = False, i As Integer, iSize As Integer
             ' The comparison is against a fresh read of the device, not the cache, so nothing is
             ' written when the device already matches.
-            Dim bRegistersOld() As Byte = getUSB330Setting().ToByteArray()
+            Dim oSettingOld As USB300CtrlSetting = getUSB330Setting()
+            If (oSettingOld Is Nothing) Then
+                Return False
+            End If
+            Dim bRegistersOld() As Byte = oSettingOld.ToByteArray()
 
             Dim bRegistersNew() As Byte = _usb300Setting.ToByteArray()
 
@@ -1041,7 +1048,8 @@ Public Class DORROVIK
                 Else
                     ' Serial path: "E" erase, then one SetRegister call per byte. A failed write
                     ' stops the loop and returns False.
-                    If EraseEEPROM() Then
+                    SetToDevice = EraseEEPROM()
+                    If SetToDevice Then
                         For i = 0 To bRegistersNew.Length - 1
                             SetToDevice = SetRegister(i, bRegistersNew(i))
                             If (Not SetToDevice) Then
