@@ -687,10 +687,12 @@ Friend Class DeviceDataSource
                                     LSBMask = CByte((1 << totalBitCount) - 1)
                                     MSBMask = CByte(&HFF) - LSBMask
                                     bNewValue = CByte((Me.m_bRegisters(newIndex) And MSBMask) Or CByte(bValues(i) >> (MSB And 7)) And LSBMask)
+                                    If Me.m_bRegisters(newIndex) <> bNewValue Then changed = True
                                     Me.m_bRegisters(newIndex) = bNewValue
                                     totalBitCount = 0
                                 Else
                                     bNewValue = CByte((Me.m_bRegisters(newIndex) And MSBMask) Or CByte(bValues(i) >> (MSB And 7)))
+                                    If Me.m_bRegisters(newIndex) <> bNewValue Then changed = True
                                     Me.m_bRegisters(newIndex) = bNewValue
                                     totalBitCount -= bitIndex
                                 End If
@@ -898,6 +900,7 @@ Friend Class DeviceDataSource
                     Next
                 End If
                 Array.Copy(bBytes, 0, Me.m_bRegisters, Index, Count)
+                Me.FireOnValueChanged()
 
                 bBytes = Nothing
             Catch ex As Exception
