@@ -760,13 +760,18 @@ Friend Class FixSerialPort
 		''' </summary>
 		Public Function WaitForOpen(ByVal iTimeout As Integer) As Boolean
 			Dim bRet As Boolean = False
+			Dim bSignaled As Boolean = False
 			If (0 < iTimeout) AndAlso (10000 > iTimeout) Then
-				If (ActionWaitHandle.WaitOne(iTimeout, False)) AndAlso (PortActionStatus.Opened = m_iStatus) Then
+				bSignaled = ActionWaitHandle.WaitOne(iTimeout, False)
+				If (bSignaled) AndAlso (PortActionStatus.Opened = m_iStatus) Then
 					bRet = True
 				End If
 			End If
 			If Not bRet Then
 				Abort()
+			End If
+			If bSignaled Then
+				ActionWaitHandle.Close()
 			End If
 			Return bRet
 		End Function
