@@ -1539,7 +1539,7 @@ Friend Class GHIDIO
                                 USB300DiscardBuffer()
                                 bGetResult = GetUSB300IODirect(m_bSerial, m_bPS2, m_bHIDEx)
                             End If
-                            If bGetResult Then
+                            If Not bGetResult Then
                                 m_bSerial = USB300SerialDirectConstants.USB300_SERIALTO_KEYBD
                                 m_bPS2 = USB300PS2DirectConstants.USB300_PS2TO_KEYBD
                                 m_bHIDEx = USB300HIDDirectConstants.USB300_HIDEXTO_SERIAL
