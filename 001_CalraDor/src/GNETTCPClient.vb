@@ -131,7 +131,7 @@ Friend Class GNetTCPClient
         End SyncLock
 
         Try
-            If oRxBufferList IsNot Nothing Then
+            Do While oRxBufferList IsNot Nothing
                 Try
                     iReceiveTickCount = Environment.TickCount
 
@@ -184,6 +184,8 @@ Friend Class GNetTCPClient
                                                 ' The count is reset before the handler runs, so
                                                 ' later bytes of the same chunk start a new frame.
                                                 Call OnGNetPlusPackage(bTempBuffer)
+                                            Else
+                                                m_iRxBufferCount = 0
                                             End If
                                         End If
                                     End If
@@ -231,19 +233,33 @@ Friend Class GNetTCPClient
                 If iBuffer.Count > 0 Then
                     Dim bData As Byte() = iBuffer.ToArray()
                     MyBase.fireOnReceive(iBuffer.Count, bData)
+                    iBuffer.Clear()
                 End If
 
                 iReceiveTickCount = Environment.TickCount
                 ' The 3000 ms gap of the next call is measured from here.
                 m_iReceiveTickCount = iReceiveTickCount
-            End If
+
+                ' Chunks queued by other calls while this one was draining are taken here. The
+                ' flag is cleared under the same lock that finds the queue empty.
+                SyncLock RECEIVE_BUFFER_LOCK
+                    If m_oRxBufferList.Count > 0 Then
+                        oRxBufferList.AddRange(m_oRxBufferList)
+                        m_oRxBufferList.Clear()
+                    Else
+                        oRxBufferList = Nothing
+                        m_bIsOnReceive = False
+                    End If
+                End SyncLock
+            Loop
         Catch ex As Exception
             fireOnError("GNetTCPClient.fireOnReceive()", ex)
         End Try
         SyncLock RECEIVE_BUFFER_LOCK
-            ' Restores the value read on entry, so the call that drained the queue sets the flag
-            ' back to False.
-            m_bIsOnReceive = bIsOnReceive
+            ' Only the call that drained the queue and left it early sets the flag back to False.
+            If oRxBufferList IsNot Nothing Then
+                m_bIsOnReceive = False
+            End If
         End SyncLock
     End Sub
 
@@ -456,7 +472,7 @@ Friend Class GNetTCPClient
         bParams(0) = CByte(0)
         ' Function &H10 with a single zero parameter byte. Nothing is returned on NAK or no reply.
         ' The bytes decode with the system ANSI code page.
-        If Query(CByte(&H10), bParams, bResult) Then
+        If Query(CByte(&H10), bParams, bResult) AndAlso bResult IsNot Nothing Then
             szReturn = Encoding.Default.GetString(bResult)
         End If
         Return szReturn
@@ -586,7 +602,7 @@ Friend Class GNetTCPClient
                 Dim iBufferLen As Integer = bPackageBuffer.Length
                 ' Strips the STX and the trailing CR: a 5-byte frame of STX, "ABC", CR gives
                 ' "ABC".
-                If iBufferLen > 2 Then
+                If iBufferLen >= 2 Then
                     iBufferLen -= 2
                 End If
                 Try
@@ -712,11 +728,11 @@ Friend Class GNetTCPClient
                         If bIsRxChkSum Then
                             bChkSum = 0
                             If iReceiveCount > 2 Then
-                                For iIndex = 1 To iReceiveCount - 3
+                                For iIndex = 1 To iReceiveCount - 4
                                     bChkSum = (bChkSum + m_bGNetBuffer(iIndex)) And &HFF
                                 Next
                                 If bChkSum = Int("&H" & Chr(m_bGNetBuffer(iIndex)) & Chr(m_bGNetBuffer(iIndex + 1))) Then
-                                    szResult = Encoding.Default.GetString(m_bGNetBuffer, 1, iReceiveCount - 3)
+                                    szResult = Encoding.Default.GetString(m_bGNetBuffer, 1, iReceiveCount - 4)
                                     If Left(szResult, 1) = "A" Then
                                         bReturn = True
                                     End If
