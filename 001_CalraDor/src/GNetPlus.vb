@@ -637,9 +637,10 @@ Friend Class GNetPlus
             Return m_oRxBuffer.Size
         End Get
         Set(ByVal iValue As Integer)
-            ' Only 0 is passed on, to clear the driver's input.
+            ' Only 0 is acted on, clearing the driver's input and the general data.
             If iValue = 0 Then
                 m_oMSComm.InBufferCount = 0
+                m_oRxBuffer.Clear()
             End If
         End Set
     End Property
@@ -696,7 +697,7 @@ Friend Class GNetPlus
 
 
             If InputMode = IMSComm.InputModeConstants.comInputModeText Then
-                oInput = System.Text.Encoding.Default.GetString(bInput)
+                oInput = System.Text.Encoding.Default.GetString(If(bInput, New Byte() {}))
             Else
                 oInput = bInput
             End If
@@ -784,7 +785,8 @@ Friend Class GNetPlus
             'Monitor for RAW RS232
             If Write > 0 Then
                 If (CommMonitorType And CommMonitorTypeConstants.comMonitorRAW) Then
-                    RaiseEvent OnMonitor(Me, CommMonitorTypeConstants.comMonitorRAW, CommMonitorEventConstants.comEvOutput, bBuffer)
+                    If Write < iLength Then ReDim Preserve bOutput(Write - 1)
+                    RaiseEvent OnMonitor(Me, CommMonitorTypeConstants.comMonitorRAW, CommMonitorEventConstants.comEvOutput, bOutput)
                 End If
             End If
         Catch ex As Exception
@@ -1095,6 +1097,7 @@ Friend Class GNetPlus
             ' a nested call.
             If m_bIsSendCMD = False Then
                 m_bIsSendCMD = True
+                m_iGNetCMDMode = m_iGNetCMDMode Or GNetCMDModeConstants.GNetCMD_GNet
                 m_bIsCancel = False
                 Try
 
@@ -1179,7 +1182,9 @@ Friend Class GNetPlus
                                 End Try
 
                                 If m_tGNet.IsReceived = True Then
-                                    m_tGNet.Package.CopyTo(SendGNetCMD)
+                                    SyncLock m_tGNet
+                                        m_tGNet.Package.CopyTo(SendGNetCMD)
+                                    End SyncLock
                                     Exit Do
                                 End If
                             Loop
@@ -1193,6 +1198,7 @@ Friend Class GNetPlus
                     WaitReceiveEmpty(HalfDuplexTimeout)
                 End If
 
+                m_iGNetCMDMode = m_iGNetCMDMode And GNetCMDModeConstants.GNetCMD_GNet_Mask
                 m_bIsSendCMD = False
             End If
         End SyncLock
@@ -1563,6 +1569,7 @@ Friend Class GNetPlus
                 Next
 
                 If m_tGNetPlus.IsReceived = True Then
+                    SyncLock m_tGNetPlus
                     If m_tGNetPlus.IsCheckSum = True Then
                         ' CurrentAddress follows the address in every valid reply, so later Query
                         ' calls go to the device that last answered.
@@ -1595,6 +1602,7 @@ Friend Class GNetPlus
                     Else
                         m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_GNETCHKERR
                     End If
+                    End SyncLock
 
                     ' Extra replies are awaited only when the wait time is positive. They are not
                     ' awaited when the lone reply is a non-ACK frame carrying one data byte. Each
@@ -1682,9 +1690,11 @@ Friend Class GNetPlus
                 Do While Me.Count > 0
                     Try
                         Dim oEventWaitHandle As EventWaitHandle, bIsSet As Boolean
-                        oEventWaitHandle = Me(0)
+                        SyncLock Me
+                            oEventWaitHandle = Me(0)
 
-                        Me.Remove(oEventWaitHandle)
+                            Me.Remove(oEventWaitHandle)
+                        End SyncLock
                         With oEventWaitHandle
                             bIsSet = True
 
@@ -1730,13 +1740,15 @@ Friend Class GNetPlus
         ' port is quiet, waits up to 100 ms on m_oReceiveThreadWait, which the comm receive event
         ' sets. A Set that lands before Reset is lost, so 100 ms is the worst-case delay. The
         ' thread ends on m_bIsCloseReceiveThread, on application exit or on any exception. It
-        ' clears m_bIsReceiveThreadAlive last, and ReceiveThreadDestroy waits for that.
+        ' clears m_bIsReceiveThreadAlive last, and ReceiveThreadDestroy waits for the thread to end.
         m_bIsReceiveThreadAlive = True
         Dim oWaitHandle As New ManualResetEvent(False)
         m_oReceiveThreadWait = oWaitHandle
         ' Registered so that application exit can set and close the handle, releasing a pending
         ' wait.
-        m_oAppExitToSetWaitHandle.Add(m_oReceiveThreadWait)
+        SyncLock m_oAppExitToSetWaitHandle
+            m_oAppExitToSetWaitHandle.Add(oWaitHandle)
+        End SyncLock
 
         Do While m_bIsCloseReceiveThread = False AndAlso m_oAppExitToSetWaitHandle.IsApplicationExited = False
             Try
@@ -1780,6 +1792,9 @@ Friend Class GNetPlus
             End Try
         Loop
 
+        SyncLock m_oAppExitToSetWaitHandle
+            m_oAppExitToSetWaitHandle.Remove(oWaitHandle)
+        End SyncLock
         With oWaitHandle.SafeWaitHandle
             If .IsClosed = False AndAlso .IsInvalid = False Then
                 .Close()
@@ -1817,13 +1832,14 @@ Friend Class GNetPlus
     End Sub
 
     Private Sub ReceiveThreadDestroy()
-        ' Spins until the thread reports that it has ended, setting the wait handle on each pass
-        ' so a 100 ms wait ends promptly. Nothing is awaited if the thread has not yet created its
-        ' handle.
+        ' Spins until the thread has ended, setting the wait handle on each pass
+        ' so a 100 ms wait ends promptly. A thread that has not yet created its handle is also
+        ' awaited.
         Try
             m_bIsCloseReceiveThread = True
-            If m_oReceiveThread IsNot Nothing AndAlso m_oReceiveThreadWait IsNot Nothing Then
-                Do While m_bIsReceiveThreadAlive
+            Dim oReceiveThread As Thread = m_oReceiveThread
+            If oReceiveThread IsNot Nothing Then
+                Do While oReceiveThread.IsAlive
                     m_bIsCloseReceiveThread = True
                     ReceiveThreadWaitSet()
                     Sleep(1)
@@ -2078,10 +2094,12 @@ Friend Class GNetPlus
                                         ' query waits for; QueryEx polls IsReceived to see it.
                                         Dim bIsReply As Boolean = False
                                         With m_tGNetPlus
+                                            SyncLock m_tGNetPlus
                                             With .Package
                                                 .Clear()
                                                 .Append(bPackage, 0, iLength2)
                                             End With
+                                            End SyncLock
                                             .IsCheckSum = True
                                             .IsReceived = True '所有数据都返回一个 Command.GetReply() 合法数据帧接收到
 
@@ -2210,6 +2228,7 @@ Friend Class GNetPlus
                                 Continue Do
 
                             Case GNET_CR
+                                SyncLock m_tGNet
                                 m_tGNet.Package.Clear()
                                 ' When a receive checksum is expected, the last two characters are
                                 ' the ASCII hex of the byte sum of the text before them, mod 256.
@@ -2232,6 +2251,7 @@ Friend Class GNetPlus
                                 Else
                                     m_tGNet.Package.Append(m_oGNetBuffer.Buffer, 0, iSTXLen)
                                 End If
+                                End SyncLock
 
 
                                 ' A text line becomes OnGNetEvent only while the GNet bit of
@@ -3086,12 +3106,24 @@ Friend Class GNetPlus
         Return bResult
     End Function
 
+    Private Function CopyReplyData(ByVal oGNetBuffer As GNetBuffer, ByRef Value As Byte(), ByVal iLength As Integer, ByVal iOffset As Integer) As Boolean
+        If iLength = -1 AndAlso iOffset = 0 Then
+            Return oGNetBuffer.GNetCopyTo(Value)
+        End If
+        Dim bData() As Byte = Nothing, oData As New ByteBuffer
+        If oGNetBuffer.GNetCopyTo(bData) = False OrElse bData Is Nothing Then
+            Return False
+        End If
+        oData.Append(bData)
+        Return oData.CopyTo(Value, iOffset, iLength)
+    End Function
+
     Public Function GetReplyValues(ByVal iIndex As Integer, ByRef bReplyCode As Byte, ByRef Value As Byte(), Optional ByVal iLength As Integer = -1, Optional ByVal iOffset As Integer = 0) As Boolean
         Dim bResult As Boolean = False, oGNetBuffer As GNetBuffer
         bReplyCode = 0
         oGNetBuffer = m_oGNetPlusReplys.Item(iIndex)
         If oGNetBuffer IsNot Nothing Then
-            bResult = oGNetBuffer.GNetCopyTo(Value)
+            bResult = CopyReplyData(oGNetBuffer, Value, iLength, iOffset)
             bResult = m_bCheckLostByte(oGNetBuffer, bResult)
             bReplyCode = oGNetBuffer.Buffer(1)
         End If
@@ -3101,7 +3133,7 @@ Friend Class GNetPlus
         Dim bResult As Boolean = False, oGNetBuffer As GNetBuffer
         oGNetBuffer = m_oGNetPlusReplys.Item(iIndex)
         If oGNetBuffer IsNot Nothing Then
-            bResult = oGNetBuffer.GNetCopyTo(Value)
+            bResult = CopyReplyData(oGNetBuffer, Value, iLength, iOffset)
             bResult = m_bCheckLostByte(oGNetBuffer, bResult)
         End If
         Return bResult
