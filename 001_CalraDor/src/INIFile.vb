@@ -172,6 +172,7 @@ Friend Class INIFile
                 If IsSectionName(szLine, szNewSectionName) AndAlso _
                     StrComp(szNewSectionName, szSectionName, CompareMethod.Text) = 0 Then
                     m_lSectionPos = m_oTextFile.ReadLinePos
+                    m_szSectionName = szSectionName
                     bIsFound = True
                     Exit Do
                 End If
@@ -245,15 +246,11 @@ Friend Class INIFile
                             Do
                                 iPos2 = InStr(iPos1 + 1, szNewValue, """")
                                 If iPos2 > iPos1 Then
-                                    If iPos2 = iPos1 + 1 Then
+                                    If iPos2 < szNewValue.Length AndAlso Mid(szNewValue, iPos2 + 1, 1) = """" Then
                                         iPos1 = iPos2 + 1
                                     Else
-                                        If iPos1 = 1 Then
-                                            iPos1 = iPos2
-                                        Else
-                                            szNewValue = Mid(szNewValue, 2, iPos2 - 2).Replace("""""", """")
-                                            Exit Do
-                                        End If
+                                        szNewValue = Mid(szNewValue, 2, iPos2 - 2).Replace("""""", """")
+                                        Exit Do
                                     End If
                                 End If
                             Loop While iPos2 <> 0
@@ -448,6 +445,7 @@ Friend Class INIFile
             ' and the original is not touched.
             If bSuccess Then
                 bSuccess = oTempFile.Rename(m_oTextFile.FullPath, True)
+                m_bIsFileChanged = True
             Else
                 Try
                     File.Delete(oTempFile.FullPath)
@@ -527,6 +525,7 @@ Friend Class INIFile
             m_oTextFile.CloseFile()
             If bSuccess Then
                 bSuccess = oTempFile.Rename(m_oTextFile.FullPath, True)
+                m_bIsFileChanged = True
             Else
                 Try
                     File.Delete(oTempFile.FullPath)
@@ -562,6 +561,7 @@ Friend Class INIFile
             bIsTargetSection = False
             bIsEmpty = True
             bIsNotEOF = True
+            bSuccess = True
             Do While bIsNotEOF
                 bIsNotEOF = m_oTextFile.ReadLine(szLine)
                 If bIsNotEOF Then
@@ -600,6 +600,7 @@ Friend Class INIFile
             m_oTextFile.CloseFile()
             If bSuccess Then
                 bSuccess = oTempFile.Rename(m_oTextFile.FullPath, True)
+                m_bIsFileChanged = True
             Else
                 Try
                     File.Delete(oTempFile.FullPath)
@@ -699,15 +700,11 @@ Friend Class INIFile
                         Do
                             iPos2 = InStr(iPos1 + 1, szNewValue, """")
                             If iPos2 > iPos1 Then
-                                If iPos2 = iPos1 + 1 Then
+                                If iPos2 < szNewValue.Length AndAlso Mid(szNewValue, iPos2 + 1, 1) = """" Then
                                     iPos1 = iPos2 + 1
                                 Else
-                                    If iPos1 = 1 Then
-                                        iPos1 = iPos2
-                                    Else
-                                        szNewValue = Mid(szNewValue, 2, iPos2 - 2).Replace("""""", """")
-                                        Exit Do
-                                    End If
+                                    szNewValue = Mid(szNewValue, 2, iPos2 - 2).Replace("""""", """")
+                                    Exit Do
                                 End If
                             End If
                         Loop While iPos2 <> 0
@@ -845,6 +842,10 @@ Friend Class INIFile
             For iCount = 0 To oFileNames.Count - 1
                 szFilePath = oFileNames(iCount)
                 oINIFile = New INIFile(szFilePath, bIsINIDefaultANSIEncoding)
+                If Not (oINIFile.m_oFileWatcher Is Nothing) Then
+                    oINIFile.m_oFileWatcher.Dispose()
+                    oINIFile.m_oFileWatcher = Nothing
+                End If
                 If oINIFile.GetKeyValue(szFindKey, szValue, Nothing, szSection) Then
                     ' The whole value is compared ignoring case. The list items below are
                     ' compared case-sensitively after trimming.
@@ -862,7 +863,7 @@ Friend Class INIFile
                                 iPos = InStrRev(szValue, szDelimiter, iPos2 - 1)
                                 If iPos > 0 Then iPos += 1
                             End If
-                            iPos1 = InStr(iPos2 + szFindValue.Length, szValue, szDelimiter)
+                            iPos1 = InStr(iPos2, szValue, szDelimiter)
                             ' After a miss, the scan moves to the character after the next
                             ' delimiter. With no further delimiter the loop ends.
                             iPos2 = iPos1
