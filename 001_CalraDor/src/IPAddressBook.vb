@@ -150,7 +150,7 @@ Friend Class IPAddressBook
                 Dim szNewAddress As String = Nothing
                 With m_oCommPort
                     szOldAddress = .Name
-                    If szNewAddress Is Nothing Then
+                    If szOldAddress Is Nothing Then
                         szOldAddress = Nothing
                         If .IP IsNot Nothing Then szOldAddress = .IP.ToString()
                     End If
@@ -168,6 +168,7 @@ Friend Class IPAddressBook
                 End If
                 ' If the values are different it has changed
                 If szOldAddress <> szNewAddress Then
+                    m_oCommPort.AddressName = szAddress
                     Me.SubItems(ITEM_IDX_ADDRESS).Text = szAddress
                 End If
             End Set
@@ -184,7 +185,7 @@ Friend Class IPAddressBook
             Set(ByVal iPort As Integer)
                 If iPort <> m_oCommPort.Port Then
                     m_oCommPort.Port = iPort
-                    Me.SubItems(ITEM_IDX_PORT).Text = iPort.ToString()
+                    Me.SubItems(ITEM_IDX_PORT).Text = m_oCommPort.Port.ToString()
                 End If
             End Set
         End Property
