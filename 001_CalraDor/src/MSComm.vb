@@ -536,6 +536,7 @@ Class MSComm
                 End With
                 If iBytesRead > 0 Then
                     If m_iInputMode = IMSComm.InputModeConstants.comInputModeBinary Then
+                        If iBytesRead < bBuffer.Length Then ReDim Preserve bBuffer(iBytesRead - 1)
                         oInputData = bBuffer
                     Else
                         oInputData = m_oEncode.GetString(bBuffer, 0, iBytesRead)
@@ -886,6 +887,7 @@ Class MSComm
                     Catch ex As Exception
 
                     End Try
+                    oRegKey.Close()
                 End If
                 If as1 Is Nothing Then
                     ' If the Services key cannot be listed, only these service names are
@@ -937,13 +939,16 @@ Class MSComm
                                     ' joined with NUL so substring searches cover all of them.
                                     szHardwareID = Join(CType(oSubRegKey.GetValue("HardwareID"), String()), Chr(0))
                                     szDriver = Trim(oSubRegKey.GetValue("Service"))
+                                    oSubRegKey.Close()
                                     oSubRegKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Enum\" & szDeviceInstanceName & "\Device Parameters")
                                     szPortName = oSubRegKey.GetValue("PortName")
+                                    oSubRegKey.Close()
                                     oSubRegKey = Nothing
                                 End If
                             Catch ex As Exception
                                 szPortName = Nothing
                             End Try
+                            If oSubRegKey IsNot Nothing Then oSubRegKey.Close()
                         End If
                         If (szPortName IsNot Nothing) AndAlso szPortName.StartsWith("COM") Then
                             ' The driver name is derived from the first "\" segment of the
@@ -1029,6 +1034,7 @@ Class MSComm
                                     End If
                                 Next
                             End If
+                            If oSubRegKey IsNot Nothing Then oSubRegKey.Close()
                             oSubRegKey = Nothing
                             If (szPortName IsNot Nothing) AndAlso (szPortName.StartsWith("COM")) Then
                                 ' "COM12" gives port number 12. This number is the sort key
@@ -1046,6 +1052,7 @@ Class MSComm
                             End If
                         End If
                     Next iEnumIndex
+                    If oRegKey IsNot Nothing Then oRegKey.Close()
                 Next iService
                 as1 = Nothing
             Case PlatformID.Win32S, PlatformID.Win32Windows 'Windows 95/98/Me
@@ -1220,6 +1227,7 @@ Class MSComm
         Dim eStatusEvent As IMSComm.CommPortEventConstants
         For iPortNumber = oPortsExistStatusOld.MinPortNumber To oPortsExistStatusOld.MaxPortNumber
             If oPortsExistStatusOld.IsPortExist(iPortNumber) AndAlso (Not oPortsExistStatus.IsPortExist(iPortNumber)) Then
+                eStatusEvent = Nothing
                 ' Port names are rebuilt from the prefix and number, for example "COM" and 7
                 ' give "COM7".
                 szPortName = m_oPortsExistStatus.PortNamePrefix & CType(iPortNumber, String)
