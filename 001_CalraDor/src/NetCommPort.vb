@@ -250,7 +250,7 @@ Friend Class NetCommPort
 			If (oPortB IsNot Nothing) Then
 				iComp = CInt(oPortA.Protocol) - CInt(oPortB.Protocol)
 				If (iComp = 0) Then
-					iComp = oPortA.NetworkInterfaceIndex - oPortB.NetworkInterfaceIndex
+					iComp = oPortA.NetworkInterfaceIndex.CompareTo(oPortB.NetworkInterfaceIndex)
 					If (iComp = 0) Then
 						iComp = oPortA.Port - oPortB.Port
 						If (iComp = 0) Then
@@ -261,6 +261,8 @@ Friend Class NetCommPort
 			Else
 				iComp = -1
 			End If
+		ElseIf (oPortB IsNot Nothing) Then
+			iComp = 1
 		End If
 		Return iComp
 	End Function
@@ -451,14 +453,15 @@ Friend Class NetCommPort
 				iInterfaceIndex = INTERFACE_INDEX_INVALID
 				iNetProtocol = ProtocolType.Unknown
 				nAddition = 0
-				' The head ends at the first CR, else the first space, else the first "[",
-				' else the end of the text. With no break the tail is an empty string; it
+				' The head ends at the first CR, else at the first space or "[" whichever
+				' comes first, else the end of the text. With no break the tail is an empty string; it
 				' splits to one empty item and yields no tags.
 				iPortStart = szCommPort.IndexOf(vbCr) 'CR/LF
 				If (iPortStart = -1) Then
 					iPortStart = szCommPort.IndexOf(" "c)
-					If (iPortStart = -1) Then
-						iPortStart = szCommPort.IndexOf("["c)
+					nAddition = szCommPort.IndexOf("["c)
+					If (iPortStart = -1) OrElse ((nAddition >= 0) AndAlso (nAddition < iPortStart)) Then
+						iPortStart = nAddition
 					End If
 					If (iPortStart = -1) Then
 						iPortStart = szCommPort.Length
@@ -518,7 +521,7 @@ Friend Class NetCommPort
 					szAddress = szCommPort.Substring(4) 'TCP: / UDP:
 					nAddition = szAddress.LastIndexOf(":"c)
 					If (0 < nAddition) Then
-						If (Integer.TryParse(szAddress.Substring(nAddition + 1), iPort)) Then
+						If (Integer.TryParse(szAddress.Substring(nAddition + 1), iPort)) AndAlso (iPort >= IPEndPoint.MinPort) AndAlso (iPort <= IPEndPoint.MaxPort) Then
 							szAddress = szAddress.Substring(0, nAddition)
 						Else
 							iPort = DEFAULT_PORT
