@@ -51,6 +51,7 @@ Friend Class NetDeviceManager
     Private m_oDeviceList As New NetDeviceInfoList
     Private m_oSearchTimer As System.Threading.Timer
     Private m_oSearchTimerHandler As New TimerCallback(AddressOf TimerSearchDevices)
+    Private m_oSearchTimerArgs As TimerSearchArgs
 
     Private Const NET_DEVICE_DETECT_COUNT_INFINITE As Integer = -1
     Private m_oNetDeviceFinders As List(Of NetDeviceFinder) = New List(Of NetDeviceFinder)
@@ -132,6 +133,7 @@ Friend Class NetDeviceManager
         Dim oDevice As NetDeviceInfo
 
         If m_oDeviceList IsNot Nothing Then
+            SyncLock m_oDeviceList
             For Each oDevice In m_oDeviceList
                 ' Devices match by ID alone, so any two devices whose MAC could not be parsed
                 ' (ID 0) count as the same device.
@@ -151,12 +153,13 @@ Friend Class NetDeviceManager
                     Exit For
                 End If
             Next
+            If Not bIsExists Then m_oDeviceList.Add(e.DeviceInfo)
+            End SyncLock
         End If
 
         ' OnDeviceEvent is raised only for a device not already listed. Repeated replies from
         ' a known device only refresh its entry.
         If Not bIsExists Then
-            m_oDeviceList.Add(e.DeviceInfo)
             Try
                 ' Handler exceptions are swallowed here because this runs on the socket
                 ' receive callback, and the receive loop must keep re-arming.
@@ -181,7 +184,7 @@ Friend Class NetDeviceManager
             bIsSearchStop = False
             iTimeout = .Timeout
             ' Timeout -1 means search until Stop. Otherwise searching ends once more than
-            ' Timeout ms have passed since TimerSearchArgs was created.
+            ' Timeout ms have passed since the search was last started.
             If NET_DEVICE_DETECT_COUNT_INFINITE <> iTimeout AndAlso Math.Abs(Environment.TickCount - .Ticks) > iTimeout Then
                 bIsSearchStop = True
             End If
@@ -300,11 +303,13 @@ Friend Class NetDeviceManager
         m_iSearchInterval = iTimeInterval
         If m_oSearchTimer Is Nothing Then
             ' first start
-            m_oSearchTimer = New System.Threading.Timer(m_oSearchTimerHandler, New TimerSearchArgs(Me), SEARCH_DEVICE_INTERVAL, m_iSearchInterval)
+            m_oSearchTimerArgs = New TimerSearchArgs(Me)
+            m_oSearchTimer = New System.Threading.Timer(m_oSearchTimerHandler, m_oSearchTimerArgs, SEARCH_DEVICE_INTERVAL, m_iSearchInterval)
         Else
             ' restart
             SyncLock m_oNetDeviceFinders
                 If m_oSearchTimer IsNot Nothing Then
+                    m_oSearchTimerArgs.Ticks = Environment.TickCount
                     m_oSearchTimer.Change(SEARCH_DEVICE_INTERVAL, m_iSearchInterval)
                 End If
             End SyncLock
@@ -489,7 +494,7 @@ Friend Class NetDeviceManager
             For i = 0 To COMMAND_X_INFO_MAC_LENGTH - 1
                 Result = Int32.TryParse(oMacValues(i), Globalization.NumberStyles.HexNumber, Nothing, j)
                 If Not Result Then Exit For
-                If (COMMAND_X_INFO_MAC_OCTET_MIN_VALUE > i) OrElse (COMMAND_X_INFO_MAC_OCTET_MAX_VALUE < i) Then
+                If (COMMAND_X_INFO_MAC_OCTET_MIN_VALUE > j) OrElse (COMMAND_X_INFO_MAC_OCTET_MAX_VALUE < j) Then
                     Result = False
                     Exit For
                 End If
@@ -911,7 +916,7 @@ Friend Class NetDeviceManager
 
         Public NetDeviceMgr As NetDeviceManager
         ''' <summary>
-        ''' The start time for the Timeout check, taken once when the timer is first created.
+        ''' The start time for the Timeout check, taken when the timer is created and again on each restart.
         ''' </summary>
         Public Ticks As Integer
 
