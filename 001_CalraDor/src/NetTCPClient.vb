@@ -13,6 +13,7 @@ Friend Class NetTCPClient
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         Try
             If disposing Then
+                Close()
                 If Not (components Is Nothing) Then
                     components.Dispose()
                 End If
@@ -259,8 +260,8 @@ Friend Class NetTCPClient
 
     ''' <summary>
     ''' Takes over a TcpClient: records its remote endpoint, starts the keep-alive timer, posts the
-    ''' first receive and reports the current status. EndAsyncConnect calls this after every connect
-    ''' attempt.
+    ''' first receive and reports the current status. EndAsyncConnect calls this after each successful
+    ''' connect attempt.
     ''' </summary>
     <System.Diagnostics.DebuggerNonUserCode()> _
     Public Overridable Sub Attach(oTcpClient As TcpClient)
@@ -293,11 +294,13 @@ Friend Class NetTCPClient
         Dim tcpCLient As TcpClient = m_oComm
         If tcpCLient IsNot Nothing Then
             Try
-                ' A failed connect is reported and still goes through Attach, which then reports
-                ' Disconnected because Connected is False.
+                ' A failed connect is reported and closed, which reports Disconnected and keeps
+                ' the saved endpoint for a later reconnect.
                 tcpCLient.EndConnect(ar)
             Catch ex As Exception
                 fireOnError("MyTCPClient.EndAsyncConnect()", ex)
+                Close()
+                Return
             End Try
             ' The old timer is disposed first so the timer Attach creates is the only one running.
             CloseKeepAliveTimer()
@@ -474,10 +477,9 @@ Friend Class NetTCPClient
         Catch ex As Exception
             fireOnError("MyTCPClient.EndAsyncConnect:EndReceive()", ex)
         End Try
-        ' The next receive is posted before the handlers run, so data keeps arriving while they
-        ' work. After Close, m_oComm is Nothing and beginRead posts nothing, which ends the
+        ' The next receive is posted after the handlers run, so stored bytes keep their arrival
+        ' order. After Close, m_oComm is Nothing and beginRead posts nothing, which ends the
         ' receive loop.
-        beginRead()
         If bData IsNot Nothing Then
             ' The receive array is 2048 bytes. It is trimmed to what arrived, so 5 bytes give a
             ' 5-byte array and buffering and OnMonitor see only real data.
@@ -493,6 +495,8 @@ Friend Class NetTCPClient
                 fireOnError("MyTCPClient.EndAsyncConnect:EndReceive()", ex)
             End Try
         End If
+        ' A zero-byte receive means the peer closed; the keep-alive tick handles it.
+        If iLength > 0 Then beginRead()
     End Sub
 
 
@@ -590,6 +594,8 @@ Friend Class NetTCPClient
                     Else
                         iLength = 0
                     End If
+                Else
+                    iLength = 0
                 End If
             End With
         End SyncLock
