@@ -173,7 +173,7 @@ Public Class NumberFilterBox
         Me.picRight.Location = New Point(m_iEndX, 0)
 
         ' Example: start 7, end 263 and length 32 give 8 pixels per digit.
-        Me.m_dblCharWidth = (m_iEndX - m_iStartX) / Me.m_iMaxLength
+        Me.m_dblCharWidth = (m_iEndX - m_iStartX) / iMaxLength
 
         ' The left edge is clamped first, because the right marker is then kept at or after it.
         If bIsKeepSelected Then
