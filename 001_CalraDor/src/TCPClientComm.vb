@@ -31,9 +31,10 @@ Friend Class TCPClientComm
             Dim oCommPort As NetCommPort = NetCommPort.Parse("TCP:" & oRemoteHost.ToString)
             oRemoteHost = Nothing
             m_oCommPort = oCommPort
-            ' TimerDelayDoConnect disposes this timer after its first doConnect. The 100 ms period
-            ' only allows a repeat that starts before that Dispose.
-            m_oDelayDoConnectTimer = New Threading.Timer(m_oDelayDoConnectHandler, Nothing, 0, 100)
+            ' The timer fires once, after the field is assigned; TimerDelayDoConnect disposes it
+            ' after doConnect.
+            m_oDelayDoConnectTimer = New Threading.Timer(m_oDelayDoConnectHandler, Nothing, System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite)
+            m_oDelayDoConnectTimer.Change(0, System.Threading.Timeout.Infinite)
         End If
 
     End Sub
@@ -393,6 +394,8 @@ Friend Class TCPClientComm
                         End SyncLock
 
                         doConnect()
+                    Else
+                        oComm.Close()
                     End If
                 End If
             End If
@@ -544,6 +547,7 @@ Friend Class TCPClientComm
         If (oComm IsNot Nothing) Then
             Try
                 iBytesToSend = oComm.EndSend(ar)
+                m_iBytesToAsyncSend = 0
                 If (0 < iBytesToSend) Then
                     fireOnSend(iBytesToSend)
 
@@ -581,6 +585,7 @@ Friend Class TCPClientComm
         End Try
     End Sub
     Private Sub EndAsyncReceive(ByVal ar As IAsyncResult)
+        Dim bIsReadAgain As Boolean = True
         Try
             Dim oComm As Socket = m_oComm
             If (oComm IsNot Nothing) Then
@@ -600,12 +605,16 @@ Friend Class TCPClientComm
 
                             m_bIsClosePortTest = False
 
+                        Else
+                            ' A zero-byte receive means the peer closed; the keepalive tick handles it.
+                            bIsReadAgain = False
                         End If
                     End If
                 End With
             End If
         Catch ex As SocketException
             fireOnError("TCPClientComm.EndAsyncConnect:EndAsyncReceive()", ex)
+            bIsReadAgain = False
             CloseAndReOpen()
         Catch ex As Exception
             fireOnError("TCPClientComm.EndAsyncConnect:EndAsyncReceive()", ex)
@@ -613,7 +622,9 @@ Friend Class TCPClientComm
 
         ' The next receive is posted only after the bytes are copied out, because
         ' m_bCommReceiveBuffer is reused by every receive.
-        beginRead()
+        If (bIsReadAgain) Then
+            beginRead()
+        End If
 
     End Sub
     Public Function Write(ByVal bBuffer() As Byte, ByVal iOffset As Integer, ByVal iLength As Integer) As Integer Implements IMSComm.Write
@@ -626,12 +637,12 @@ Friend Class TCPClientComm
             If (bBuffer IsNot Nothing AndAlso 0 <= iLength) Then
 
                 If (0 < iLength) Then
+                    m_iBytesToAsyncSend = iLength
                     Dim oComm As Socket = m_oComm
                     If (oComm IsNot Nothing) Then
                         oComm.BeginSend(bBuffer, iOffset, iLength, SocketFlags.None, m_oEndSend, Nothing)
 
                     End If
-                    m_iBytesToAsyncSend = iLength
                 End If
                 iBytesSend = iLength
             End If
@@ -663,6 +674,8 @@ Friend Class TCPClientComm
                 If (iLength = 0 OrElse m_iRxBufferCount < iLength) Then
                     iLength = m_iRxBufferCount
                 End If
+            Else
+                iLength = 0
             End If
         End SyncLock
 
@@ -846,8 +859,13 @@ Friend Class TCPClientComm
         If (IsMyCommPort(szCommPort)) Then
             If (e.IsRemoved) Then
                 With m_oNetDeviceList
-                    If (.Contains(oNetDeviceInfo)) Then
-                        .Remove(oNetDeviceInfo)
+                    ' Device events come from several receive threads and the expiry timer.
+                    Dim bIsListed As Boolean
+                    SyncLock m_oNetDeviceList
+                        bIsListed = .Contains(oNetDeviceInfo)
+                        If (bIsListed) Then .Remove(oNetDeviceInfo)
+                    End SyncLock
+                    If (bIsListed) Then
                         ' Removal of the port in use is not reported here. It starts the
                         ' close-port test that TimerCheckConnection resolves.
                         If (NetCommPort.Compare(oNetDeviceInfo.CommPort, m_oCommPort) = 0) Then
@@ -864,7 +882,9 @@ Friend Class TCPClientComm
                     End If
                 End With
             Else
-                m_oNetDeviceList.Add(oNetDeviceInfo)
+                SyncLock m_oNetDeviceList
+                    m_oNetDeviceList.Add(oNetDeviceInfo)
+                End SyncLock
                 Try
                     RaiseEvent OnPort(Me, IMSComm.CommPortEventConstants.comEvPlugin, szCommPort)
                 Catch ex As Exception
@@ -960,14 +980,20 @@ Friend Class TCPClientComm
             Return m_bRxBuffer.Length
         End Get
         Set(ByVal Value As Integer)
-            ' The size is never below 4096, and ReDim Preserve keeps buffered bytes.
+            ' The size is never below 4096 or the buffered count, and ReDim Preserve keeps
+            ' buffered bytes.
             If (Value < 4096) Then
                 Value = 4096
             End If
-            If (Not Value = m_bRxBuffer.Length) Then
+            SyncLock m_oEndReceive
+                If (Value < m_iRxBufferCount) Then
+                    Value = m_iRxBufferCount
+                End If
+                If (Not Value = m_bRxBuffer.Length) Then
 
-                ReDim Preserve m_bRxBuffer(0 To Value - 1)
-            End If
+                    ReDim Preserve m_bRxBuffer(0 To Value - 1)
+                End If
+            End SyncLock
         End Set
     End Property
 
