@@ -174,6 +174,8 @@ Friend Class TCPListenerComm
             ' throws, no further connections are accepted until PortOpen is set again.
             m_oComm.BeginAcceptTcpClient(m_oEndAcceptTcpClient, m_oComm)
             Call fireOnPort(oTCPClient, IMSComm.CommPortEventConstants.comEvPlugin, oTCPClient.CommPort)
+        Catch ex As ObjectDisposedException
+            ' The listener was stopped while this accept was pending.
         Catch ex As Exception
             fireOnError("TCPListenerComm.EndAcceptTcpClient()", ex)
         End Try
@@ -191,8 +193,15 @@ Friend Class TCPListenerComm
                 With m_oTCPClientList
                     For i = 0 To .Count - 1
                         .Item(i).Close()
+                        RemoveHandler .Item(i).OnError, m_oOnErrorHandler
+                        RemoveHandler .Item(i).OnComm, m_oOnCommEventHandler
+                        RemoveHandler .Item(i).OnPort, m_oOnPortEventHandler
+                        RemoveHandler .Item(i).OnReceive, m_oOnReceiveHandler
+                        RemoveHandler .Item(i).OnConnectStatusChanged, m_oOnConnectStatusChangedHandler
                     Next
+                    .Clear()
                 End With
+                m_oTCPClient = Nothing
                 ' Go to idle state
                 iListenStatus = ListenStatusConstants.Idle
             End SyncLock
@@ -228,7 +237,7 @@ Friend Class TCPListenerComm
             If iReadLen > 0 Then
                 If iLength = 0 OrElse iLength > iReadLen Then iLength = iReadLen
             End If
-            If iLength > 0 Then
+            If iReadLen > 0 AndAlso iLength > 0 Then
                 ReDim bBuffer(0 To iLength - 1)
                 m_oTCPClient = oPort
                 Call oPort.Read(bBuffer, 0, iLength)
