@@ -327,6 +327,7 @@ Friend Class TagInfo
 
                 Dim iTIDLength As Integer = iXEPCLength - iPCEPCLength
 
+                bIsXEPCWithTID = True
                 ReDim bTIDs(0 To iTIDLength - 1)
                 Array.Copy(bXEPCs, iPCEPCLength, bTIDs, 0, iTIDLength)
                 ' This allocates a new array for the local parameter, so the caller's array
