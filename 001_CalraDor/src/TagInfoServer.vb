@@ -98,7 +98,7 @@ Friend Class TagInfoServer
 
                         iXPCLen += 2
 
-                        If (bPCAndEPCBytes(3) And &H80) <> 0 Then iXPCLen += 2
+                        If iPCAndEPCLength >= 4 AndAlso (bPCAndEPCBytes(3) And &H80) <> 0 Then iXPCLen += 2
 
                         If (iXPCLen + 2) <= iPCAndEPCLength Then
 
@@ -353,9 +353,10 @@ Friend Class TagInfoServer
                         iTagXPCLen = 0
                         iTagDataLen = 0
 
-                        ' This is the expected PC+EPC size, the 2-byte PC plus the EPC words
-                        ' declared in it.
+                        ' This is the expected PC+EPC size, the 2-byte PC, any XPC words it
+                        ' flags, plus the EPC words declared in it.
                         iTagPCAndEPCLen = 2 + GetPCEPCByteLength(bBuffer(iOffset))
+                        If (bBuffer(iOffset) And 2) <> 0 Then iTagPCAndEPCLen += If(iContentLen >= 4 AndAlso (bBuffer(iOffset + 3) And &H80) <> 0, 4, 2)
 
                         ' With 0 or 1 byte after the content there is no data block, and a
                         ' single remaining byte is the antenna.
@@ -378,7 +379,7 @@ Friend Class TagInfoServer
 
                                 iContentLen = (bBuffer.Length - iOffset)
 
-                                If iContentLen & 1 Then
+                                If (iContentLen And 1) <> 0 Then
 
                                     iContentLen -= 1
                                 End If
@@ -468,7 +469,7 @@ Friend Class TagInfoServer
         Return oTagInfoServer
     End Function
 
-    Public Function ToString() As String
+    Public Overrides Function ToString() As String
 
         If Me.IsEmpty = False Then
 
