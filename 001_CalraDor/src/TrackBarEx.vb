@@ -156,7 +156,7 @@ Public Class TrackBarEx(Of ItemValueType)
 
     Public ReadOnly Property IsEndOfValues() As Boolean
         Get
-            If Not m_bIsEndOfValues AndAlso m_oItemValueList Is Nothing Then
+            If Not m_bIsEndOfValues AndAlso (m_oItemValueList Is Nothing OrElse m_oItemValueList.Count = 0) Then
                 m_bIsEndOfValues = True
             End If
             Return m_bIsEndOfValues
