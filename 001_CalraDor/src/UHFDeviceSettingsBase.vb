@@ -1415,7 +1415,7 @@ Friend MustInherit Class UHFDeviceSettingsBase
                             iValueLength = (iDataLength * iMergeCount)
                         End If
                     End If
-                    If (Value.Length <> iDataLength) Then
+                    If (Value.Length <> iValueLength) Then
                         ReDim Preserve Value(0 To iValueLength - 1)
                     End If
                     If Me.ValueInfo.IsBigEndian Then
@@ -1496,7 +1496,7 @@ Friend MustInherit Class UHFDeviceSettingsBase
                 iResult = CShort(Me.ValueConverter.ToValue(CInt(iResult)))
                 With Me.ValueInfo
                     If (iResult < .MinValue) OrElse (iResult > .MaxValue) Then
-                        iResult = CShort((.DefaultValue And UInt16.MaxValue))
+                        iResult = BitConverter.ToInt16(BitConverter.GetBytes(.DefaultValue), 0)
                     End If
                 End With
                 Return iResult
@@ -1504,7 +1504,7 @@ Friend MustInherit Class UHFDeviceSettingsBase
             Set(ByVal Value As Short)
                 With Me.ValueInfo
                     If (Value < .MinValue) OrElse (Value > .MaxValue) Then
-                        Value = CShort((.DefaultValue And UInt16.MaxValue))
+                        Value = BitConverter.ToInt16(BitConverter.GetBytes(.DefaultValue), 0)
                     End If
                 End With
                 Value = CShort(Me.ValueConverter.ToOriginal(CInt(Value)))
@@ -1523,7 +1523,7 @@ Friend MustInherit Class UHFDeviceSettingsBase
                 iResult = CInt(Me.ValueConverter.ToValue(iResult))
                 With Me.ValueInfo
                     If (iResult < .MinValue) OrElse (iResult > .MaxValue) Then
-                        iResult = CInt((.DefaultValue And UInt32.MaxValue))
+                        iResult = BitConverter.ToInt32(BitConverter.GetBytes(.DefaultValue), 0)
                     End If
                 End With
                 Return iResult
@@ -1531,7 +1531,7 @@ Friend MustInherit Class UHFDeviceSettingsBase
             Set(ByVal Value As Integer)
                 With Me.ValueInfo
                     If (Value < .MinValue) OrElse (Value > .MaxValue) Then
-                        Value = CInt((.DefaultValue And UInt32.MaxValue))
+                        Value = BitConverter.ToInt32(BitConverter.GetBytes(.DefaultValue), 0)
                     End If
                 End With
                 Value = CInt(Me.ValueConverter.ToOriginal(Value))
