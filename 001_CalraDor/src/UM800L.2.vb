@@ -671,7 +671,8 @@ Partial Friend Class UM800L
                 bParams(0) = bParams(0) Or &H7F
             Else
                 bEPCs = HexToBytes(szEPC)
-                iEPCLen = bEPCs.Length
+                iEPCLen = 0
+                If bEPCs IsNot Nothing Then iEPCLen = bEPCs.Length
                 ' The EPC must be whole 16-bit words and at least one word: 14 bytes passes, 13 or
                 ' 0 fails. Its length is masked to 7 bits when stored in byte 0.
                 If (iEPCLen >= 2) AndAlso ((iEPCLen And &H1) = 0) Then
@@ -690,6 +691,7 @@ Partial Friend Class UM800L
                     ' PC+EPC bytes.
                     iPCEPCLen = Gen2.GetPCEPCByteLength(bEPCs(0))
                     If (iEPCLen > iPCEPCLen) Then
+                        bXPCResult = True
                         iTempLen = iEPCLen - iPCEPCLen
                         ReDim bTempParams(iTempLen - 1)
                         Array.Copy(bEPCs, iPCEPCLen, bTempParams, 0, iTempLen)
@@ -763,12 +765,14 @@ Partial Friend Class UM800L
 
                 DirectGen2Command = QueryWithReplyEPC(101, bParams, -1, 0, 0, 0)
                 If DirectGen2Command AndAlso (bRxBuffer IsNot Nothing) Then         ' Copy Rx to destination
+                    Dim bRxTarget() As Byte = bRxBuffer
                     Try
-                        ' Any exception from the copy is swallowed and the return value stays
-                        ' True.
-                        m_oGNetPlusReplyWithoutEPC.CopyTo(bRxBuffer, iRxBufferOffset, iRxBufferLength)
+                        ' A buffer too small for the reply is replaced by a new array the caller
+                        ' never sees. That, or an exception from the copy, makes the result False.
+                        m_oGNetPlusReplyWithoutEPC.CopyTo(bRxTarget, iRxBufferOffset, iRxBufferLength)
+                        If bRxTarget IsNot bRxBuffer Then DirectGen2Command = False
                     Catch ex As Exception
-
+                        DirectGen2Command = False
                     End Try
                 End If
             End If ' DirectGen2Command
