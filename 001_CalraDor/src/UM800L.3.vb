@@ -258,7 +258,7 @@ Partial Friend Class UM800L
 
                         iBankDatasOffset = 0
                         iBankDatasOffsetAbs = nextTagBank.StartWordAddress
-                        While iBankDatasOffset < nextTagBank.BankDatas.Length
+                        While iBankDatasOffset + 1 < nextTagBank.BankDatas.Length
                             Dim iCurrentLength As Integer
 
                             iCurrentLength = 5 + (nextTagBank.BankDatas.Length - iBankDatasOffset)
