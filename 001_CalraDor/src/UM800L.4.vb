@@ -389,7 +389,7 @@ Partial Friend Class UM800L
         If KillPassword IsNot Nothing Then
             bKill = HexToBytes(KillPassword)
             ' The kill password must decode to exactly four bytes.
-            If bKill Is Nothing OrElse bKill.Length = 4 Then
+            If bKill IsNot Nothing AndAlso bKill.Length = 4 Then
                 bResult = MakePasswordWithEPCHeader(bTemp, iLen, AccessPassword, EPC)
                 If bResult Then
                     ' Five bytes are appended: the four password bytes and a fifth byte left at
@@ -798,9 +798,6 @@ Partial Friend Class UM800L
             iMaxFrequency = (CInt(bData(4)) << 8) Or bData(5)
             iFixFrequency = (CInt(bData(6)) << 8) Or bData(7)
 
-            ' The list is built from the raw header values.
-            oFrequencyList = New UHFFrequencyList(oProfileConst, iMinFrequency, iMaxFrequency, iFixFrequency)
-
             bData = Nothing
 
             If iMinFrequency = &HFFFF Then
@@ -814,6 +811,9 @@ Partial Friend Class UM800L
             If iFixFrequency = &HFFFF Then
                 iFixFrequency = 0
             End If
+
+            ' The list is built from the header values after unset values take their defaults.
+            oFrequencyList = New UHFFrequencyList(oProfileConst, iMinFrequency, iMaxFrequency, iFixFrequency)
 
             Dim iFrequencySize As Int32
             ' Entries are 3 bytes when a threshold byte heads the table and 4 bytes otherwise. For
@@ -851,7 +851,11 @@ Partial Friend Class UM800L
                     ' Reading stops at the first entry CreateFromBytes rejects, and the entries
                     ' before it are kept.
                     For iIndex = iIndex To iLength - 1 Step iFrequencySize
-                        bFrequency = UHFFrequency.CreateFromBytes(False, iRSSIThreshHold.Value, bData, iIndex)
+                        If iRSSIThreshHold.HasValue Then
+                            bFrequency = UHFFrequency.CreateFromBytes(False, iRSSIThreshHold.Value, bData, iIndex)
+                        Else
+                            bFrequency = UHFFrequency.CreateFromBytes(False, bData, iIndex)
+                        End If
                         If bFrequency Is Nothing Then
                             Exit For
                         Else
