@@ -55,6 +55,10 @@ Partial Friend Class UM800L
                         bRet = doFrequencyOperation(FrequencyOperationContstants.AddToFrequencyList, bParams)
                     End If
 
+                    If Not bRet Then
+                        Exit Do
+                    End If
+
                     bParams = Nothing
                 Loop
             Else
@@ -450,8 +454,8 @@ Partial Friend Class UM800L
                     oRet.Insert(0, iNewSensitivity)
                     iLastSensitivity = iNewSensitivity - 1
                 Loop
-                ' Only a probe whose last set succeeded is cached and restored. The restore is
-                ' tried twice.
+                ' Only a probe whose last set succeeded is cached. The original value is
+                ' restored in either case, and the restore is tried twice.
                 If bRet Then
                     With oRet
                         If .Count > 0 Then
@@ -464,10 +468,10 @@ Partial Friend Class UM800L
                         End If
                     End With
                     m_szLastSensitivityDeviceInfo = szVersion
+                End If
+                bRet = SetSensitivity(iCurrentSensitivity, False, iNewSensitivity)
+                If Not bRet Then
                     bRet = SetSensitivity(iCurrentSensitivity, False, iNewSensitivity)
-                    If Not bRet Then
-                        bRet = SetSensitivity(iCurrentSensitivity, False, iNewSensitivity)
-                    End If
                 End If
             End If
         End If
