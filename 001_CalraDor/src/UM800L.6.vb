@@ -68,7 +68,7 @@ Partial Class UM800L
                             ' The pin levels form a little-endian 16-bit word at bytes 4-5. Bit n
                             ' is pin n. For example, byte 4 = &H05 and byte 5 = &H80 give &H8005,
                             ' so pins 0, 2 and 15 are high.
-                            iGPIOStatus = (byReplyValue(5) << 8) Or byReplyValue(4)
+                            iGPIOStatus = (CInt(byReplyValue(5)) << 8) Or byReplyValue(4)
 
                             ' When no pins are named, all of GPIO0 to GPIO15 are reported.
                             ' Otherwise only the named pins are reported, in the order given.
@@ -320,6 +320,7 @@ Partial Class UM800L
                     byCommands(2) = bConfigMode
                     byCommands2 = Nothing
                     m_iTriggerMaxSourceCount = 0
+                    m_bIsCheckTriggerMaxSourceCount = False
 
                     If m_oGNetPlus.Query(UM800LCommandConstants.GPIO, byCommands, -1, 0, 0, 0, -1) = True Then
                         If m_oGNetPlus.GetReplyValue(byCommands2, -1, 0) = True Then
@@ -474,7 +475,7 @@ Partial Class UM800L
                 If iLen >= 1 Then
                     iAntennaConncted = byConnectedAntenna(0)
                     If iLen >= 3 Then
-                        iCurrentAntenna = (byConnectedAntenna(1) << 8) Or byConnectedAntenna(2)
+                        iCurrentAntenna = (CInt(byConnectedAntenna(1)) << 8) Or byConnectedAntenna(2)
                     End If
                     oAI = New AntennaInfo(iAntennaConncted, iCurrentAntenna)
                 End If
@@ -591,7 +592,8 @@ Partial Class UM800L
         If Not bResult Is Nothing Then
             With bResult
                 If bIsResultWithTID = True AndAlso _
-                                    .IsSuccess = True Then
+                                    .IsSuccess = True AndAlso _
+                                    .TID Is Nothing Then
 
                     bResult = New TagDataResult(UM800LErrorCode.UNKNOWN)
                 End If
@@ -665,7 +667,7 @@ Partial Class UM800L
 
                     ' The length byte and its data must fit inside the reply. If not, bErrCode
                     ' stays UNKNOWN and no data is returned.
-                    If iEPCLen > iIndex AndAlso _
+                    If iEPCLen > 0 AndAlso _
                                     (iIndex + iEPCLen + 1) <= byReplyDatas.Length Then
                         ReDim byResult(iEPCLen - 1)
                         Array.Copy(byReplyDatas, iIndex + 1, byResult, 0, iEPCLen)
