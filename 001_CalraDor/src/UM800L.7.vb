@@ -635,7 +635,7 @@ Partial Friend Class UM800L
                 dReflectPower = (20 * Math.Log10(Math.Sqrt(dReflectPower) / Me.GValue))
             End If
             Me.ReflectPower = dReflectPower
-            Dim dAngle As Double = Math.Atan2(iInphase, iQuadrature)
+            Dim dAngle As Double = Math.Atan2(iQuadrature, iInphase)
             If (dAngle < 0) Then
                 dAngle += (2 * Math.PI)
             End If
