@@ -22,6 +22,8 @@ Partial Friend Class UM800L
         If iLength > 0 Then
             ' Pages are capped at 128 data bytes, so a frame is at most 130 bytes.
             If iMaxEEPRomWriteLen > MAX_EEPROM_READ_WRITE_LEN Then iMaxEEPRomWriteLen = MAX_EEPROM_READ_WRITE_LEN
+            ' Size 0 (no length support) writes one byte per frame, as SetEEPROM(iAddress, bData) does.
+            If iMaxEEPRomWriteLen < 1 Then iMaxEEPRomWriteLen = 1
             iPageLen = iMaxEEPRomWriteLen
             ReDim bBuffer(0 To 2 + iPageLen - 1)
             Dim iStartAddress As Integer = iAddress
@@ -395,7 +397,7 @@ Partial Friend Class UM800L
 
             Dim szTemp As String
             iLen = szEvent.Length
-            Do While (iPos < iLen)
+            Do While (iPos <= iLen)
                 iTemp = InStr(iPos, szEvent, ",")
                 ' The last field has no trailing comma, so it runs to the end of the line.
                 If iTemp = 0 Then iTemp = iLen + 1
@@ -490,6 +492,7 @@ Partial Friend Class UM800L
                             If iMaxDataLen < iDataLen Then
                                 iDataLen = iMaxDataLen
                             Else
+                                iDataLen = 0
                                 iLen = bBuffer.Length - iOffset
                                 If (iLen And 1) = 1 Then iLen -= 1
                                 iData1Len = iLen - 2
