@@ -95,7 +95,7 @@ Public Class ParsingOutputRuleBox
                                 Case &H25 : colorText = Color.Black
                                     strText = Chr(bChar)
                                 Case &HFF : colorText = Color.Blue
-                                    strText = "{" & bChar.ToString("X").PadLeft(2, "0") & "h}"
+                                    strText = "{" & .Item(i + 1).ToString("X").PadLeft(2, "0") & "h}"
                             End Select
                             ' Skips the escape's second byte so it is not rendered again.
                             i += 1
