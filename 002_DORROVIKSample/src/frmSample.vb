@@ -791,8 +791,8 @@ Public Class frmSample
                 If .ShowDialog = System.Windows.Forms.DialogResult.OK Then
                     ' Written as UTF-16 (Encoding.Unicode). LoadSettingsFromFile reads with the
                     ' same encoding, and the two must stay in step.
-                    Dim strmFile As New System.IO.FileStream(.FileName, IO.FileMode.Create)
-                    Dim strmWriter As New System.IO.StreamWriter(strmFile, System.Text.Encoding.Unicode)
+                    Using strmFile As New System.IO.FileStream(.FileName, IO.FileMode.Create)
+                    Using strmWriter As New System.IO.StreamWriter(strmFile, System.Text.Encoding.Unicode)
 
                     'Setting variables
                     Dim nValue As Integer
@@ -890,12 +890,14 @@ Public Class frmSample
                     Next
                     'remove the tail ","
                     tmpString = tmpString.Substring(0, tmpString.Length - 1)
-                    ' With an empty rule, the trailing-comma removal strips the "=" instead,
-                    ' leaving "Parsing Out Rule" with no "=", which load skips.
+                    ' With an empty rule this takes the "=" instead, leaving "Parsing Out Rule",
+                    ' which load reads as an empty rule.
                     strmWriter.WriteLine(tmpString)
 
                     strmWriter.Close()
                     strmFile.Close()
+                    End Using
+                    End Using
 
                     Return True
                 End If
@@ -935,10 +937,11 @@ Public Class frmSample
 
             ' Read file
             If Not szFileToBeRead Is Nothing Then
-                Dim strmFile As New System.IO.FileStream(szFileToBeRead, IO.FileMode.Open)
-                Dim strmReader As New System.IO.StreamReader(strmFile, System.Text.Encoding.Unicode)
+                Using strmFile As New System.IO.FileStream(szFileToBeRead, IO.FileMode.Open)
+                Using strmReader As New System.IO.StreamReader(strmFile, System.Text.Encoding.Unicode)
                 Do Until strmReader.EndOfStream
                     FileTextLine = strmReader.ReadLine
+                    If FileTextLine = SETTING_PREFIX_PARSING_OUT_RULE Then FileTextLine &= "="
                     If FileTextLine.Contains("=") Then
                         ' The value is only the text between the first and second "="; anything
                         ' after a second "=" is dropped.
@@ -1063,7 +1066,9 @@ Public Class frmSample
                             Case SETTING_PREFIX_PARSING_OUT_RULE
                                 Dim ParsingOutTmpList As New List(Of Byte)
                                 Dim ParsingOutStringList As New List(Of String)
-                                ParsingOutStringList.AddRange(tmpValue.Split(","c))
+                                If tmpValue.Length > 0 Then
+                                    ParsingOutStringList.AddRange(tmpValue.Split(","c))
+                                End If
                                 If Not ParsingOutStringList Is Nothing Then
                                     For Each theValue As String In ParsingOutStringList
                                         ' Each entry must be a decimal from 0 to 255. An empty,
@@ -1085,6 +1090,8 @@ Public Class frmSample
                 Loop
                 strmReader.Close()
                 strmFile.Close()
+                End Using
+                End Using
                 ' True even when individual lines were rejected and logged above.
                 Return True
             End If
