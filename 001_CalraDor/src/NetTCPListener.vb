@@ -81,6 +81,8 @@ Friend Class NetTCPListener
             m_oTcpClientList.Add(oClient)
             oClient.Attach(oAcceptedClient)
             oLstn.BeginAcceptTcpClient(m_oEndAcceptTcpClient, oLstn)
+        Catch ex As ObjectDisposedException
+            ' The listener was stopped while this accept was pending.
         Catch ex As Exception
             FireOnError("MyTCPListener.EndAcceptTcpClient()", ex)
         End Try
