@@ -14,6 +14,8 @@ Public Class LibraryTests
             Assert.Equal(0, ComboBoxItem.SelectItemByValue(oBox, 1))
             Assert.Equal(1, ComboBoxItem.SelectItemByValue(oBox, 99))
             Assert.Equal(5, ComboBoxItem.GetCurrentItemValue(oBox))
+            ComboBoxItem.SetItems(oBox, GetType(Speed), "Slow")
+            Assert.Equal(0, oBox.SelectedIndex)
         End Using
         Dim oList As New List(Of ListValueItem) From {New ListValueItem("a", 1), New ListValueItem("b", 2)}
         Assert.Equal("b", ListValueItem.FindItem(oList, 99, 2).Text)
@@ -36,6 +38,9 @@ Public Class LibraryTests
             Assert.Equal(1, iChanged)
             Assert.Equal(3, oBox.SelectStart)
             Assert.Equal(5, oBox.SelectLength)
+            ' 0 lays out 32 digits.
+            oBox.MaxLength = 0
+            oBox.SelectStart = 0
         End Using
     End Sub
 

@@ -113,10 +113,20 @@ Public Class ReaderTests
         Connect(oForm, "COM7")
         ChooseFile("Open", szPath, "Open")
         oForm.btnLoad.PerformClick()
-        IO.File.Delete(szPath)
         Assert.Contains("Wrong parameter of Volume. parameter = x", oForm.rtbLog.Text)
         Assert.Contains("Load setting successful.", oForm.rtbLog.Text)
         Assert.Equal({"High", "TK2-TK1-TK3", "<STX>", "A[TK1]"}, {oForm.cbxVolume.Text, oForm.cbxSequence.Text, oForm.rtbTrack1SS.Text, oForm.rtbParsingOutput.Text})
+        ' "%" then FF is an escaped FF byte, shown as such.
+        IO.File.WriteAllLines(szPath, {"Parsing Out Rule=37,255"}, Text.Encoding.Unicode)
+        ChooseFile("Open", szPath, "Open")
+        oForm.btnLoad.PerformClick()
+        Assert.Equal("{FFh}", oForm.rtbParsingOutput.Text)
+        ' Save writes an empty rule as the key alone.
+        IO.File.WriteAllLines(szPath, {"Parsing Out Rule"}, Text.Encoding.Unicode)
+        ChooseFile("Open", szPath, "Open")
+        oForm.btnLoad.PerformClick()
+        IO.File.Delete(szPath)
+        Assert.Equal("", oForm.rtbParsingOutput.Text)
     End Sub
 
     <Fact>
