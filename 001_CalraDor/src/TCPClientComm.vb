@@ -669,8 +669,8 @@ Friend Class TCPClientComm
         SyncLock m_oEndReceive
             If (0 < m_iRxBufferCount) Then
                 ' An iLength of 0 means all buffered bytes, and larger requests are clamped. With
-                ' 10 buffered, 0 gives 10 and 4 gives 4. Nothing is returned when iLength is 0 and
-                ' the buffer is empty.
+                ' 10 buffered, 0 gives 10 and 4 gives 4. Nothing is returned when the buffer is
+                ' empty.
                 If (iLength = 0 OrElse m_iRxBufferCount < iLength) Then
                     iLength = m_iRxBufferCount
                 End If
