@@ -62,7 +62,6 @@ Public Class ParsingOutputRuleBox
     Private Sub ShowFormatText()
         m_oRichTextBox.Text = ""
 
-        Dim nSize As Int32 = m_listParsingOutputRule.Count
         Dim i As Int32 = 0
         Dim bChar As Byte
         Dim strText As String = Nothing
@@ -115,14 +114,14 @@ Public Class ParsingOutputRuleBox
                     colorText = Color.Blue
                     strText = "<Disabled>"
                     Select Case bChar
-                        Case AscW(Chr(&H0)) To AscW(Chr(&H1F))
+                        Case &H0 To &H1F
                             '   制御コード
                             strText = "<" & GetASCIIName(bChar) & ">"
-                        Case AscW(Chr(&H20)) To AscW(Chr(&H7E))
+                        Case &H20 To &H7E
                             '   ASCII文字
                             colorText = Color.Black
                             strText = Chr(bChar)
-                        Case AscW(Chr(&H7F))
+                        Case &H7F
                             '   制御コード(DEL)
                             strText = "<DEL>"
                         ' Bytes 0x80 to 0xFE are shown through Chr, which maps them by the system

@@ -65,12 +65,12 @@ Public Class frmSample
     Private Sub ASCIICharacterBox_MouseDoubleClick( _
             ByVal sender As Object, _
             ByVal e As MouseEventArgs)
-        Dim nReturn As Integer = 255
+        Dim nReturn As Integer
 
         Using oSelect As New frmInvisibleCharacterSelect
             nReturn = oSelect.ShowWindow(Me)
-            ' Only the low byte is kept. &HFF, the starting value above, is treated as no choice
-            ' and leaves the current character unchanged.
+            ' Only the low byte is kept. ShowWindow returns &HFF when cancelled, which leaves the
+            ' current character unchanged.
             nReturn = nReturn And &HFF
 
             With DirectCast(sender, ASCIICharacterBox)
@@ -109,48 +109,47 @@ Public Class frmSample
 
         With cbxVolume.Items
             .Clear()
-            .Add(New CalraDor.ComboBoxItem(0, "Mute"))
-            .Add(New CalraDor.ComboBoxItem(1, "Low"))
-            .Add(New CalraDor.ComboBoxItem(2, "Medium"))
-            .Add(New CalraDor.ComboBoxItem(True, 3, "High"))
+            .Add(New CalraDor.ComboBoxItem(CalraDor.Parameters.Volume.Mute, "Mute"))
+            .Add(New CalraDor.ComboBoxItem(CalraDor.Parameters.Volume.Low, "Low"))
+            .Add(New CalraDor.ComboBoxItem(CalraDor.Parameters.Volume.Medium, "Medium"))
+            .Add(New CalraDor.ComboBoxItem(True, CalraDor.Parameters.Volume.High, "High"))
             CalraDor.ComboBoxItem.SelectDefaultItem(cbxVolume)
         End With
 
         With cbxSequence.Items
             .Clear()
-            .Add(New CalraDor.ComboBoxItem(True, 0, "TK1-TK2-TK3"))
-            .Add(New CalraDor.ComboBoxItem(1, "TK1-TK3-TK2"))
-            .Add(New CalraDor.ComboBoxItem(2, "TK2-TK1-TK3"))
-            .Add(New CalraDor.ComboBoxItem(3, "TK2-TK3-TK1"))
-            .Add(New CalraDor.ComboBoxItem(4, "TK3-TK1-TK2"))
-            .Add(New CalraDor.ComboBoxItem(5, "TK3-TK2-TK1"))
-            ' The codes are not contiguous (16 selects parsing output). They go to the reader and
-            ' into saved files unchanged.
-            .Add(New CalraDor.ComboBoxItem(16, "Parsing Output"))
+            .Add(New CalraDor.ComboBoxItem(True, CalraDor.Parameters.OutputSequence.TK1_TK2_TK3, "TK1-TK2-TK3"))
+            .Add(New CalraDor.ComboBoxItem(CalraDor.Parameters.OutputSequence.TK1_TK3_TK2, "TK1-TK3-TK2"))
+            .Add(New CalraDor.ComboBoxItem(CalraDor.Parameters.OutputSequence.TK2_TK1_TK3, "TK2-TK1-TK3"))
+            .Add(New CalraDor.ComboBoxItem(CalraDor.Parameters.OutputSequence.TK2_TK3_TK1, "TK2-TK3-TK1"))
+            .Add(New CalraDor.ComboBoxItem(CalraDor.Parameters.OutputSequence.TK3_TK1_TK2, "TK3-TK1-TK2"))
+            .Add(New CalraDor.ComboBoxItem(CalraDor.Parameters.OutputSequence.TK3_TK2_TK1, "TK3-TK2-TK1"))
+            ' The codes are not contiguous. They go to the reader and into saved files unchanged.
+            .Add(New CalraDor.ComboBoxItem(CalraDor.Parameters.OutputSequence.Parsing_Output, "Parsing Output"))
             CalraDor.ComboBoxItem.SelectDefaultItem(cbxSequence)
         End With
 
         With cbxTrack1Decode.Items
             .Clear()
-            .Add(New CalraDor.ComboBoxItem(0, "Disable"))
-            .Add(New CalraDor.ComboBoxItem(1, "Required"))
-            .Add(New CalraDor.ComboBoxItem(True, 2, "Enable"))
+            .Add(New CalraDor.ComboBoxItem(CalraDor.Parameters.DecodeMode.Disable, "Disable"))
+            .Add(New CalraDor.ComboBoxItem(CalraDor.Parameters.DecodeMode.Required, "Required"))
+            .Add(New CalraDor.ComboBoxItem(True, CalraDor.Parameters.DecodeMode.Enable, "Enable"))
             CalraDor.ComboBoxItem.SelectDefaultItem(cbxTrack1Decode)
         End With
 
         With cbxTrack2Decode.Items
             .Clear()
-            .Add(New CalraDor.ComboBoxItem(0, "Disable"))
-            .Add(New CalraDor.ComboBoxItem(1, "Required"))
-            .Add(New CalraDor.ComboBoxItem(True, 2, "Enable"))
+            .Add(New CalraDor.ComboBoxItem(CalraDor.Parameters.DecodeMode.Disable, "Disable"))
+            .Add(New CalraDor.ComboBoxItem(CalraDor.Parameters.DecodeMode.Required, "Required"))
+            .Add(New CalraDor.ComboBoxItem(True, CalraDor.Parameters.DecodeMode.Enable, "Enable"))
             CalraDor.ComboBoxItem.SelectDefaultItem(cbxTrack2Decode)
         End With
 
         With cbxTrack3Decode.Items
             .Clear()
-            .Add(New CalraDor.ComboBoxItem(0, "Disable"))
-            .Add(New CalraDor.ComboBoxItem(1, "Required"))
-            .Add(New CalraDor.ComboBoxItem(True, 2, "Enable"))
+            .Add(New CalraDor.ComboBoxItem(CalraDor.Parameters.DecodeMode.Disable, "Disable"))
+            .Add(New CalraDor.ComboBoxItem(CalraDor.Parameters.DecodeMode.Required, "Required"))
+            .Add(New CalraDor.ComboBoxItem(True, CalraDor.Parameters.DecodeMode.Enable, "Enable"))
             CalraDor.ComboBoxItem.SelectDefaultItem(cbxTrack3Decode)
         End With
 
@@ -370,14 +369,14 @@ Public Class frmSample
 
                 If bConnected Then
                     appendLog("USB Convert Version is " + .getUsbConverterVersion, TEXT_COLOR_INFORMATION)
-                    Dim nUartBuadrate As Integer = .getUsbConverterBaudrate()
+                    Dim nConverterBaudrate As Integer = .getUsbConverterBaudrate()
                     ' Both branches leave the loop. The first port that connects is kept even when
                     ' its converter is not at 9600; that case is only logged and is changed by the
                     ' next Set.
-                    If nUartBuadrate = HID_BAUDRATE Then
+                    If nConverterBaudrate = HID_BAUDRATE Then
                         Exit For
                     Else
-                        appendLog("USB Convert Baudrate Setting is " + nUartBuadrate.ToString() + " now. Please set once to make it to be 9600.", TEXT_COLOR_FAILED)
+                        appendLog("USB Convert Baudrate Setting is " + nConverterBaudrate.ToString() + " now. Please set once to make it to be 9600.", TEXT_COLOR_FAILED)
                         Exit For
                     End If
                 ' Connect returned False yet the port is open, so it is closed here before the
@@ -574,7 +573,7 @@ Public Class frmSample
 
         ' ############# Set Volume ###########
         value = CalraDor.ComboBoxItem.GetCurrentItemValue(cbxVolume)
-        returnCode = _dorrovik.SetVolume(CInt(value))
+        returnCode = _dorrovik.SetVolume(value)
 
         ' Setters return 0 on success; any other value is an error code.
         If returnCode <> 0 Then
@@ -958,7 +957,7 @@ Public Class frmSample
                             '1. Volume
                             Case SETTING_PREFIX_VOLUME
                                 If Integer.TryParse(tmpValue, tmpInt) Then
-                                    CalraDor.ComboBoxItem.SelectItemByValue(cbxVolume, CInt(tmpInt))
+                                    CalraDor.ComboBoxItem.SelectItemByValue(cbxVolume, tmpInt)
                                 Else
                                     appendLog("Wrong parameter of Volume. " + "parameter = " + tmpValue, TEXT_COLOR_FAILED)
                                 End If
@@ -966,7 +965,7 @@ Public Class frmSample
                                 '2. Sequence of Track Output
                             Case SETTING_PREFIX_SEQUENCE_OF_TRACK
                                 If Integer.TryParse(tmpValue, tmpInt) Then
-                                    CalraDor.ComboBoxItem.SelectItemByValue(cbxSequence, CInt(tmpInt))
+                                    CalraDor.ComboBoxItem.SelectItemByValue(cbxSequence, tmpInt)
                                 Else
                                     appendLog("Wrong parameter of Sequence of Track. " + "parameter = " + tmpValue, TEXT_COLOR_FAILED)
                                 End If
@@ -1041,7 +1040,7 @@ Public Class frmSample
                                 '6. Decode mode of Track 1
                             Case SETTING_PREFIX_DECODE_MODE_OF_TRACK_1
                                 If Integer.TryParse(tmpValue, tmpInt) Then
-                                    CalraDor.ComboBoxItem.SelectItemByValue(cbxTrack1Decode, CInt(tmpInt))
+                                    CalraDor.ComboBoxItem.SelectItemByValue(cbxTrack1Decode, tmpInt)
                                 Else
                                     appendLog("Wrong parameter of Decode Mode of Track 1. " + "parameter = " + tmpValue, TEXT_COLOR_FAILED)
                                 End If
@@ -1049,7 +1048,7 @@ Public Class frmSample
                                 '7. Decode mode of Track 2 
                             Case SETTING_PREFIX_DECODE_MODE_OF_TRACK_2
                                 If Integer.TryParse(tmpValue, tmpInt) Then
-                                    CalraDor.ComboBoxItem.SelectItemByValue(cbxTrack2Decode, CInt(tmpInt))
+                                    CalraDor.ComboBoxItem.SelectItemByValue(cbxTrack2Decode, tmpInt)
                                 Else
                                     appendLog("Wrong parameter of Decode Mode of Track 2. " + "parameter = " + tmpValue, TEXT_COLOR_FAILED)
                                 End If
@@ -1057,7 +1056,7 @@ Public Class frmSample
                                 '8. Decode mode of Track 3
                             Case SETTING_PREFIX_DECODE_MODE_OF_TRACK_3
                                 If Integer.TryParse(tmpValue, tmpInt) Then
-                                    CalraDor.ComboBoxItem.SelectItemByValue(cbxTrack3Decode, CInt(tmpInt))
+                                    CalraDor.ComboBoxItem.SelectItemByValue(cbxTrack3Decode, tmpInt)
                                 Else
                                     appendLog("Wrong parameter of Decode Mode of Track 3. " + "parameter = " + tmpValue, TEXT_COLOR_FAILED)
                                 End If
@@ -1107,21 +1106,21 @@ Public Class frmSample
 #End Region
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
-        Dim nResult As String
-        nResult = _dorrovik.setUsbConverterBaudrate(19200)
+        Dim szResult As String
+        szResult = _dorrovik.setUsbConverterBaudrate(19200)
 
         ' The result is converted to a string, so a True result becomes "True" and only success is
         ' logged.
-        If nResult.Equals("True") Then
-            appendLog("Set Baudrate result =  " + nResult, Me.TEXT_COLOR_INFORMATION)
+        If szResult.Equals("True") Then
+            appendLog("Set Baudrate result =  " + szResult, Me.TEXT_COLOR_INFORMATION)
         End If
 
     End Sub
 
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
-        Dim nResult As String
-        nResult = _dorrovik.getUsbConverterBaudrate().ToString()
-        appendLog("HID Baudrate was " + nResult, Me.TEXT_COLOR_INFORMATION)
+        Dim szBaudrate As String
+        szBaudrate = _dorrovik.getUsbConverterBaudrate().ToString()
+        appendLog("HID Baudrate was " + szBaudrate, Me.TEXT_COLOR_INFORMATION)
     End Sub
 
 
