@@ -103,11 +103,11 @@ Module ReaderStandIn
 
         ' End of input stops the stand-in only where input can end on purpose (a pipe or a
         ' terminal); started in the background with input from /dev/null it keeps serving.
-        Dim input As String = LinkTarget("/proc/self/fd/0")
+        Dim stdinTarget As String = LinkTarget("/proc/self/fd/0")
         Do
             Dim line As String = Console.ReadLine()
             If line Is Nothing Then
-                If input Is Nothing OrElse input = "/dev/null" Then Thread.Sleep(Timeout.Infinite)
+                If stdinTarget Is Nothing OrElse stdinTarget = "/dev/null" Then Thread.Sleep(Timeout.Infinite)
                 Exit Do
             End If
             If line.Trim() = "quit" Then Exit Do
