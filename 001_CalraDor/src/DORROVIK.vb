@@ -296,9 +296,8 @@ Public Class DORROVIK
 #Region "【4.4 Automatic Shutdown Time】"
 
     Public Function SetAutomaticShutdownTime(seconds As Double) As Integer
-        ' -258 is the code GetErrorDescription reports as "Wrong parameter".
         If (seconds < 0 OrElse seconds > Short.MaxValue) Then
-            Return -258
+            Return Parameters.ErrorCode.Wrong_Parameter
         End If
 
         ' Zero is kept as the never-shut-down value; anything above 0 and below 30 is raised to
@@ -312,17 +311,17 @@ Public Class DORROVIK
         ' 30.3 s stores 61.
         Dim value As Integer = CInt(seconds * 2)
 
-        Dim high5 As Integer = value >> 8 And 255
-        Dim lower8 As Integer = value And 255
+        Dim highByte As Integer = value >> 8 And 255
+        Dim lowByte As Integer = value And 255
 
         Dim excutedResult As Parameters.ExcutedResult
         ' The high byte goes first. If the low-byte write then fails, register 1 already holds the
         ' new value.
-        excutedResult = SetEEPROM(1, high5)
+        excutedResult = SetEEPROM(1, highByte)
         If (excutedResult.IsSuccessful = False) Then
             Return excutedResult.ErrorCode
         End If
-        excutedResult = SetEEPROM(2, lower8)
+        excutedResult = SetEEPROM(2, lowByte)
 
         If (excutedResult.IsSuccessful = False) Then
             Return excutedResult.ErrorCode
@@ -338,15 +337,15 @@ Public Class DORROVIK
     Public Function GetAutomaticShutdownTime() As Double
 
         Dim excutedResult As Parameters.ExcutedResult = GetEEPROM(1)
-        Dim high5 As Integer, lower8 As Integer
+        Dim highByte As Integer, lowByte As Integer
         If (excutedResult.IsSuccessful = True) Then
-            high5 = Convert.ToInt32(excutedResult.ReplyParameter, 16)
+            highByte = Convert.ToInt32(excutedResult.ReplyParameter, 16)
             excutedResult = GetEEPROM(2)
             If (excutedResult.IsSuccessful = True) Then
-                lower8 = Convert.ToInt32(excutedResult.ReplyParameter, 16)
+                lowByte = Convert.ToInt32(excutedResult.ReplyParameter, 16)
                 ' Rebuilds the 16-bit value from register 1 (high) and register 2 (low); 0x005A
                 ' gives 90, reported as 45 s. Zero passes through unchanged.
-                GetAutomaticShutdownTime = (high5 << 8) Or lower8
+                GetAutomaticShutdownTime = (highByte << 8) Or lowByte
                 If (GetAutomaticShutdownTime <> 0) Then
                     If (GetAutomaticShutdownTime = 65535) Then
                         GetAutomaticShutdownTime = 300
@@ -368,10 +367,8 @@ Public Class DORROVIK
 #Region "【6.1 Decode Mode】"
     ''' <summary> 設定每個賽道的解碼模式設置。</summary>
     Public Function SetDecodeMode(trackNo As Parameters.TrackNumber, decodeMode As Parameters.DecodeMode) As Integer
-        ' -5 is the code GetErrorDescription reports as "Illegal data"; the other track checks
-        ' return it too.
         If (System.Enum.IsDefined(GetType(Parameters.TrackNumber), trackNo) = False) Then
-            Return -5
+            Return Parameters.ErrorCode.Illegal_Data
         End If
 
         ' And binds tighter than Or, so this is 0x10 Or (track value And 255).
@@ -388,7 +385,7 @@ Public Class DORROVIK
     ''' <returns>賽道的解碼模式設置</returns>
     Public Function GetDecodeMode(trackNo As Parameters.TrackNumber) As Integer
         If (System.Enum.IsDefined(GetType(Parameters.TrackNumber), trackNo) = False) Then
-            Return -5
+            Return Parameters.ErrorCode.Illegal_Data
         End If
 
         Dim registerPosition As Integer = &H10 Or trackNo And 255
@@ -411,7 +408,7 @@ Public Class DORROVIK
     ''' <remarks>ascii 數值正常使用為0x02</remarks>
     Public Function SetStartSentinel(trackNo As Parameters.TrackNumber, ascii As Integer) As Integer
         If (System.Enum.IsDefined(GetType(Parameters.TrackNumber), trackNo) = False) Then
-            Return -5
+            Return Parameters.ErrorCode.Illegal_Data
         End If
 
         Dim regPosition As Integer
@@ -443,7 +440,7 @@ Public Class DORROVIK
     ''' <returns>目前賽道的開始字元</returns>
     Public Function GetStartSentinel(trackNo As Parameters.TrackNumber) As Integer
         If (System.Enum.IsDefined(GetType(Parameters.TrackNumber), trackNo) = False) Then
-            Return -5
+            Return Parameters.ErrorCode.Illegal_Data
         End If
 
         Dim registerPosition As Integer
@@ -474,7 +471,7 @@ Public Class DORROVIK
     ''' <remarks>ascii 數值正常使用為0x03</remarks>
     Public Function SetEndSentinel(trackNo As Parameters.TrackNumber, ascii As Integer) As Integer
         If (System.Enum.IsDefined(GetType(Parameters.TrackNumber), trackNo) = False) Then
-            Return -5
+            Return Parameters.ErrorCode.Illegal_Data
         End If
 
         Dim regPosition As Integer
@@ -504,7 +501,7 @@ Public Class DORROVIK
     ''' <returns>目前賽道的結束字元設定</returns>
     Public Function GetEndSentinel(trackNo As Parameters.TrackNumber) As Integer
         If (System.Enum.IsDefined(GetType(Parameters.TrackNumber), trackNo) = False) Then
-            Return -5
+            Return Parameters.ErrorCode.Illegal_Data
         End If
 
         Dim registerPosition As Integer
@@ -573,7 +570,7 @@ Public Class DORROVIK
         ' This keeps rule plus terminator within 0x100 to 0x17F, the registers
         ' GetParsingOutputRule reads. The longest accepted rule is 126 bytes, with 0xFF at 0x17E.
         If (buffer.Length > MAX_LENGTH_OF_PARSING_OUT_RULE - 1) Then
-            Return -5
+            Return Parameters.ErrorCode.Illegal_Data
         End If
 
         SetParsingOutputRule = SETTING_RESPOND_SET_SUCCESSFUL
@@ -600,7 +597,7 @@ Public Class DORROVIK
     End Function
 
     Public Function GetParsingOutputRule(ByRef buffer As Byte()) As Integer
-        Dim asciiCommet As Boolean = False
+        Dim isEscaped As Boolean = False
         Dim iData As Byte
         GetParsingOutputRule = 0 '代表無錯誤，能正確讀到所需資料
         Dim regPosition As Integer
@@ -623,20 +620,20 @@ Public Class DORROVIK
             ' flag.
             Select Case iData
                 Case 37 '%
-                    If (asciiCommet = True) Then
-                        asciiCommet = False
+                    If (isEscaped = True) Then
+                        isEscaped = False
                     Else
-                        asciiCommet = True
+                        isEscaped = True
                     End If
                 Case 255
-                    If (asciiCommet = False) Then
+                    If (isEscaped = False) Then
                         ' The terminating 0xFF is not added to the returned bytes.
                         Exit For
                     Else
-                        asciiCommet = False
+                        isEscaped = False
                     End If
                 Case Else
-                    asciiCommet = False
+                    isEscaped = False
             End Select
 
             bytesLst.Add(iData)
@@ -666,33 +663,33 @@ Public Class DORROVIK
     ''' <returns>代表錯誤的文字敘述</returns>
     Public Function GetErrorDescription(errorCode As Integer) As String
         Select Case errorCode
-            Case -1 '存取權限等級錯誤
+            Case Parameters.ErrorCode.Access_Level_Error '存取權限等級錯誤
                 GetErrorDescription = "Access level error"
-            Case -2 '封包錯誤
+            Case Parameters.ErrorCode.Package_Error '封包錯誤
                 GetErrorDescription = "Package error"
-            Case -3 '密碼錯誤
+            Case Parameters.ErrorCode.Password_Error '密碼錯誤
                 GetErrorDescription = "Password error"
-            Case -4 '非法命令
+            Case Parameters.ErrorCode.Illegal_Command '非法命令
                 GetErrorDescription = "Illegal command"
-            Case -5 '數值/資料錯誤
+            Case Parameters.ErrorCode.Illegal_Data '數值/資料錯誤
                 GetErrorDescription = "Illegal data"
-            Case -6 '暫存器編號超出範圍
+            Case Parameters.ErrorCode.Register_Number_Is_Out_Of_Range '暫存器編號超出範圍
                 GetErrorDescription = "Register number is out of range"
-            Case -7 '記錄編號指定的值超過範圍
+            Case Parameters.ErrorCode.Record_Number_Is_Out_Of_Range '記錄編號指定的值超過範圍
                 GetErrorDescription = "Record number is out of range"
-            Case -8 'checksum錯誤
+            Case Parameters.ErrorCode.Checksum_Error 'checksum錯誤
                 GetErrorDescription = "Checksum error"
-            Case -9 '記錄編號所在位置的值不為空
+            Case Parameters.ErrorCode.Record_Is_Not_Empty '記錄編號所在位置的值不為空
                 GetErrorDescription = "Record is not empty"
-            Case -10 '系統錯誤
+            Case Parameters.ErrorCode.System_Error '系統錯誤
                 GetErrorDescription = "System error"
-            Case -11 '非法操作
+            Case Parameters.ErrorCode.Illegal_Operate '非法操作
                 GetErrorDescription = "Illegal operate"
-            Case -12 '紀錄寫入失敗
+            Case Parameters.ErrorCode.Record_Write_Error '紀錄寫入失敗
                 GetErrorDescription = "Record write error"
-            Case -257
+            Case Parameters.ErrorCode.Timeout
                 GetErrorDescription = "Timeout"
-            Case -258
+            Case Parameters.ErrorCode.Wrong_Parameter
                 GetErrorDescription = "Wrong parameter"
             Case Else
                 GetErrorDescription = "Unknown error"
@@ -766,15 +763,15 @@ Public Class DORROVIK
     ''' <summary> 獲得 USB300型號自訂的設定結構</summary>
     ''' <returns> USB300型號自訂的設定結構</returns>
     ''' <remarks> 若無法讀取設定，則傳回 Nothing</remarks>
-    Private Function getUSB330Setting() As USB300CtrlSetting
+    Private Function getUSB300Setting() As USB300CtrlSetting
 
         Dim bRegisters() As Byte = Nothing
 
         If DumpToReadEx(bRegisters) Then
-            getUSB330Setting = New USB300CtrlSetting(bRegisters)
+            getUSB300Setting = New USB300CtrlSetting(bRegisters)
         Else
             ' Nothing means neither the HID read nor the serial dump succeeded.
-            getUSB330Setting = Nothing
+            getUSB300Setting = Nothing
         End If
     End Function
 
@@ -800,17 +797,17 @@ Public Class DORROVIK
                 .GNetEvent = GNetPlus.GNetEventConstants.GNetEvent_None
 
                 Dim dwPrevInBuff As Integer = 0, dwCurInBuff As Integer
-                Dim dwSec As Integer
+                Dim dwLastRxTicks As Integer
 
                 .InBufferCount() = 0
                 ' STX, "Y" and CR are sent directly, outside SendGNetCMD.
                 .Output = Chr(&H2) + "Y" + Chr(&HD)
 
-                dwSec = Environment.TickCount()
+                dwLastRxTicks = Environment.TickCount()
 
                 ' Waits until no new byte arrives for 1000 ms. Once 256 or more bytes have stopped
                 ' growing, it ends at the next 5 ms poll. m_bIsCancel also ends the wait.
-                While (Math.Abs(Environment.TickCount - dwSec) < 1000)
+                While (Math.Abs(Environment.TickCount - dwLastRxTicks) < 1000)
                     Threading.Thread.Sleep(5)
                     System.Windows.Forms.Application.DoEvents()
 
@@ -818,7 +815,7 @@ Public Class DORROVIK
 
                     If dwPrevInBuff <> dwCurInBuff Then
 
-                        dwSec = Environment.TickCount
+                        dwLastRxTicks = Environment.TickCount
                         dwPrevInBuff = dwCurInBuff
 
                     ElseIf dwPrevInBuff >= 256 Then
@@ -936,7 +933,7 @@ Public Class DORROVIK
         ' The setting is read once and cached, and later calls use the cached copy. After a failed
         ' read, the next call tries again.
         If (_usb300Setting Is Nothing) Then
-            _usb300Setting = getUSB330Setting()
+            _usb300Setting = getUSB300Setting()
         End If
 
         If (_usb300Setting IsNot Nothing) Then
@@ -963,7 +960,7 @@ Public Class DORROVIK
     ''' <remarks>先判斷 Converter 的設定值是否能讀取</remarks>
     Public Function setUsbConverterBaudrate(ByVal iBaudrate As Integer) As Boolean
         If (_usb300Setting Is Nothing) Then
-            _usb300Setting = getUSB330Setting()
+            _usb300Setting = getUSB300Setting()
         End If
 
         ' If the settings cannot be read, the function returns False without writing.
@@ -1000,7 +997,7 @@ Public Class DORROVIK
             Dim bIsChange As Boolean = False, i As Integer, iSize As Integer
             ' The comparison is against a fresh read of the device, not the cache, so nothing is
             ' written when the device already matches.
-            Dim oSettingOld As USB300CtrlSetting = getUSB330Setting()
+            Dim oSettingOld As USB300CtrlSetting = getUSB300Setting()
             If (oSettingOld Is Nothing) Then
                 Return False
             End If
