@@ -212,7 +212,7 @@ Friend Class GNetPlus
     ''' bytes.
     ''' </summary>
     Friend Const GNETPACKAGE_HEADER_SIZE As Integer = 5
-    Private Const MAX_POST_EVENT_COUNT As Integer = 50
+    Private Const POST_EVENT_RETRY_DELAY As Integer = 50
 
     Private Const GNETTIME_SECOND As Integer = 0
     Private Const GNETTIME_MINUTE As Integer = 1
@@ -364,12 +364,6 @@ Friend Class GNetPlus
     '   OLE_COMM_VB_TRANSFER_EVSEND            = 7
     <DebuggerNonUserCode()>
     Private Sub m_oMSComm_OnComm(ByVal sender As Object) Handles m_oMSComm.OnComm
-        If TypeOf sender Is IMSComm Then
-            Dim oSender As IMSComm = CType(sender, IMSComm)
-        Else
-            Dim oSender As IMSComm = m_oMSComm
-        End If
-
         ' With a receive thread running, a receive event only wakes it. Without one, the data is
         ' parsed on this thread.
         Dim iCommEvent As IMSComm.CommEventConstants = m_oMSComm.CommEvent
@@ -1142,7 +1136,7 @@ Friend Class GNetPlus
                     bGNet(UBound(bGNet)) = GNET_CR   'Insert CR
 
                     bCommand = Nothing
-                    m_oSendGNetCmdTimeout.j = GNetTimeout
+                    m_oSendGNetCmdTimeout.Interval = GNetTimeout
                     m_tGNet.IsReceived = False
                     m_tGNet.IsCheckSum = bIsRxChkSum
 
@@ -1219,24 +1213,24 @@ Friend Class GNetPlus
         ' This is a reflected CRC-16 with polynomial 0xA001 and preset 0xFFFF, the CRC-16/MODBUS
         ' parameters, worked bit by bit with the low bit first. The ASCII bytes "123456789" give
         ' 0x4B37. An index outside bBuffer returns 0xFFFF instead of throwing.
-        Dim CRChigh As Integer = iCRCPreset
+        Dim iCRC As Integer = iCRCPreset
 
         Try
             For i As Integer = iOffset To iOffset + iLength - 1
-                CRChigh = CRChigh Xor bBuffer(i)
+                iCRC = iCRC Xor bBuffer(i)
                 For p As Integer = 0 To 7
-                    If (CRChigh And 1) = 0 Then
-                        CRChigh = CRChigh >> 1
+                    If (iCRC And 1) = 0 Then
+                        iCRC = iCRC >> 1
                     Else
-                        CRChigh = (CRChigh >> 1) Xor CRC_POLYNOM
+                        iCRC = (iCRC >> 1) Xor CRC_POLYNOM
                     End If
                 Next
             Next
         Catch ex As Exception
-            CRChigh = CRC_PRESET
+            iCRC = CRC_PRESET
         End Try
 
-        Return CRChigh And CRC_PRESET
+        Return iCRC And CRC_PRESET
     End Function
 
     Public Function Query(ByVal bFunction As Byte) As Boolean
@@ -1333,10 +1327,10 @@ Friend Class GNetPlus
             iTimeout = GNetTimeout
         End If
 
-        oWaitTimeout.j = GNetTimeout
+        oWaitTimeout.Interval = GNetTimeout
         oWaitTimeout.Reset()
 
-        oGNetPlusTimeout.j = iTimeout
+        oGNetPlusTimeout.Interval = iTimeout
 
         With m_oMSComm
             Do While .PortOpen = True AndAlso oGNetPlusTimeout.IsTimeout = False
@@ -1412,7 +1406,7 @@ Friend Class GNetPlus
     ''' </summary>
     <DebuggerNonUserCode()>
     Public Function QueryEx(ByVal bAddress As Byte, ByVal bFunction As Byte, ByVal Params As Byte(), Optional ByVal iLength As Integer = -1, Optional ByVal iOffset As Integer = 0, Optional ByVal iTimeout As Integer = 0, Optional ByVal iReSendCmdTimeout As Integer = 0, Optional iWaitMultipleReplyTimeout As Integer = -1) As Boolean
-        Dim bCommand() As Byte, iLowHighNibble As Integer, bIsSend As Boolean, iMonitor() As Byte
+        Dim bCommand() As Byte, iCRC As Integer, bIsSend As Boolean, bMonitor() As Byte
         Dim oReSendCmdTimeout As New Timeout(iReSendCmdTimeout)
         Dim iReplyIndex As Integer, iRetryCount As Integer, iErrorCode As Integer
         Dim bAck As Boolean = False
@@ -1461,20 +1455,20 @@ Friend Class GNetPlus
 
                 ' Size is length + 6: SOH, address, function, length, params and two CRC bytes.
                 ReDim bCommand(iLength + 5)
-                bCommand(0) = GNET_SOH
-                bCommand(1) = bAddress
-                bCommand(2) = bFunction
-                bCommand(3) = CByte(iLength)
+                bCommand(GNETPLUS_HEADER) = GNET_SOH
+                bCommand(GNETPLUS_ADDRESS) = bAddress
+                bCommand(GNETPLUS_FUNCTION) = bFunction
+                bCommand(GNETPLUS_LENGTH) = CByte(iLength)
 
                 If iLength > 0 Then
-                    Array.Copy(Params, iOffset, bCommand, 4, iLength)
+                    Array.Copy(Params, iOffset, bCommand, GNETPLUS_DATA, iLength)
                 End If
 
                 ' The CRC skips SOH and covers address, function, length and params (length + 3
                 ' bytes). The receiver checks the same span.
-                iLowHighNibble = GNetPlusCRC16(bCommand, 1, iLength + 3, CRC_PRESET)
-                bCommand(4 + iLength) = CByte(iLowHighNibble >> 8)
-                bCommand(4 + iLength + 1) = CByte(iLowHighNibble And &HFF)
+                iCRC = GNetPlusCRC16(bCommand, GNETPLUS_ADDRESS, iLength + GNETPLUS_WITHOUT_CRC_SIZE, CRC_PRESET)
+                bCommand(GNETPLUS_CRC16_H + iLength) = CByte(iCRC >> 8)
+                bCommand(GNETPLUS_CRC16_L + iLength) = CByte(iCRC And &HFF)
 
                 ' If Monitor Enable & Inser SOH
                 Dim iCommMonitor As CommMonitorTypeConstants = CommMonitorType
@@ -1494,7 +1488,7 @@ Friend Class GNetPlus
                     bIsSend = True
                     m_bIsReplyWithoutData = False
                     m_tGNetPlus.IsReceived = False
-                    m_oQueryTimeout.j = iTimeout
+                    m_oQueryTimeout.Interval = iTimeout
 
                     ' A framing error reported by the port ends this attempt early and moves on to
                     ' the next retry.
@@ -1511,12 +1505,12 @@ Friend Class GNetPlus
 
 
                                 If iCommMonitor <> CommMonitorTypeConstants.comMonitorNone Then
-                                    ReDim iMonitor(iLength + 5)
+                                    ReDim bMonitor(iLength + 5)
                                     If (iCommMonitor And CommMonitorTypeConstants.comMonitorRAW) Then
                                         'Monitor RAW Data
                                         Try
-                                            Array.Copy(bCommand, iMonitor, bCommand.Length)
-                                            RaiseEvent OnMonitor(Me, CommMonitorTypeConstants.comMonitorRAW, CommMonitorEventConstants.comEvOutput, iMonitor)
+                                            Array.Copy(bCommand, bMonitor, bCommand.Length)
+                                            RaiseEvent OnMonitor(Me, CommMonitorTypeConstants.comMonitorRAW, CommMonitorEventConstants.comEvOutput, bMonitor)
                                         Catch ex As Exception
                                         End Try
                                     End If
@@ -1524,12 +1518,12 @@ Friend Class GNetPlus
                                     If (iCommMonitor And CommMonitorTypeConstants.comMonitorGNetPlus) Then
                                         'Monitor GNET+ Layer Data
                                         Try
-                                            Array.Copy(bCommand, iMonitor, bCommand.Length)
-                                            RaiseEvent OnMonitor(Me, CommMonitorTypeConstants.comMonitorGNetPlus, CommMonitorEventConstants.comEvOutput, iMonitor)
+                                            Array.Copy(bCommand, bMonitor, bCommand.Length)
+                                            RaiseEvent OnMonitor(Me, CommMonitorTypeConstants.comMonitorGNetPlus, CommMonitorEventConstants.comEvOutput, bMonitor)
                                         Catch ex As Exception
                                         End Try
                                     End If
-                                    iMonitor = Nothing
+                                    bMonitor = Nothing
                                 End If
                             Catch ex As Exception
                                 m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_UNKNOWN
@@ -1563,7 +1557,7 @@ Friend Class GNetPlus
                     End If
                     ' Waits 50 ms before the next attempt.
                     If iRetryCount < GNetRetry Then
-                        Sleep(MAX_POST_EVENT_COUNT)
+                        Sleep(POST_EVENT_RETRY_DELAY)
                     End If
 
                 Next
@@ -1573,19 +1567,19 @@ Friend Class GNetPlus
                     If m_tGNetPlus.IsCheckSum = True Then
                         ' CurrentAddress follows the address in every valid reply, so later Query
                         ' calls go to the device that last answered.
-                        CurrentAddress = m_tGNetPlus.Package.Buffer(0)
+                        CurrentAddress = m_tGNetPlus.Package.Buffer(GNETPACKAGE_ADDR)
                         m_oGNetPlusReply.Clear()
                         Dim iReplySize As Integer
                         With m_tGNetPlus.Package
                             ' Data size is the stored frame less 5 bytes: address, function,
                             ' length and two CRC bytes.
-                            iReplySize = .GetSize - 5
+                            iReplySize = .GetSize - GNETPACKAGE_HEADER_SIZE
                             If iReplySize > 0 Then
                                 m_oGNetPlusReply.AllocMem(iReplySize)
                                 .GNetCopyTo(m_oGNetPlusReply.Buffer, m_oGNetPlusReply.LBound, iReplySize)
                             End If
 
-                            Select Case .Buffer(1)
+                            Select Case .Buffer(GNETPACKAGE_FUNCTION)
                                 Case GNET_ACK
                                     bAck = True
                                 Case GNET_NAK
@@ -1615,7 +1609,7 @@ Friend Class GNetPlus
                     If bWaitMultipleReply = True Then
                         Dim oWaitMultipleReplyTimeout As New Timeout
                         iReplyIndex = m_oGNetPlusReplys.Count
-                        oWaitMultipleReplyTimeout.j = iWaitMultipleReplyTimeout
+                        oWaitMultipleReplyTimeout.Interval = iWaitMultipleReplyTimeout
                         Do While oWaitMultipleReplyTimeout.IsTimeout = False AndAlso m_bIsCancel = False
                             DoSleepAndEvents()
                             Try
@@ -2072,22 +2066,22 @@ Friend Class GNetPlus
                         ' data, CRC high, CRC low. Index 2 is the length byte, so nothing can be
                         ' judged until three bytes are in.
                         If iLength2 > 2 Then
-                            Dim iDataLength As Integer = m_oGNetBuffer.Buffer(2)
+                            Dim iDataLength As Integer = m_oGNetBuffer.Buffer(GNETPACKAGE_LENGTH)
                             ' A whole frame is length + 5 bytes. For example, a length byte of 4
                             ' completes the frame at 9 bytes. The CRC covers all but the last two
                             ' bytes, and the received CRC is read high byte first.
-                            If iLength2 >= (iDataLength + 5) Then  ' Check Data OK
+                            If iLength2 >= (iDataLength + GNETPACKAGE_HEADER_SIZE) Then  ' Check Data OK
                                 m_oGNetBuffer.CopyTo(bPackage)
-                                Dim iReceiveCheckSum As Integer = (CInt(bPackage(3 + iDataLength)) << 8) + bPackage(iDataLength + 3 + 1)
+                                Dim iReceiveCheckSum As Integer = (CInt(bPackage(GNETPACKAGE_DATA + iDataLength)) << 8) + bPackage(iDataLength + GNETPACKAGE_DATA + 1)
                                 If Me.GNetPlusCRC16(bPackage, 0, iLength2 - 2, CRC_PRESET) = iReceiveCheckSum Then
                                     ' Frames whose function byte equals GNetPlusEventCode are
                                     ' unsolicited device events. They are posted as OnGNetPlus and
                                     ' never count as a query reply.
-                                    If bPackage(1) = m_bGNetPlusEventCode Then
+                                    If bPackage(GNETPACKAGE_FUNCTION) = m_bGNetPlusEventCode Then
                                         Dim bEventParams() As Byte = Nothing
                                         m_oGNetBuffer.GNetCopyTo(bEventParams)
 
-                                        PostEvent(PostEventArgs.PostEventConstants.OnGNetPlusEvent, bPackage(0), bEventParams)
+                                        PostEvent(PostEventArgs.PostEventConstants.OnGNetPlusEvent, bPackage(GNETPACKAGE_ADDR), bEventParams)
                                         bEventParams = Nothing
                                     Else
                                         ' Any other valid frame is taken as the reply the running
@@ -2193,7 +2187,7 @@ Friend Class GNetPlus
                                 ' The frame is still incomplete here. For anything but an event
                                 ' frame, each extra byte restarts the query timeout, so a long
                                 ' reply that is still arriving does not time out midway.
-                                Dim iQueryFunction As Byte = m_oGNetBuffer.Buffer(1)
+                                Dim iQueryFunction As Byte = m_oGNetBuffer.Buffer(GNETPACKAGE_FUNCTION)
 
                                 If iQueryFunction <> m_bGNetPlusEventCode Then
                                     'Reset GNETPLUS Timeout
@@ -2344,8 +2338,8 @@ Friend Class GNetPlus
     Private Sub PostEvent(ByVal iEvent As PostEventArgs.PostEventConstants, ByVal iEventParam As Integer, ByVal iEventParamEx As Integer, ByVal szEventParam As String, ByVal bEventParams As Byte())
 
         ' Queues an event for the window thread. Only the call that makes the queue non-empty
-        ' posts message &H402. While items wait, one message or the retry timer is already due, so
-        ' later items ride on it.
+        ' posts WM_GNET_POST_EVENT. While items wait, one message or the retry timer is already
+        ' due, so later items ride on it.
         SyncLock m_oPostEventList
             With m_oPostEventList
                 .Add(New PostEventArgs(iEvent, iEventParam, iEventParamEx, szEventParam, bEventParams))
@@ -2366,7 +2360,7 @@ Friend Class GNetPlus
             End If
 
             oMsg.HWnd = m_oWinMsg.hWnd
-            oMsg.Msg = &H402
+            oMsg.Msg = WinMsgMgr.WM_GNET_POST_EVENT
             m_oWinMsg.PostMessage(oMsg)
         End SyncLock
     End Sub
@@ -2402,7 +2396,7 @@ Friend Class GNetPlus
 
         For i As Integer = iOffset To iOffset + iLength - 1
             iRet += bBuffer(i)
-            iRet = iRet And GNETPLUS_PACKAGE_MAX_DATA_SIZE
+            iRet = iRet And &HFF
         Next
 
         Return CByte(iRet)
@@ -2607,28 +2601,28 @@ Friend Class GNetPlus
 
         Select Case iYear
             Case 2000 To 2099
-                ReDim bDateTime(6)
+                ReDim bDateTime(GNETTIME_YEAR)
 
                 iTimeValue = ValueToBCD(iYear - 2000)
-                bDateTime(6) = CByte(iTimeValue)
+                bDateTime(GNETTIME_YEAR) = CByte(iTimeValue)
 
                 iTimeValue = ValueToBCD(Month(dtDateAndTime))
-                bDateTime(5) = CByte(iTimeValue)
+                bDateTime(GNETTIME_MONTH) = CByte(iTimeValue)
 
                 iTimeValue = ValueToBCD(DateAndTime.Day(dtDateAndTime))
-                bDateTime(4) = CByte(iTimeValue)
+                bDateTime(GNETTIME_DAY) = CByte(iTimeValue)
 
                 iTimeValue = ValueToBCD(Weekday(dtDateAndTime))
-                bDateTime(3) = CByte(iTimeValue)
+                bDateTime(GNETTIME_DAYOFWEEK) = CByte(iTimeValue)
 
                 iTimeValue = ValueToBCD(Hour(dtDateAndTime))
-                bDateTime(2) = CByte(iTimeValue)
+                bDateTime(GNETTIME_HOUR) = CByte(iTimeValue)
 
                 iTimeValue = ValueToBCD(Minute(dtDateAndTime))
-                bDateTime(1) = CByte(iTimeValue)
+                bDateTime(GNETTIME_MINUTE) = CByte(iTimeValue)
 
                 iTimeValue = ValueToBCD(Second(dtDateAndTime))
-                bDateTime(0) = CByte(iTimeValue)
+                bDateTime(GNETTIME_SECOND) = CByte(iTimeValue)
 
                 bResult = Query(&H7, bDateTime)
                 If bResult = True Then
@@ -2687,7 +2681,7 @@ Friend Class GNetPlus
     Public Overloads Function GetRegister(ByVal iAddress As Integer, ByVal iLength As Integer, ByRef Value As Byte(), ByVal iOffset As Integer) As Boolean
         Dim bResult As Boolean
         Dim bParams(2) As Byte
-        Dim iEpcInfoAddr, iRegLen, iPtr, iStep As Integer
+        Dim iChunkAddress, iRegLen, iPtr, iStep As Integer
 
         GetRegister = False
         If iOffset < 0 Then iOffset = 0
@@ -2721,10 +2715,10 @@ Friend Class GNetPlus
         For iPtr = 0 To iLength - 1 Step iStep
             iRegLen = iLength - iPtr
             If iRegLen > iStep Then iRegLen = iStep
-            iEpcInfoAddr = iAddress + iPtr
+            iChunkAddress = iAddress + iPtr
 
-            bParams(0) = CByte((iEpcInfoAddr >> 8) And &HFF)
-            bParams(1) = CByte(iEpcInfoAddr And &HFF)
+            bParams(0) = CByte((iChunkAddress >> 8) And &HFF)
+            bParams(1) = CByte(iChunkAddress And &HFF)
             bParams(2) = CByte(iRegLen And &HFF)
             bResult = Query(&H9, bParams)
             If bResult = True Then
@@ -3030,7 +3024,7 @@ Friend Class GNetPlus
     ''' <summary>
     ''' Sets IDS_GNET_ERR_LOSTBYTE only when the read failed and no other error is set.
     ''' </summary>
-    Private Function m_bCheckLostByte(ByVal bResult As Boolean) As Boolean
+    Private Function CheckLostByte(ByVal bResult As Boolean) As Boolean
         If bResult = False AndAlso m_iGNetErrorCode = GNetErrorConstants.IDS_MF_ERR_OK Then
             If m_tGNetPlus.Package.IsLostByte = True Then
                 m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_LOSTBYTE
@@ -3044,11 +3038,11 @@ Friend Class GNetPlus
     ''' code from its data, and anything else gives UNKNOWN. The NAK code here is not cut by
     ''' ErrorCodeLength.
     ''' </summary>
-    Private Function m_bCheckLostByte(ByVal oGNetBuffer As GNetBuffer, ByVal bResult As Boolean) As Boolean
+    Private Function CheckLostByte(ByVal oGNetBuffer As GNetBuffer, ByVal bResult As Boolean) As Boolean
         Dim iErrorCode As Integer
         With oGNetBuffer
             m_iGNetErrorCode = GNetErrorConstants.IDS_MF_ERR_OK
-            Select Case .Buffer(1)
+            Select Case .Buffer(GNETPACKAGE_FUNCTION)
                 Case GNET_ACK
                     If .IsLostByte Then
                         m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_LOSTBYTE
@@ -3091,8 +3085,8 @@ Friend Class GNetPlus
         oGNetBuffer = m_oGNetPlusReplys.Item(iIndex)
         If oGNetBuffer IsNot Nothing Then
             bResult = oGNetBuffer.GNetCopyTo(Value)
-            bResult = m_bCheckLostByte(oGNetBuffer, bResult)
-            bReplyCode = oGNetBuffer.Buffer(1)
+            bResult = CheckLostByte(oGNetBuffer, bResult)
+            bReplyCode = oGNetBuffer.Buffer(GNETPACKAGE_FUNCTION)
         End If
         Return bResult
     End Function
@@ -3101,7 +3095,7 @@ Friend Class GNetPlus
         oGNetBuffer = m_oGNetPlusReplys.Item(iIndex)
         If oGNetBuffer IsNot Nothing Then
             bResult = oGNetBuffer.GNetCopyTo(Value)
-            bResult = m_bCheckLostByte(oGNetBuffer, bResult)
+            bResult = CheckLostByte(oGNetBuffer, bResult)
         End If
         Return bResult
     End Function
@@ -3124,8 +3118,8 @@ Friend Class GNetPlus
         oGNetBuffer = m_oGNetPlusReplys.Item(iIndex)
         If oGNetBuffer IsNot Nothing Then
             bResult = CopyReplyData(oGNetBuffer, Value, iLength, iOffset)
-            bResult = m_bCheckLostByte(oGNetBuffer, bResult)
-            bReplyCode = oGNetBuffer.Buffer(1)
+            bResult = CheckLostByte(oGNetBuffer, bResult)
+            bReplyCode = oGNetBuffer.Buffer(GNETPACKAGE_FUNCTION)
         End If
         Return bResult
     End Function
@@ -3134,7 +3128,7 @@ Friend Class GNetPlus
         oGNetBuffer = m_oGNetPlusReplys.Item(iIndex)
         If oGNetBuffer IsNot Nothing Then
             bResult = CopyReplyData(oGNetBuffer, Value, iLength, iOffset)
-            bResult = m_bCheckLostByte(oGNetBuffer, bResult)
+            bResult = CheckLostByte(oGNetBuffer, bResult)
         End If
         Return bResult
     End Function
@@ -3146,8 +3140,8 @@ Friend Class GNetPlus
         oGNetBuffer = m_oGNetPlusReplys.Item(iIndex)
         If oGNetBuffer IsNot Nothing Then
             bResult = oGNetBuffer.GNetCopyTo(Value)
-            bResult = m_bCheckLostByte(oGNetBuffer, bResult)
-            bReplyCode = oGNetBuffer.Buffer(1)
+            bResult = CheckLostByte(oGNetBuffer, bResult)
+            bReplyCode = oGNetBuffer.Buffer(GNETPACKAGE_FUNCTION)
         End If
 
         Return bResult
@@ -3157,7 +3151,7 @@ Friend Class GNetPlus
         oGNetBuffer = m_oGNetPlusReplys.Item(iIndex)
         If oGNetBuffer IsNot Nothing Then
             bResult = oGNetBuffer.GNetCopyTo(Value)
-            bResult = m_bCheckLostByte(oGNetBuffer, bResult)
+            bResult = CheckLostByte(oGNetBuffer, bResult)
         End If
         Return bResult
     End Function
@@ -3170,8 +3164,8 @@ Friend Class GNetPlus
         oGNetBuffer = m_oGNetPlusReplys.Item(iIndex)
         If oGNetBuffer IsNot Nothing Then
             bResult = oGNetBuffer.GNetCopyTo(Value)
-            bResult = m_bCheckLostByte(oGNetBuffer, bResult)
-            bReplyCode = oGNetBuffer.Buffer(1)
+            bResult = CheckLostByte(oGNetBuffer, bResult)
+            bReplyCode = oGNetBuffer.Buffer(GNETPACKAGE_FUNCTION)
         End If
 
         Return bResult
@@ -3181,7 +3175,7 @@ Friend Class GNetPlus
         oGNetBuffer = m_oGNetPlusReplys.Item(iIndex)
         If oGNetBuffer IsNot Nothing Then
             bResult = oGNetBuffer.GNetCopyTo(Value)
-            bResult = m_bCheckLostByte(oGNetBuffer, bResult)
+            bResult = CheckLostByte(oGNetBuffer, bResult)
         End If
         Return bResult
     End Function
@@ -3192,8 +3186,8 @@ Friend Class GNetPlus
         oGNetBuffer = m_oGNetPlusReplys.Item(iIndex)
         If oGNetBuffer IsNot Nothing Then
             bResult = oGNetBuffer.GNetCopyTo(Value)
-            bResult = m_bCheckLostByte(oGNetBuffer, bResult)
-            bReplyCode = oGNetBuffer.Buffer(1)
+            bResult = CheckLostByte(oGNetBuffer, bResult)
+            bReplyCode = oGNetBuffer.Buffer(GNETPACKAGE_FUNCTION)
         End If
         Return bResult
     End Function
@@ -3202,7 +3196,7 @@ Friend Class GNetPlus
         oGNetBuffer = m_oGNetPlusReplys.Item(iIndex)
         If oGNetBuffer IsNot Nothing Then
             bResult = oGNetBuffer.GNetCopyTo(Value)
-            bResult = m_bCheckLostByte(oGNetBuffer, bResult)
+            bResult = CheckLostByte(oGNetBuffer, bResult)
         End If
         Return bResult
     End Function
@@ -3212,23 +3206,23 @@ Friend Class GNetPlus
     End Function
 
     Public Function GetReplyValue(ByRef Value As Byte) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     Public Function GetReplyValue(ByRef Value As Byte(), Optional ByVal iLength As Integer = -1, Optional ByVal iOffset As Integer = 0) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value, iOffset, iLength))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value, iOffset, iLength))
     End Function
 
     Public Function GetReplyValue(ByRef Value As Short) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     Public Function GetReplyValue(ByRef Value As Integer) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     Public Function GetReplyValue(ByRef Value As String) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     Public Function GetReplyValueSize() As Integer
@@ -3263,7 +3257,7 @@ Friend Class GNetPlus
 
     Public Property IsMonitor As Boolean
         Get
-            Return (CommMonitorType <> 0)
+            Return (CommMonitorType <> CommMonitorTypeConstants.comMonitorNone)
         End Get
         Set(value As Boolean)
             If value = True Then
@@ -3298,9 +3292,9 @@ Friend Class GNetPlus
     Private m_iDoEventCount As Integer = 0
     <DebuggerNonUserCode()>
     Private Sub m_oWinMsg_WindowProc(ByRef oMsg As System.Windows.Forms.Message) Handles m_oWinMsg.WindowProc
-        ' &H401 carries a comm event in WParam. comEvReceive is parsed here instead of being
-        ' raised.
-        If oMsg.Msg = &H401 Then
+        ' WM_GNET_EVENT carries a comm event in WParam. comEvReceive is parsed here instead of
+        ' being raised.
+        If oMsg.Msg = WinMsgMgr.WM_GNET_EVENT Then
             Dim iEvent As IMSComm.CommEventConstants
             iEvent = CType(oMsg.WParam.ToInt32, IMSComm.CommEventConstants)
 
@@ -3313,10 +3307,10 @@ Friend Class GNetPlus
             Exit Sub
         End If
 
-        ' &H402 drains queued events on the window thread for at most 25 ms per message. Whatever
-        ' is left goes to a 1 ms timer that posts &H402 again, so a flood of events cannot freeze
-        ' the UI.
-        If oMsg.Msg = &H402 Then
+        ' WM_GNET_POST_EVENT drains queued events on the window thread for at most 25 ms per
+        ' message. Whatever is left goes to a 1 ms timer that posts it again, so a flood of
+        ' events cannot freeze the UI.
+        If oMsg.Msg = WinMsgMgr.WM_GNET_POST_EVENT Then
             Dim oPostEvent As PostEventArgs
             Dim oReSendPostMsgTimeout As New Timeout(25)
             Dim oPostEventList As List(Of PostEventArgs)
@@ -3382,7 +3376,7 @@ Friend Class GNetPlus
     <DebuggerNonUserCode()>
     Private Sub m_oTimerPostEvent_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles m_oTimerPostEvent.Tick
 
-        ' Disabled first so that one tick posts exactly one &H402.
+        ' Disabled first so that one tick posts exactly one WM_GNET_POST_EVENT.
         m_oTimerPostEvent.Enabled = False
         sendGNetPostEvent()
     End Sub

@@ -1119,7 +1119,7 @@ Friend Class TCPClientComm
             If (Value) Then
                 Dim oTask As ConnectToPortInfo
                 Dim oTimeout As Timeout = New Timeout
-                oTimeout.j = &HBB8 '3000
+                oTimeout.Interval = &HBB8 '3000
                 ' Cleared so PortOpen reads False until EndAsyncConnect stores a connected socket.
                 SyncLock m_szCommLock
                     m_oComm = Nothing

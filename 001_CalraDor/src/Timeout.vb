@@ -18,7 +18,7 @@ Friend Class Timeout
     ''' <summary>
     ''' The time-out in milliseconds; setting it also restarts the counter.
     ''' </summary>
-    Public Property j As Integer
+    Public Property Interval As Integer
         Get
             Return dwTimeoutValue
         End Get
