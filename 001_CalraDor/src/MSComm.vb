@@ -777,13 +777,13 @@ Class MSComm
                     ' from 4 to 8 set data bits, and anything else sets the baud rate.
                     ' Example: "9600,E,7,1.5" gives baud 9600, Even parity, 7 data bits, 1.5
                     ' stop bits. A bare "2" always means two stop bits, never data bits.
-                    Dim as1() As String = Split(Value, ",")
+                    Dim aszFields() As String = Split(Value, ",")
                     Dim dNum As Double
                     Dim iIndex As Integer
                     With m_oSerialPort
-                        For iIndex = 0 To as1.Length - 1
-                            If IsNumeric(as1(iIndex)) Then
-                                dNum = Convert.ToDouble(as1(iIndex))
+                        For iIndex = 0 To aszFields.Length - 1
+                            If IsNumeric(aszFields(iIndex)) Then
+                                dNum = Convert.ToDouble(aszFields(iIndex))
                                 Select Case Int(dNum * 2)
                                     Case 2  ' 1 stop bit
                                         .StopBits = StopBits.One
@@ -803,7 +803,7 @@ Class MSComm
                                 ' Parity is taken from the first letter only,
                                 ' case-insensitively. Unrecognised letters and empty fields
                                 ' change nothing.
-                                Select Case Left(as1(iIndex).ToUpper, 1)
+                                Select Case Left(aszFields(iIndex).ToUpper, 1)
                                     Case "E"
                                         .Parity = Parity.Even
                                     Case "M"
@@ -864,7 +864,7 @@ Class MSComm
         Return iPortIndex
     End Function
     Private Function EnumCommPortInfoList() As List(Of PortInfo)
-        Const GUID_DEVINTERFACE_USB_DEVICE As String = "{4D36E978-E325-11CE-BFC1-08002BE10318}"
+        Const GUID_DEVCLASS_PORTS As String = "{4D36E978-E325-11CE-BFC1-08002BE10318}"
 
         Dim oRegKey As RegistryKey = Nothing
         Dim oPortInfoList As New List(Of PortInfo)
@@ -872,7 +872,7 @@ Class MSComm
         Select Case iOSVersion
             Case PlatformID.Win32NT, PlatformID.Unix 'Windows NT/2000/XP/2003, and Mono's registry on Unix
                 Dim oSubRegKey As RegistryKey = Nothing
-                Dim as1 As String() = Nothing, as2 As String()
+                Dim aszServiceNames As String() = Nothing, aszIdParts As String()
                 Dim iEnumCount As Integer, iEnumIndex As Integer
                 Dim szDriver As String, szBusName As String, szMfg As String
                 Dim szHardwareID As String, szRelativeDeviceId As String, szPortName As String, szDeviceInstanceName As String
@@ -883,19 +883,19 @@ Class MSComm
                 oRegKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services")
                 If oRegKey IsNot Nothing Then
                     Try
-                        as1 = oRegKey.GetSubKeyNames
+                        aszServiceNames = oRegKey.GetSubKeyNames
                     Catch ex As Exception
 
                     End Try
                     oRegKey.Close()
                 End If
-                If as1 Is Nothing Then
+                If aszServiceNames Is Nothing Then
                     ' If the Services key cannot be listed, only these service names are
                     ' searched.
-                    as1 = Split("serenum Ser2pl64 BTHMODEM", " ")
+                    aszServiceNames = Split("serenum Ser2pl64 BTHMODEM", " ")
                 End If
-                For iService = 0 To UBound(as1)
-                    oRegKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\" & as1(iService) & "\Enum")
+                For iService = 0 To UBound(aszServiceNames)
+                    oRegKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\" & aszServiceNames(iService) & "\Enum")
                     If (oRegKey IsNot Nothing) Then
                         Try
                             iEnumCount = oRegKey.GetValue("Count", 0)
@@ -924,7 +924,7 @@ Class MSComm
                                 ' A device qualifies by matching this ClassGUID, by a Service
                                 ' containing "Serial", or by a Class containing "Ports". All
                                 ' comparisons ignore case.
-                                If InStr(CStr(oSubRegKey.GetValue("ClassGUID")), GUID_DEVINTERFACE_USB_DEVICE, CompareMethod.Text) > 0 OrElse InStr(CStr(oSubRegKey.GetValue("Service")), "Serial", CompareMethod.Text) > 0 OrElse InStr(CStr(oSubRegKey.GetValue("Class")), "Ports", CompareMethod.Text) > 0 Then
+                                If InStr(CStr(oSubRegKey.GetValue("ClassGUID")), GUID_DEVCLASS_PORTS, CompareMethod.Text) > 0 OrElse InStr(CStr(oSubRegKey.GetValue("Service")), "Serial", CompareMethod.Text) > 0 OrElse InStr(CStr(oSubRegKey.GetValue("Class")), "Ports", CompareMethod.Text) > 0 Then
                                     szMfg = oSubRegKey.GetValue("Mfg")
                                     ' Drops a leading "@...;" resource reference and keeps the
                                     ' text after the first semicolon. Example:
@@ -1007,18 +1007,18 @@ Class MSComm
                                             If (iIndex > 0) Then
                                                 Mid(szRelativeDeviceId, iIndex) = Chr(0)
                                             End If
-                                            as2 = Split(szRelativeDeviceId, Chr(0))
-                                            If (as2.Length > 0) Then
+                                            aszIdParts = Split(szRelativeDeviceId, Chr(0))
+                                            If (aszIdParts.Length > 0) Then
 
                                                 bIsMatchService = True
-                                                For iIndex = 0 To as2.Length - 1
-                                                    If (InStr(szDeviceInstanceName, as2(iIndex), CompareMethod.Text) = 0) Then
+                                                For iIndex = 0 To aszIdParts.Length - 1
+                                                    If (InStr(szDeviceInstanceName, aszIdParts(iIndex), CompareMethod.Text) = 0) Then
                                                         bIsMatchService = False
                                                         Exit For
                                                     End If
                                                 Next
                                             End If
-                                            as2 = Nothing
+                                            aszIdParts = Nothing
                                         End If
                                     End If
                                     ' A matching bus prefixes the driver name, as in
@@ -1054,11 +1054,11 @@ Class MSComm
                     Next iEnumIndex
                     If oRegKey IsNot Nothing Then oRegKey.Close()
                 Next iService
-                as1 = Nothing
+                aszServiceNames = Nothing
             Case PlatformID.Win32S, PlatformID.Win32Windows 'Windows 95/98/Me
                 Dim szClassNames As String
                 Dim oEnumKey As RegistryKey
-                Dim as2 As String()
+                Dim aszEnumKeys As String()
                 Dim iDevice As Integer, iInstance As Integer
                 Dim iIndex As Integer, iIndex2 As Integer
                 Dim szInstancePath As String, szInstanceName As String, szDeviceInstanceName As String
@@ -1067,10 +1067,10 @@ Class MSComm
                 ' First pass: collect every USB hardware key, joined with NUL, for substring
                 ' lookups in the second pass.
                 oEnumKey = Registry.DynData.OpenSubKey("Config Manager\Enum")
-                as2 = oEnumKey.GetSubKeyNames()
+                aszEnumKeys = oEnumKey.GetSubKeyNames()
                 oEnumKey = Nothing
-                For iDevice = 0 To as2.Length - 1
-                    oEnumKey = Registry.DynData.OpenSubKey("Config Manager\Enum\" & as2(iDevice))
+                For iDevice = 0 To aszEnumKeys.Length - 1
+                    oEnumKey = Registry.DynData.OpenSubKey("Config Manager\Enum\" & aszEnumKeys(iDevice))
                     Try
                         szInstancePath = oEnumKey.GetValue("HardWareKey")
                         If InStr(szInstancePath, "USB\", CompareMethod.Text) > 0 Then
@@ -1086,9 +1086,9 @@ Class MSComm
                     szClassNames = Nothing
                 End If
                 oUSBClassNames = Nothing
-                For iDevice = 0 To as2.Length - 1
+                For iDevice = 0 To aszEnumKeys.Length - 1
                     Try
-                        oEnumKey = Registry.DynData.OpenSubKey("Config Manager\Enum\" & as2(iDevice))
+                        oEnumKey = Registry.DynData.OpenSubKey("Config Manager\Enum\" & aszEnumKeys(iDevice))
                         szInstancePath = oEnumKey.GetValue("HardWareKey")
                     Catch ex As Exception
                         szInstancePath = Nothing
@@ -1175,7 +1175,7 @@ Class MSComm
                         End If
                     End If
                 Next
-                as2 = Nothing
+                aszEnumKeys = Nothing
         End Select
 
         With oPortInfoList
@@ -1368,9 +1368,9 @@ Class MSComm
     Private Sub PostCommEvent(ByVal iCommEvent As IMSComm.CommEventConstants)
         Dim oMsg As New Message
         oMsg.HWnd = m_oWinMsg.hWnd
-        ' 1025 tags comm events carrying the event code in WParam. The value must match the
-        ' test in m_oWinMsg_WindowProc.
-        oMsg.Msg = 1025
+        ' WM_GNET_EVENT tags comm events carrying the event code in WParam. m_oWinMsg_WindowProc
+        ' tests for it.
+        oMsg.Msg = WinMsgMgr.WM_GNET_EVENT
         oMsg.WParam = New IntPtr(CInt(iCommEvent))
         m_oWinMsg.PostMessage(oMsg)
     End Sub
@@ -1419,12 +1419,12 @@ Class MSComm
     Private Sub PostEvent(ByVal iEvent As PostEventArgs.PostEventConstants, ByVal iEventParam As Integer, ByVal szEventParam As String)
         Dim oMsg As Message
         oMsg.HWnd = m_oWinMsg.hWnd
-        ' 1026 tags port events carrying a PostEventArgs in LParam. The value must match the
-        ' test in m_oWinMsg_WindowProc.
-        oMsg.Msg = 1026
+        ' WM_GNET_POST_EVENT tags port events carrying a PostEventArgs in LParam.
+        ' m_oWinMsg_WindowProc tests for it.
+        oMsg.Msg = WinMsgMgr.WM_GNET_POST_EVENT
         ' GetIUnknownForObject takes a COM reference that keeps the PostEventArgs alive while
         ' the message sits in the queue. WindowProc gives it back with Marshal.Release, so
-        ' every 1026 message posted must be released exactly once.
+        ' every WM_GNET_POST_EVENT message posted must be released exactly once.
         oMsg.LParam = Marshal.GetIUnknownForObject(New PostEventArgs(iEvent, iEventParam, szEventParam))
         m_oWinMsg.PostMessage(oMsg)
     End Sub
@@ -1494,9 +1494,9 @@ Class MSComm
 
     <System.Diagnostics.DebuggerNonUserCode()> _
     Private Sub m_oWinMsg_WindowProc(ByRef oMsg As Message) Handles m_oWinMsg.WindowProc
-        If oMsg.Msg = 1025 Then
+        If oMsg.Msg = WinMsgMgr.WM_GNET_EVENT Then
             fireOnCommEvent(CType(oMsg.WParam.ToInt32(), IMSComm.CommEventConstants))
-        ElseIf oMsg.Msg = 1026 Then
+        ElseIf oMsg.Msg = WinMsgMgr.WM_GNET_POST_EVENT Then
             ' Rebuilds the object from the pointer taken in PostEvent. The reference is still
             ' held until the Release below.
             Dim oPostEventArgs As PostEventArgs = CType(Marshal.GetObjectForIUnknown(oMsg.LParam), PostEventArgs)
