@@ -287,7 +287,7 @@ Friend Class DeviceInfo
     ''' major number, or a non-numeric part gives -1.
     ''' </summary>
     Public Shared Function ToVersion(szValue As String) As Double
-        Dim iResult As Double = -1
+        Dim dblVersion As Double = -1
         Try
             If szValue IsNot Nothing Then
                 '"V(*).*R*"
@@ -297,24 +297,24 @@ Friend Class DeviceInfo
                     i += 1
                     j = InStr(i, szValue, ".")
                     If j > i Then
-                        iResult = CDbl(Mid(szValue, i, j - i))
+                        dblVersion = CDbl(Mid(szValue, i, j - i))
                         i = j + 1
                         j = InStr(i, szValue, "R", CompareMethod.Text)
                         If j > i Then
-                            iResult += CDbl(Mid(szValue, i, j - i)) / 1000
+                            dblVersion += CDbl(Mid(szValue, i, j - i)) / 1000
                             ' The build is everything after the R, so any trailing text makes
                             ' CDbl throw and the result becomes -1.
-                            iResult += CDbl(Mid(szValue, j + 1)) / 1000000
+                            dblVersion += CDbl(Mid(szValue, j + 1)) / 1000000
                         Else
-                            iResult = -1
+                            dblVersion = -1
                         End If
                     End If
                 End If
             End If
         Catch ex As Exception
-            iResult = -1
+            dblVersion = -1
         End Try
-        ToVersion = iResult
+        ToVersion = dblVersion
     End Function
 
     ''' <summary>

@@ -397,13 +397,13 @@ Imports System.ComponentModel
             ' A Nothing array leaves MemBanks Nothing, while an empty ParamArray gives an empty
             ' MemBanks.
             If (oMemBanks IsNot Nothing) Then
-                Dim iLastIndex As Integer = oMemBanks.Length
-                Me.MemBanks = New SelectMemBankInfo(iLastIndex - 1) {}
+                Dim iCount As Integer = oMemBanks.Length
+                Me.MemBanks = New SelectMemBankInfo(iCount - 1) {}
                 ' The first mask sets SL on a match and clears it otherwise. Every later mask only
                 ' clears SL on a mismatch, so by the action names SL stays set only on tags that
                 ' match every mask.
                 Dim bAction As SelectTagAction = SelectTagAction.Match_To_SL_A_Else_To_NSL_B
-                For i As Integer = 0 To iLastIndex - 1
+                For i As Integer = 0 To iCount - 1
                     Me.MemBanks(i) = New SelectMemBankInfo(bAction, oMemBanks(i))
                     bAction = SelectTagAction.Not_Match_To_NSL_B
                 Next
@@ -991,8 +991,8 @@ Imports System.ComponentModel
 
                 Dim bSource() As Byte = New Byte(bSessionAsc.Length - 1) {}
 
-                Dim iWordAddress As Integer
-                Dim iWordSize As Integer
+                Dim iCharIndex As Integer
+                Dim iCharCount As Integer
 
                 Dim iTotalLen As Integer = bSource.Length - 1
                 For i As Integer = 0 To iTotalLen
@@ -1005,31 +1005,31 @@ Imports System.ComponentModel
                 For Each oDataInfo As MemBankDataInfo In Me.VaildDataList
                     ' Each data byte is two hex characters, so doubling a byte address gives the
                     ' character index: word 3 is byte 6, which is character 12.
-                    iWordAddress = oDataInfo.ByteAddress << 1
-                    iWordSize = oDataInfo.ByteLength << 1
+                    iCharIndex = oDataInfo.ByteAddress << 1
+                    iCharCount = oDataInfo.ByteLength << 1
                     ' Spans in VaildDataList must lie inside BankDatas, or Array.Copy throws.
-                    Array.Copy(bSessionAsc, iWordAddress, bSource, iWordAddress, iWordSize)
+                    Array.Copy(bSessionAsc, iCharIndex, bSource, iCharIndex, iCharCount)
                 Next
 
                 ' Lock Char
                 For Each oLockInfo As MemBankDataInfo In Me.LockedList
-                    iWordAddress = oLockInfo.ByteAddress << 1
-                    iWordSize = oLockInfo.ByteLength << 1
-                    For i As Integer = iWordAddress To iWordAddress + iWordSize - 1
+                    iCharIndex = oLockInfo.ByteAddress << 1
+                    iCharCount = oLockInfo.ByteLength << 1
+                    For i As Integer = iCharIndex To iCharIndex + iCharCount - 1
                         bSource(i) = bLockChar
                     Next
                 Next
 
                 ' One word is four hex characters, so word offsets and lengths are multiplied by
                 ' four. A length of zero or less means up to the end.
-                iWordAddress = iWordOffset << 2
-                If (iWordLength > 0) Then iWordSize = iWordLength << 2 Else iWordSize = bSource.Length
+                iCharIndex = iWordOffset << 2
+                If (iWordLength > 0) Then iCharCount = iWordLength << 2 Else iCharCount = bSource.Length
                 ' The window is clamped to the buffer end, and an offset at or past the end leaves
                 ' szHex Nothing. For example, 10 bytes are 20 characters; offset 3 with length 4
                 ' asks for characters 12–27 and is cut to 12–19.
-                If (iWordAddress + iWordSize > bSource.Length) Then iWordSize = bSource.Length - iWordAddress
-                If (0 < iWordSize AndAlso iWordAddress + iWordSize <= bSource.Length) Then
-                    szHex = Encoding.Default.GetString(bSource, iWordAddress, iWordSize)
+                If (iCharIndex + iCharCount > bSource.Length) Then iCharCount = bSource.Length - iCharIndex
+                If (0 < iCharCount AndAlso iCharIndex + iCharCount <= bSource.Length) Then
+                    szHex = Encoding.Default.GetString(bSource, iCharIndex, iCharCount)
                 End If
 
                 bSource = Nothing
@@ -1301,7 +1301,6 @@ Imports System.ComponentModel
                         iIndex = Me.FindDataInfo(Me.Reserved.VaildDataList, 0, 2)
                     End If
                     If (iIndex <> -1) Then
-                        Dim oDateInfo As MemBankDataInfo = Me.Reserved.VaildDataList.Item(iIndex)
                         ' The valid list is only checked for presence; the hex still comes from
                         ' BankDatas and is Nothing if it holds fewer than four bytes.
                         szPassword = Me.GetMemBankHexData(Me.Reserved, 0, 2)
@@ -1346,7 +1345,6 @@ Imports System.ComponentModel
                         iIndex = Me.FindDataInfo(Me.Reserved.VaildDataList, 2, 2)
                     End If
                     If (iIndex <> -1) Then
-                        Dim oDateInfo As MemBankDataInfo = Me.Reserved.VaildDataList.Item(iIndex)
                         szPassword = Me.GetMemBankHexData(Me.Reserved, 2, 2)
                     Else
                         If (Me.AccessPasswordIsLocked) Then szPassword = Gen2.LOCKED_PASSWORD
@@ -2064,10 +2062,8 @@ Imports System.ComponentModel
             Public Shadows Sub Add(ByVal ParamArray oManufacturerInfos() As ManufacturerInfo)
                 ' Nothing or an empty array adds nothing.
                 If (oManufacturerInfos IsNot Nothing AndAlso oManufacturerInfos.Length > 0) Then
-                    Dim oTempItem As ManufacturerInfo
                     For Each oItem As ManufacturerInfo In oManufacturerInfos
-                        oTempItem = oItem
-                        Me.Add(oTempItem)
+                        Me.Add(oItem)
                     Next
                 End If
             End Sub
@@ -2332,10 +2328,8 @@ Imports System.ComponentModel
             ''' <remarks></remarks>
             Public Sub Add(ByVal ParamArray oModelNumbers() As ModelNumberInfo)
                 If (oModelNumbers IsNot Nothing AndAlso oModelNumbers.Length > 0) Then
-                    Dim oTempItem As ModelNumberInfo
                     For Each oItem As ModelNumberInfo In oModelNumbers
-                        oTempItem = oItem
-                        Me.Add(oTempItem)
+                        Me.Add(oItem)
                     Next
                 End If
             End Sub
@@ -2604,10 +2598,8 @@ Imports System.ComponentModel
             ''' <remarks></remarks>
             Public Shadows Sub Add(ByVal ParamArray oDesignerInfos() As DesignerInfo)
                 If (oDesignerInfos IsNot Nothing AndAlso oDesignerInfos.Length > 0) Then
-                    Dim oTempItem As DesignerInfo
                     For Each oItem As DesignerInfo In oDesignerInfos
-                        oTempItem = oItem
-                        Me.Add(oTempItem)
+                        Me.Add(oItem)
                     Next
                 End If
             End Sub

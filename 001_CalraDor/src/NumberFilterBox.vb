@@ -143,7 +143,7 @@ Public Class NumberFilterBox
         ' Example: three 16-pixel labels give 42, so the markers are 42 high and 9 wide (42 >> 2 =
         ' 10, minus 1).
         Dim iHeight As Integer = Me.labTen.Height + Me.labOne.Height + Me.labNumber.Height - 6
-        m_iWidth = Int((iHeight >> 2)) - 1
+        m_iWidth = (iHeight >> 2) - 1
 
         Me.picLeft.Size = New Size(m_iWidth, iHeight)
         Me.picRight.Size = New Size(m_iWidth, iHeight)
