@@ -633,30 +633,30 @@ Partial Friend Class UM800L
 
         ' Encode HEX Access Password (if any)
         If szAccessPassword IsNot Nothing Then
-            Dim iLenABC As Integer
-            iLenABC = 0
+            Dim iPasswordLen As Integer
+            iPasswordLen = 0
             bAccessPassword = Nothing
             If szAccessPassword.Length > 0 Then
                 bAccessPassword = HexToBytes(szAccessPassword)
                 If bAccessPassword IsNot Nothing Then
-                    iLenABC = bAccessPassword.Length
+                    iPasswordLen = bAccessPassword.Length
                 End If
             End If
             ' An empty password, or one HexToBytes returns Nothing for, is sent as four zero bytes
             ' rather than left out.
-            If (iLenABC = 0) Then ' Padding zero to access password
-                iLenABC = 4 ' Always Length = 4
-                ReDim bAccessPassword(iLenABC - 1)
+            If (iPasswordLen = 0) Then ' Padding zero to access password
+                iPasswordLen = 4 ' Always Length = 4
+                ReDim bAccessPassword(iPasswordLen - 1)
             End If
             ' Any other password length sets the result to False, but the EPC part is still
             ' encoded. Callers must check the return value before sending the buffer.
-            If (iLenABC = 4) Then
-                iLen += iLenABC
+            If (iPasswordLen = 4) Then
+                iLen += iPasswordLen
                 ReDim bParams(iLen - 1)
-                ' 128 is &H80, so the top bit of byte 0 is set only when a 4-byte password
-                ' follows. The low 7 bits stay free for the EPC length or the &H7F marker.
-                bParams(0) = MAX_EEPROM_READ_WRITE_LEN
-                Array.Copy(bAccessPassword, 0, bParams, 1, iLenABC)
+                ' The top bit of byte 0 is set only when a 4-byte password follows. The low
+                ' 7 bits stay free for the EPC length or the &H7F marker.
+                bParams(0) = EPCLEN_PASSWORD_FLAG
+                Array.Copy(bAccessPassword, 0, bParams, 1, iPasswordLen)
             Else ' Invalid Length
                 MakePasswordWithEPCHeader = False
             End If
@@ -668,7 +668,7 @@ Partial Friend Class UM800L
             If (String.Compare(szEPC, PREVIOUS_EPC) = 0) Then
                 ' An all-ones length field (&H7F) takes the place of EPC bytes, so no EPC is
                 ' appended. szEPC must equal PREVIOUS_EPC exactly, including case.
-                bParams(0) = bParams(0) Or &H7F
+                bParams(0) = bParams(0) Or EPCLEN_PREVIOUS_EPC
             Else
                 bEPCs = HexToBytes(szEPC)
                 iEPCLen = 0
@@ -680,7 +680,7 @@ Partial Friend Class UM800L
                     Array.Copy(bEPCs, 0, bParams, iLen, iEPCLen)
                     iLen += iEPCLen
 
-                    bParams(0) = bParams(0) Or (iEPCLen And &H7F) ' >> 1 fix 20091110
+                    bParams(0) = bParams(0) Or (iEPCLen And EPCLEN_LENGTH_MASK) ' >> 1 fix 20091110
 
 
                     Dim bTempParams() As Byte

@@ -16,7 +16,7 @@ Partial Friend Class UM800L
         Dim bIsSuccess As Boolean = False
         Dim oResult As UM800L.MultiResultList = Nothing
 
-        Dim bCmdStep As Byte
+        Dim bReplyCode As Byte
         Dim bIndex As Integer
 
         Dim oGNetPlus As GNetPlus = m_oGNetPlus
@@ -69,19 +69,19 @@ Partial Friend Class UM800L
 
             Dim rCurBank As Integer = -1
             Dim rCurSaH As Integer = 0
-            Dim rCurSaL As Integer = 0
+            Dim iCurDataLen As Integer = 0
 
             Dim rCurData() As Byte = Nothing
 
             For i As Integer = 0 To oGNetPlus.GetReplyValuesCount() - 1
                 bParams = Nothing
 
-                bCmdStep = 21
-                If oGNetPlus.GetReplyValues(i, bCmdStep, bParams, -1, 0) = False OrElse bParams Is Nothing Then
+                bReplyCode = 21
+                If oGNetPlus.GetReplyValues(i, bReplyCode, bParams, -1, 0) = False OrElse bParams Is Nothing Then
                     Continue For
                 End If
 
-                If bCmdStep = 6 Then
+                If bReplyCode = 6 Then
                     If bParams.Length >= 5 Then
                         rSaH = (CInt(bParams(1)) << 8) Or bParams(2)
                         rBank = CInt(bParams(0))
@@ -94,35 +94,35 @@ Partial Friend Class UM800L
                                 oResult.Add(New UM800L.MultiResultItem(CType(rCurBank, Byte), rCurSaH, rCurData))
                                 rCurBank = -1
                                 rCurSaH = 0
-                                rCurSaL = 0
+                                iCurDataLen = 0
                                 rCurData = Nothing
                             End If
 
                             oResult.Add(New UM800L.MultiResultItem(CType(rBank, Byte), rSaH, rLn))
 
                         ElseIf bParams(0) <> &H81 Then
-                            Dim rLn As Integer = CInt(bParams.Length) - 3
-                            If (rCurBank And &H1F) <> (rBank And &H1F) OrElse rSaH <> CInt(rCurSaH + (rCurSaL >> 1)) Then
+                            Dim rLn As Integer = bParams.Length - 3
+                            If (rCurBank And &H1F) <> (rBank And &H1F) OrElse rSaH <> rCurSaH + (iCurDataLen >> 1) Then
                                 If rCurBank <> -1 AndAlso rCurData IsNot Nothing Then
                                     oResult.Add(New UM800L.MultiResultItem(CType(rCurBank, Byte), rCurSaH, rCurData))
                                 End If
                                 rCurData = Nothing
                                 rCurBank = rBank
                                 rCurSaH = rSaH
-                                rCurSaL = 0
+                                iCurDataLen = 0
                             End If
 
-                            ReDim Preserve rCurData(rCurSaL + rLn - 1)
-                            Array.Copy(bParams, 3, rCurData, rCurSaL, rLn)
-                            rCurSaL += rLn
+                            ReDim Preserve rCurData(iCurDataLen + rLn - 1)
+                            Array.Copy(bParams, 3, rCurData, iCurDataLen, rLn)
+                            iCurDataLen += rLn
                         End If
                     End If
-                ElseIf bCmdStep = 21 Then
+                ElseIf bReplyCode = 21 Then
                     ' RESPONSE
-                    If rCurSaL > 0 Then
+                    If iCurDataLen > 0 Then
                         oResult.Add(New UM800L.MultiResultItem(CType(rCurBank, Byte), rCurSaH, rCurData))
                         rCurData = Nothing
-                        rCurSaL = 0
+                        iCurDataLen = 0
                         rCurBank = -1
                     End If
 
@@ -236,7 +236,7 @@ Partial Friend Class UM800L
 
         Dim bIndex As Integer
         Dim bParams() As Byte
-        Dim bCmdStep As Byte
+        Dim bReplyCode As Byte
         Dim iReplyValuesCount As Integer
         Dim iLoop As Integer
 
@@ -273,7 +273,7 @@ Partial Friend Class UM800L
                                 lsTagMemBankList.Add(bParams)
                                 ReDim bParams(0)
                                 bIndex = 1
-                                bParams(0) = 127
+                                bParams(0) = EPCLEN_PREVIOUS_EPC
                             Else
                                 ReDim Preserve bParams(bIndex + iCurrentLength - 1)
 
@@ -281,7 +281,7 @@ Partial Friend Class UM800L
                                 Dim iWordLength As Integer = iCurrentLength >> 1
 
                                 If IsWriteCheckMode = True Then
-                                    bParams(bIndex) = CByte(&H80 Or CByte(nextTagBank.MemBank))
+                                    bParams(bIndex) = CByte(MULTI_WRITE_MEM_BANK_WRITE_CHECK_FLAG Or CByte(nextTagBank.MemBank))
                                 Else
                                     bParams(bIndex) = CByte(nextTagBank.MemBank)
                                 End If
@@ -307,7 +307,7 @@ Partial Friend Class UM800L
                     lsTagMemBankList.Add(bParams)
                 End If
             End If
-            bCmdStep = CByte(lsTagMemBankList.Count > 0)
+            bReplyCode = CByte(lsTagMemBankList.Count > 0)
         End If
 
         If bIsSuccess = True Then
@@ -325,19 +325,19 @@ Partial Friend Class UM800L
                         Exit For
                     End If
                 Else
-                    bCmdStep = 21
+                    bReplyCode = 21
                     For iLoop = 0 To iReplyValuesCount - 1
                         bParams = Nothing
-                        If oGNetPlus.GetReplyValues(iLoop, bCmdStep, bParams, -1, 0) = True AndAlso bParams IsNot Nothing Then
+                        If oGNetPlus.GetReplyValues(iLoop, bReplyCode, bParams, -1, 0) = True AndAlso bParams IsNot Nothing Then
                             Try
-                                If bParams.Length = 1 AndAlso bCmdStep = 21 Then
+                                If bParams.Length = 1 AndAlso bReplyCode = 21 Then
                                     oResult.Add(New UM800L.MultiResultItem(ToUM800LErrorCode(bParams(0))))
                                 Else
                                     Dim eLockMemBank As Gen2.LockMemBank = CType(bParams(0), Gen2.LockMemBank)
                                     Dim iStartAddress As Integer = (CInt(bParams(1)) << 8) Or bParams(2)
                                     Dim iLockCode As Integer = (CInt(bParams(3)) << 8) Or bParams(4)
 
-                                    If bCmdStep = 6 Then
+                                    If bReplyCode = 6 Then
                                         If bParams(0) <> &H81 Then
                                             If (CInt(eLockMemBank) And &H20) <> 0 AndAlso (CInt(eLockMemBank) And &H1F) = 0 Then
                                                 Select Case iStartAddress
@@ -375,9 +375,9 @@ Partial Friend Class UM800L
                     If rLastRead.IsSuccess = True Then
                         With rCurrRead
                             If .IsSuccess = True AndAlso .MemBank = rLastRead.MemBank AndAlso rLastRead.StartWordAddress + rLastRead.WordLength = .StartWordAddress Then
-                                Dim iMemBank As Integer = rLastRead.StartWordAddress
+                                Dim iStartWordAddress As Integer = rLastRead.StartWordAddress
                                 Dim iWordLength As Integer = rLastRead.WordLength + .WordLength
-                                rLastRead = New UM800L.MultiResultItem(.MemBank, iMemBank, iWordLength)
+                                rLastRead = New UM800L.MultiResultItem(.MemBank, iStartWordAddress, iWordLength)
                                 bIsFinalReadItem = False
                             End If
                         End With

@@ -35,7 +35,7 @@ Partial Friend Class UM800L
             ' When the low seven bits of the first parameter byte are not all set, one of the
             ' replies must carry a tag EPC, or the call fails. &H7F and &HFF skip this check,
             ' while &H01 requires it.
-            If (Params(0) And &H7F) <> &H7F Then
+            If (Params(0) And EPCLEN_LENGTH_MASK) <> EPCLEN_PREVIOUS_EPC Then
                 m_oCurrentTag = Nothing
                 bIsCheckTagEPC = True
             End If
@@ -50,11 +50,11 @@ Partial Friend Class UM800L
                         Select Case bReplyCode
                             ' One &H15 reply fails the whole query and stops scanning, even after
                             ' earlier replies succeeded.
-                            Case &H15
+                            Case GNET_NAK
                                 bResult = False
                                 Exit For
 
-                            Case &H6
+                            Case GNET_ACK
                                 If bIsCheckTagEPC Then
                                     Dim bNewTag() As Byte
 
@@ -292,13 +292,13 @@ Partial Friend Class UM800L
         End If
 
         If bResult Then
-            Dim LockInfo As LockTagInfo, ArrayLen As Int32, LockBankMask As Int32 = 0, iOldLen As Int32
+            Dim LockInfo As LockTagInfo, iIndex As Int32, LockBankMask As Int32 = 0, iBankBit As Int32
 
             ' The buffer grows by two bytes per entry, a bank byte and an action byte, after the
             ' password and EPC header.
             ReDim Preserve bTemp(((LockInfos.Length << 1) + iLen) - 1)
-            For ArrayLen = 0 To LockInfos.Length - 1
-                LockInfo = LockInfos(ArrayLen)
+            For iIndex = 0 To LockInfos.Length - 1
+                LockInfo = LockInfos(iIndex)
                 bResult = [Enum].IsDefined(GetType(LockMemBank), LockInfo.MemBank)
                 If bResult Then
                     bResult = bResult And [Enum].IsDefined(GetType(LockAction), LockInfo.LockAction)
@@ -306,12 +306,12 @@ Partial Friend Class UM800L
                 If Not bResult Then Exit For
                 ' Each bank sets one bit in the mask, so bank 2 sets bit value 4. Repeating a bank
                 ' rejects the whole call before anything is sent.
-                iOldLen = 1 << LockInfo.MemBank
-                If (LockBankMask And iOldLen) = 0 Then
+                iBankBit = 1 << LockInfo.MemBank
+                If (LockBankMask And iBankBit) = 0 Then
                     bTemp(iLen) = LockInfo.MemBank
                     bTemp(iLen + 1) = LockInfo.LockAction
                     iLen += 2
-                    LockBankMask = LockBankMask Or iOldLen
+                    LockBankMask = LockBankMask Or iBankBit
                 Else    'Invalid Same Lock Memory Bank
                     bResult = False
                     Exit For

@@ -188,20 +188,19 @@ Partial Friend Class UM800L
         ' for the register. Only the low 16 bits of each value are kept.
         Dim bData(5) As Byte
         Dim bRet As Boolean
-        Dim bStart As Integer = 0
-        Dim bLen As Integer = 1
+        Dim iHighByteIndex As Integer = 0
+        Dim iLowByteIndex As Integer = 1
 
-        ' bStart and bLen only swap the byte order; they are not a start and a length.
         If iStoreInMemory = StoreInMemoryConstants.InRegister Then
-            bStart = 1
-            bLen = 0
+            iHighByteIndex = 1
+            iLowByteIndex = 0
         End If
-        bData(0 + bLen) = CByte(iListeningTime And &HFF)
-        bData(0 + bStart) = CByte((iListeningTime >> 8) And &HFF)
-        bData(2 + bLen) = CByte(iMaxAllocationTime And &HFF)
-        bData(2 + bStart) = CByte((iMaxAllocationTime >> 8) And &HFF)
-        bData(4 + bLen) = CByte(iIdleTime And &HFF)
-        bData(4 + bStart) = CByte((iIdleTime >> 8) And &HFF)
+        bData(0 + iLowByteIndex) = CByte(iListeningTime And &HFF)
+        bData(0 + iHighByteIndex) = CByte((iListeningTime >> 8) And &HFF)
+        bData(2 + iLowByteIndex) = CByte(iMaxAllocationTime And &HFF)
+        bData(2 + iHighByteIndex) = CByte((iMaxAllocationTime >> 8) And &HFF)
+        bData(4 + iLowByteIndex) = CByte(iIdleTime And &HFF)
+        bData(4 + iHighByteIndex) = CByte((iIdleTime >> 8) And &HFF)
 
         If iStoreInMemory = StoreInMemoryConstants.InRegister Then
             bRet = doFrequencyOperation(FrequencyOperationContstants.SetFrequencyHoppingParameters, bData)
@@ -633,7 +632,7 @@ Partial Friend Class UM800L
     ''' <summary>
     ''' Command &amp;H1C reads one chip register; the first reply byte is the value.
     ''' </summary>
-    Private Function ReadRegister(ByVal bRegAddress As Byte, ByRef bReplayValue As Byte) As Boolean
+    Private Function ReadRegister(ByVal bRegAddress As Byte, ByRef bReplyValue As Byte) As Boolean
         Dim bRet As Boolean = False
         With m_oGNetPlus
             If .Query(CByte(&H1C), bRegAddress) Then
@@ -643,7 +642,7 @@ Partial Friend Class UM800L
                 bRet = False
                 Dim bReply() As Byte = Nothing
                 If .GetReplyValue(bReply, -1, 0) Then
-                    bReplayValue = bReply(0)
+                    bReplyValue = bReply(0)
                     bRet = True
                 End If
             End If
@@ -655,10 +654,10 @@ Partial Friend Class UM800L
     ''' Returns -1 on failure and 0 to 255 otherwise, so callers test 0 &lt;= value.
     ''' </summary>
     Private Function GetRFChipRegister(ByVal iAddress As Integer) As Integer
-        Dim iRegisterValue As Byte
+        Dim bRegisterValue As Byte
         Dim iRet As Integer = -1
-        If ReadRegister(iAddress And &HFF&, iRegisterValue) Then
-            iRet = iRegisterValue
+        If ReadRegister(iAddress And &HFF&, bRegisterValue) Then
+            iRet = bRegisterValue
         End If
 
         Return iRet

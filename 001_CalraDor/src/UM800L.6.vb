@@ -416,10 +416,10 @@ Partial Class UM800L
         Dim byCommands As Byte() = New Byte(1) {}
         ' Modes above 4 fall back to Auto. Modes below 3 take no antenna, so the antenna byte is
         ' forced to 0 and only modes 3 and 4 carry the caller's antenna.
-        If bMode > 4 Then
+        If bMode > SelectAntennaModes.SetAntennaWithAuto Then
             bMode = SelectAntennaModes.Auto
         End If
-        If bMode < 3 Then
+        If bMode < SelectAntennaModes.SetAntenna Then
             bAntenna = 0
         End If
         ' The antenna byte goes before the mode byte.
@@ -503,7 +503,7 @@ Partial Class UM800L
 
         Dim iDataLen As Integer = 0
         Dim bResult As TagDataWithHeaderResult
-        Dim iCmds As Byte()
+        Dim byCmds As Byte()
         Dim szEPCData As String = Nothing
         Dim bErrCode As UM800LErrorCode
         Dim iDataHeader As Integer = -1
@@ -514,17 +514,17 @@ Partial Class UM800L
             ' Only 0 (the current tag) and 127 (the previous tag) are accepted. Any other value,
             ' or empty data, returns PARAMETER without sending anything.
             Select Case bEPCLen
-                Case 0, 127
-                    ReDim iCmds(0 To iDataLen + 2 - 1)
-                    iCmds(0) = bEPCLen
-                    iCmds(1) = bDataType
-                    Array.Copy(bTagDatas, 0, iCmds, 2, iDataLen)
+                Case 0, EPCLEN_PREVIOUS_EPC
+                    ReDim byCmds(0 To iDataLen + 2 - 1)
+                    byCmds(0) = bEPCLen
+                    byCmds(1) = bDataType
+                    Array.Copy(bTagDatas, 0, byCmds, 2, iDataLen)
                     ' For DataWithHeader the first data byte is the header, and it is reported
                     ' back in the result.
                     If bDataType = TagDataTypeConstants.DataWithHeader Then
                         iDataHeader = bTagDatas(0)
                     End If
-                    If m_oGNetPlus.Query(UM800LCommandConstants.WriteTagData, iCmds, -1, 0, 0, 0, -1) = True Then
+                    If m_oGNetPlus.Query(UM800LCommandConstants.WriteTagData, byCmds, -1, 0, 0, 0, -1) = True Then
                         Dim byReplyDatas As Byte() = Nothing
                         ' Success depends only on the query. The EPC in the reply is optional, so
                         ' an empty reply still succeeds and gives a Nothing EPC.
@@ -563,7 +563,7 @@ Partial Class UM800L
         Dim bEPCLen As Byte = 0
         ' 127 selects the previous tag and 0 the current tag. These are the only two values the
         ' private overload accepts.
-        If bIsPreviousTag Then bEPCLen = 127
+        If bIsPreviousTag Then bEPCLen = EPCLEN_PREVIOUS_EPC
         Return WriteTagDataEx(bEPCLen, bTagDataType, bTagDatas)
     End Function
 
@@ -580,9 +580,8 @@ Partial Class UM800L
                         ) As TagDataResult
         Dim bResult As TagDataResult
         If bIsResultWithTID Then
-            ' Bit 7 of the data type carries the bIsResultWithTID flag. MAX_EEPROM_READ_WRITE_LEN
-            ' is &H80, so here it works as that bit, not as a length.
-            bTagDataType = bTagDataType Or MAX_EEPROM_READ_WRITE_LEN
+            ' Bit 7 of the data type carries the bIsResultWithTID flag.
+            bTagDataType = bTagDataType Or REPLY_TAG_DATA_WITH_TID
         Else
             bTagDataType = bTagDataType And &H7F
         End If
@@ -608,7 +607,7 @@ Partial Class UM800L
                         , ByVal bTagDatas As Byte() _
                         ) As TagDataResult
         Dim bEPCLen As Byte = 0
-        If bIsPreviousTag Then bEPCLen = 127
+        If bIsPreviousTag Then bEPCLen = EPCLEN_PREVIOUS_EPC
         Return WriteTagData(bEPCLen, True, bTagDataType, bTagDatas)
     End Function
 
@@ -623,7 +622,7 @@ Partial Class UM800L
                         , ByVal szTagData As String _
                         ) As TagDataResult
         Dim bEPCLen As Byte = 0
-        If bIsPreviousTag Then bEPCLen = 127
+        If bIsPreviousTag Then bEPCLen = EPCLEN_PREVIOUS_EPC
         ' Nothing text becomes Nothing bytes, which the write rejects with PARAMETER.
         Return WriteTagData(bEPCLen, True, bTagDataType, TextToBytes(szTagData))
     End Function
@@ -640,7 +639,7 @@ Partial Class UM800L
 
         Dim byResult As Byte() = Nothing
         Dim byCommands As Byte() = New Byte(1) {}
-        Dim iResult As TagDataWithHeaderResult
+        Dim oResult As TagDataWithHeaderResult
 
         Dim szEPCData As String = Nothing
         Dim bErrCode As UM800LErrorCode
@@ -715,14 +714,14 @@ Partial Class UM800L
         End If
 
         If bErrCode = UM800LErrorCode.SUCCESS Then
-            iResult = New TagDataWithHeaderResult _
+            oResult = New TagDataWithHeaderResult _
                     (bDataType, iDataHeader, byResult, byDataWithHeaderHeader, szEPCData)
         Else
-            iResult = New TagDataWithHeaderResult _
+            oResult = New TagDataWithHeaderResult _
                                 (bDataType, bErrCode)
         End If
 
-        Return iResult
+        Return oResult
     End Function
     Public Overloads Function ReadTagDataEx _
                         (ByVal bIsPreviousTag As Boolean _
@@ -730,7 +729,7 @@ Partial Class UM800L
                             ) As TagDataResult
         Dim bEPCLen As Byte = 0
         ' 127 selects the previous tag and 0 the current tag, as for writes.
-        If bIsPreviousTag Then bEPCLen = 127
+        If bIsPreviousTag Then bEPCLen = EPCLEN_PREVIOUS_EPC
         Return ReadTagDataEx(bEPCLen, bTagDataType)
 
     End Function
@@ -744,7 +743,7 @@ Partial Class UM800L
                                 ) As TagDataResult
         Dim bResult As TagDataResult
         If bIsResultWithTID Then
-            bTagDataType = bTagDataType Or MAX_EEPROM_READ_WRITE_LEN
+            bTagDataType = bTagDataType Or REPLY_TAG_DATA_WITH_TID
         Else
             bTagDataType = bTagDataType And &H7F
         End If
@@ -772,7 +771,7 @@ Partial Class UM800L
                                 ByVal bTagDataType As TagDataTypeConstants _
                                 ) As TagDataResult
         Dim bEPCLen As Byte = 0
-        If bIsPreviousTag Then bEPCLen = 127
+        If bIsPreviousTag Then bEPCLen = EPCLEN_PREVIOUS_EPC
 
         Return ReadTagData(bEPCLen, True, bTagDataType)
     End Function

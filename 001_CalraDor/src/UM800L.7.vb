@@ -322,11 +322,11 @@ Partial Friend Class UM800L
         ''' give the non-lock run (0,4), the lock run (6,1) and the gap (4,2).
         ''' </summary>
         Public Shared Function [ToMemBankRange](ByVal bMemBank As Gen2.MemBank, ByVal oResultList As Generic.List(Of MultiResultItem)) As Gen2.MemBankRange
-            Dim oNGList As New Generic.List(Of Gen2.MemBankDataInfo)()
+            Dim oInvalidDataList As New Generic.List(Of Gen2.MemBankDataInfo)()
             Dim oLockRanges As New Generic.List(Of Gen2.MemBankDataInfo)()
             Dim oNonLockRanges As New Generic.List(Of Gen2.MemBankDataInfo)()
             Dim iHiRangeAddress As Integer
-            Dim iLoRangeAddress As Integer
+            Dim iFirstWordAddress As Integer
 
             Dim oPrevNonLockRange As Gen2.MemBankDataInfo = Nothing
             Dim oPrevLockRange As Gen2.MemBankDataInfo = Nothing
@@ -336,25 +336,25 @@ Partial Friend Class UM800L
             Dim iPrevIdx As Integer
             Dim iPrevLen As Integer
             Dim bIsExistsMemBank As Boolean = False
-            Dim iMaxLen As Integer
+            Dim iLastWordAddress As Integer
             Dim oInternalDatas As Byte() = Nothing
             If (oResultList IsNot Nothing) Then
                 ' The high mark starts at 0, so the space before the first item counts as a gap. A
                 ' first item at word 3 records the gap (0,3).
                 iHiRangeAddress = 0
-                iLoRangeAddress = Integer.MaxValue
+                iFirstWordAddress = Integer.MaxValue
                 For Each oItem As MultiResultItem In oResultList
                     If (oItem.IsSuccess) AndAlso (oItem.[MemBank] = bMemBank) Then
                         iIdx = oItem.StartWordAddress
                         iLen = oItem.WordLength
-                        If (iLoRangeAddress > iIdx) Then
-                            iLoRangeAddress = iIdx
+                        If (iFirstWordAddress > iIdx) Then
+                            iFirstWordAddress = iIdx
                         End If
 
                         ' Only a forward jump records a gap. An item starting at or below the
                         ' previous end records nothing.
                         If (iHiRangeAddress < iIdx) Then
-                            oNGList.Add(New Gen2.MemBankDataInfo(iHiRangeAddress, iIdx - iHiRangeAddress))
+                            oInvalidDataList.Add(New Gen2.MemBankDataInfo(iHiRangeAddress, iIdx - iHiRangeAddress))
                         End If
                         iHiRangeAddress = iIdx + iLen
 
@@ -418,19 +418,19 @@ Partial Friend Class UM800L
             End If
 
             ' -1 marks that no successful item of this bank was found.
-            If (iLoRangeAddress = Integer.MaxValue) Then
-                iLoRangeAddress = -1
+            If (iFirstWordAddress = Integer.MaxValue) Then
+                iFirstWordAddress = -1
             End If
 
             ' This is the highest word index held in the buffer: 14 bytes give 6, and no data
             ' gives -1.
             If (oInternalDatas IsNot Nothing) Then
-                iMaxLen = ((oInternalDatas.Length >> 1) - 1)
+                iLastWordAddress = ((oInternalDatas.Length >> 1) - 1)
             Else
-                iMaxLen = -1
+                iLastWordAddress = -1
             End If
 
-            Return New Gen2.MemBankRange(bMemBank, bIsExistsMemBank, iLoRangeAddress, iMaxLen, oNonLockRanges, oLockRanges, oNGList, oInternalDatas)
+            Return New Gen2.MemBankRange(bMemBank, bIsExistsMemBank, iFirstWordAddress, iLastWordAddress, oNonLockRanges, oLockRanges, oInvalidDataList, oInternalDatas)
         End Function
 
         ''' <summary>

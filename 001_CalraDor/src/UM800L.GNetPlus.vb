@@ -675,10 +675,10 @@ Partial Friend Class UM800L
     Public Function RadioTestStop() As Boolean
         Dim bBuffer(0 To 1) As Byte
         bBuffer(0) = 1
-        bBuffer(1) = 0
+        bBuffer(1) = RADIO_TEST_MODE_STOP
         ' Command 0xF0 frames start with 1 for RF control. The second byte picks the test: 0
         ' stop, 1 continuous wave, 2 modulation, 3 hopping.
-        Return m_oGNetPlus.Query(&HF0, bBuffer)
+        Return m_oGNetPlus.Query(UE600_CMD_TEST, bBuffer)
     End Function
 
     Public Function RadioTestContinuousWave(ByVal dblFrequencyMHz As Double) As Boolean
@@ -696,21 +696,21 @@ Partial Friend Class UM800L
             Case 0 To 255
                 Dim bBuffer(0 To 3 - 1) As Byte
                 bBuffer(0) = 1 'RF CONTROL FUNCTION
-                bBuffer(1) = 1  'TEST CW
+                bBuffer(1) = RADIO_TEST_MODE_CONTINUOUS_WAVE  'TEST CW
                 bBuffer(2) = CByte(iFrequencyKHzOrIndex And &HFF)
-                bRet = m_oGNetPlus.Query(&HF0, bBuffer)
+                bRet = m_oGNetPlus.Query(UE600_CMD_TEST, bBuffer)
             Case UHF_FREQUENCY_MIN_KHZ To UHF_FREQUENCY_MAX_KHZ
 
                 Dim bBuffer(0 To 5 - 1) As Byte
                 Dim iFreqency As Integer = iFrequencyKHzOrIndex
                 bBuffer(0) = 1
-                bBuffer(1) = 1
+                bBuffer(1) = RADIO_TEST_MODE_CONTINUOUS_WAVE
                 ' The frequency in kHz goes out as three bytes, high byte first. For example,
                 ' 915.25 MHz = 915250 = 0x0DF732 is sent as 0D F7 32.
                 bBuffer(2) = CByte((iFreqency And &HFF0000) >> 16)
                 bBuffer(3) = CByte((iFreqency And &HFF00) >> 8)
                 bBuffer(4) = CByte((iFreqency And &HFF))
-                bRet = m_oGNetPlus.Query(&HF0, bBuffer)
+                bRet = m_oGNetPlus.Query(UE600_CMD_TEST, bBuffer)
         End Select
 
         Return bRet
@@ -720,7 +720,7 @@ Partial Friend Class UM800L
         Dim bBuffer(0 To 5 - 1) As Byte
         Dim iFreqency As Integer = dblFrequencyMHz * 1000
         bBuffer(0) = 1
-        bBuffer(1) = 2
+        bBuffer(1) = RADIO_TEST_MODE_MODULATION
         ' This frame sends the frequency low byte first, so 915250 kHz goes out as 32 F7 0D.
         ' The continuous-wave frame sends it high byte first.
         bBuffer(2) = iFreqency And &HFF
@@ -730,7 +730,7 @@ Partial Friend Class UM800L
         '0=non modulation
         '1=Asc("V")
         '2-11=user defined
-        Return m_oGNetPlus.Query(&HF0, bBuffer)
+        Return m_oGNetPlus.Query(UE600_CMD_TEST, bBuffer)
     End Function
 
     Public Function RadioTestModulation(ByVal iFrequencyIndex As Integer) As Boolean
@@ -740,9 +740,9 @@ Partial Friend Class UM800L
         Select Case iFrequencyIndex
             Case 0 To 255
                 bBuffer(0) = 1
-                bBuffer(1) = 2
+                bBuffer(1) = RADIO_TEST_MODE_MODULATION
                 bBuffer(2) = CByte(iFrequencyIndex And &HFF)
-                bRet = m_oGNetPlus.Query(&HF0, bBuffer)
+                bRet = m_oGNetPlus.Query(UE600_CMD_TEST, bBuffer)
 
             Case UHF_FREQUENCY_MIN_KHZ To UHF_FREQUENCY_MAX_KHZ
                 ' Dividing by 1000 gives a Double, so this calls the MHz overload instead of
@@ -758,8 +758,8 @@ Partial Friend Class UM800L
     Public Function RadioTestHopping() As Boolean
         Dim bBuffer(0 To 2 - 1) As Byte
         bBuffer(0) = 1
-        bBuffer(1) = 3
-        Return m_oGNetPlus.Query(&HF0, bBuffer)
+        bBuffer(1) = RADIO_TEST_MODE_HOPPING
+        Return m_oGNetPlus.Query(UE600_CMD_TEST, bBuffer)
     End Function
 #End Region
 #Region "GPIO"
@@ -822,7 +822,7 @@ Partial Friend Class UM800L
                             bCmdFrame(iOffset + 1) = .Config
                         End With
                     Next
-                    bRet = m_oGNetPlus.Query(&HDC, bCmdFrame)
+                    bRet = m_oGNetPlus.Query(UM800LCommandConstants.GPIO, bCmdFrame)
                 End If
                 ' The read-back uses the set mode plus 2. It only runs when that value is
                 ' GetMaxPinNo or GetAllPinConfig.
@@ -841,7 +841,7 @@ Partial Friend Class UM800L
                     ' The cached counts are cleared first, so a failed query leaves them at 0.
                     m_iGPIOMaxPins = 0
                     m_bGPIOMaxPinNo = 0
-                    If m_oGNetPlus.Query(&HDC, bCmdFrame) Then
+                    If m_oGNetPlus.Query(UM800LCommandConstants.GPIO, bCmdFrame) Then
                         If m_oGNetPlus.GetReplyValue(bBuffer2) Then
                             ' Replies with fewer than 14 entries are rejected.
                             If bBuffer2 IsNot Nothing AndAlso bBuffer2.Length >= GPIO_DEFAULT_MAX_PINS Then
