@@ -69,7 +69,7 @@ Friend Class GNetTCPClient
 
     Public Const WITH_TIMEOUT_FLAG As Byte = &H40
 
-    Private m_bOneByteReplay As Byte
+    Private m_bOneByteReply As Byte
 
     Private m_iSendCMDStatus As SendCmdStepConstants = SendCmdStepConstants.Idle
 
@@ -81,7 +81,7 @@ Friend Class GNetTCPClient
 
     Protected Overrides Sub fireOnReceive(ByVal iBytesToReceive As Integer, ByVal bBuffer() As Byte)
         Dim iReceiveTickCount As Integer = Environment.TickCount
-        Dim iBuffer As New List(Of Byte)
+        Dim oPlainBytes As New List(Of Byte)
         Dim oRxBufferList As List(Of Byte()) = Nothing
         Dim bTempBuffer As Byte()
         Dim bIsOnReceive As Boolean
@@ -98,7 +98,7 @@ Friend Class GNetTCPClient
                     ' The first byte of a chunk arriving with no partial frame is kept for
                     ' SendGNetCMD, which reads an ACK there as a single-byte reply. This runs
                     ' after the 3000 ms reset, so a stale partial frame does not hide it.
-                    m_bOneByteReplay = bBuffer(0)
+                    m_bOneByteReply = bBuffer(0)
                 End If
             End If
 
@@ -158,7 +158,7 @@ Friend Class GNetTCPClient
                                 Else
                                     ' Bytes outside any frame are collected and passed to the base
                                     ' class as plain received data.
-                                    iBuffer.Add(bOneByte)
+                                    oPlainBytes.Add(bOneByte)
                                 End If
                             Else
                                 If m_bRxBuffer(0) = ASC_SOH Then
@@ -169,13 +169,13 @@ Friend Class GNetTCPClient
                                         Dim iPackageDataLength As Integer = m_bRxBuffer(PACKAGE_DATA_LENGTH)
                                         ' A binary frame is complete at data length + 6 bytes:
                                         ' SOH, address, code, length, data and two CRC bytes.
-                                        If m_iRxBufferCount >= iPackageDataLength + 6 Then
+                                        If m_iRxBufferCount >= iPackageDataLength + PACKAGE_HEADER_SIZE Then
                                             ' The CRC covers address, code, length and data (data
                                             ' length + 3 bytes from offset 1) and is stored high
                                             ' byte first after the data. With a length of 2 the
                                             ' frame is 8 bytes, the CRC runs over bytes 1 to 5 and
                                             ' is read from bytes 6 and 7.
-                                            If GNetTCPClient.GNetPlusCRC16(m_bRxBuffer, 1, 6 + iPackageDataLength - 2 - 1) = (CInt(m_bRxBuffer(PACKAGE_CRC16_HIGH + iPackageDataLength)) << 8 Or CInt(m_bRxBuffer(PACKAGE_CRC16_LOW + iPackageDataLength))) Then
+                                            If GNetTCPClient.GNetPlusCRC16(m_bRxBuffer, PACKAGE_ADDRESS, PACKAGE_HEADER_SIZE + iPackageDataLength - PACKAGE_CRC16_SIZE - 1) = (CInt(m_bRxBuffer(PACKAGE_CRC16_HIGH + iPackageDataLength)) << 8 Or CInt(m_bRxBuffer(PACKAGE_CRC16_LOW + iPackageDataLength))) Then
                                                 bTempBuffer = New Byte(m_iRxBufferCount - 1) {}
 
                                                 Array.Copy(m_bRxBuffer, 0, bTempBuffer, 0, m_iRxBufferCount)
@@ -194,7 +194,7 @@ Friend Class GNetTCPClient
                                     ' as plain data, and a binary frame starts with this SOH.
                                     If bOneByte = ASC_SOH Then
                                         For iBufferIndex As Integer = 0 To m_iRxBufferCount - 1
-                                            iBuffer.Add(m_bRxBuffer(iBufferIndex))
+                                            oPlainBytes.Add(m_bRxBuffer(iBufferIndex))
                                         Next
                                         m_bRxBuffer(0) = bOneByte
                                         m_iRxBufferCount = 1
@@ -222,7 +222,7 @@ Friend Class GNetTCPClient
                 ' waiting SendGNetCMD is therefore released only when that chunk was one byte, and
                 ' the first byte of a chunk that arrived with no partial frame was ACK or NAK.
                 If Me.m_iSendCMDStatus = SendCmdStepConstants.Waiting Then
-                    Select Case m_bOneByteReplay
+                    Select Case m_bOneByteReply
                         Case ASC_ACK, ASC_NAK
                             If iBytesToReceive = 1 Then
                                 m_oSendCmdWait.Set()
@@ -230,10 +230,10 @@ Friend Class GNetTCPClient
                     End Select
                 End If
 
-                If iBuffer.Count > 0 Then
-                    Dim bData As Byte() = iBuffer.ToArray()
-                    MyBase.fireOnReceive(iBuffer.Count, bData)
-                    iBuffer.Clear()
+                If oPlainBytes.Count > 0 Then
+                    Dim bData As Byte() = oPlainBytes.ToArray()
+                    MyBase.fireOnReceive(oPlainBytes.Count, bData)
+                    oPlainBytes.Clear()
                 End If
 
                 iReceiveTickCount = Environment.TickCount
@@ -693,7 +693,7 @@ Friend Class GNetTCPClient
                     m_bGNetBuffer = Nothing
                     ' Cleared before sending, so a single-byte reply to an earlier command is not
                     ' read as this one's ACK.
-                    m_bOneByteReplay = CByte(NULL_PADDING)
+                    m_bOneByteReply = CByte(NULL_PADDING)
 
                     ' Reset before sending, so a reply arriving during AsyncSend still releases
                     ' the wait.
@@ -743,7 +743,7 @@ Friend Class GNetTCPClient
                             ' one, szResult is the text after STX with the trailing CR included,
                             ' and success needs it to start with "A".
                             If iReceiveCount = 0 Then
-                                If m_bOneByteReplay = ASC_ACK Then
+                                If m_bOneByteReply = ASC_ACK Then
                                     bReturn = True
                                 End If
                             Else

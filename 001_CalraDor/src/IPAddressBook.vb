@@ -263,31 +263,31 @@ Friend Class IPAddressBook
         End Sub
 
         Public Sub New(ByVal oIPAddress As IPAddress, ByVal iPort As Integer, ByVal iProtocol As ProtocolType)
-            MyBase.New(-1, Nothing, oIPAddress, iPort, Nothing, iProtocol)
+            MyBase.New(INTERFACE_INDEX_INVALID, Nothing, oIPAddress, iPort, Nothing, iProtocol)
         End Sub
 
         Public Sub New(ByVal szEndPointName As String, ByVal oIPAddress As IPAddress, ByVal iPort As Integer, ByVal iProtocol As ProtocolType)
-            MyBase.New(-1, szEndPointName, oIPAddress, iPort, Nothing, iProtocol)
+            MyBase.New(INTERFACE_INDEX_INVALID, szEndPointName, oIPAddress, iPort, Nothing, iProtocol)
         End Sub
 
         Public Sub New(ByVal szEndPointName As String, ByVal oIPAddress As IPAddress, ByVal iPort As Integer, ByVal oMACAddress As PhysicalAddress, ByVal iProtocol As ProtocolType)
-            MyBase.New(-1, szEndPointName, oIPAddress, iPort, oMACAddress, iProtocol)
+            MyBase.New(INTERFACE_INDEX_INVALID, szEndPointName, oIPAddress, iPort, oMACAddress, iProtocol)
         End Sub
 
         Public Sub New(ByVal oIPAddress As IPAddress, ByVal iProtocol As ProtocolType)
-            MyBase.New(-1, Nothing, oIPAddress, 1001, Nothing, iProtocol)
+            MyBase.New(INTERFACE_INDEX_INVALID, Nothing, oIPAddress, DEFAULT_PORT, Nothing, iProtocol)
         End Sub
 
         Public Sub New(ByVal szEndPointName As String, ByVal oIPAddress As IPAddress, ByVal iProtocol As ProtocolType)
-            MyBase.New(-1, szEndPointName, oIPAddress, 1001, Nothing, iProtocol)
+            MyBase.New(INTERFACE_INDEX_INVALID, szEndPointName, oIPAddress, DEFAULT_PORT, Nothing, iProtocol)
         End Sub
 
         Public Sub New(ByVal szEndPointName As String, ByVal oIPAddress As IPAddress, ByVal oMACAddress As PhysicalAddress, ByVal iProtocol As ProtocolType)
-            MyBase.New(-1, szEndPointName, oIPAddress, 1001, oMACAddress, iProtocol)
+            MyBase.New(INTERFACE_INDEX_INVALID, szEndPointName, oIPAddress, DEFAULT_PORT, oMACAddress, iProtocol)
         End Sub
 
         Protected Sub New(ByVal oIPAndName As NetCommPort.IPAndName, ByVal iPort As Integer, ByVal oMACAddress As PhysicalAddress, ByVal iProtocol As ProtocolType)
-            MyBase.New(-1, oIPAndName.Name, oIPAndName.IP, iPort, oMACAddress, iProtocol)
+            MyBase.New(INTERFACE_INDEX_INVALID, oIPAndName.Name, oIPAndName.IP, iPort, oMACAddress, iProtocol)
         End Sub
 
         Public Sub New(ByVal szAddressName As String, ByVal iPort As Integer, ByVal oMACAddress As PhysicalAddress, ByVal iProtocol As ProtocolType)
@@ -295,7 +295,7 @@ Friend Class IPAddressBook
         End Sub
 
         Public Sub New()
-            MyBase.New(-1, Nothing, IPAddress.Loopback, 1001, Nothing, ProtocolType.Tcp)
+            MyBase.New(INTERFACE_INDEX_INVALID, Nothing, IPAddress.Loopback, DEFAULT_PORT, Nothing, ProtocolType.Tcp)
         End Sub
 
         Public Shadows Property Name() As String

@@ -291,7 +291,7 @@ Friend Class NetDeviceManager
         If 1 < iDetectCount Then
             iTimeInterval = SEARCH_DEVICE_INTERVAL
             ' A non-positive timeout keeps the default 1000 ms interval.
-            If NO_ERROR < iTimeout Then iTimeInterval = CInt(iTimeout / iDetectCount)
+            If 0 < iTimeout Then iTimeInterval = CInt(iTimeout / iDetectCount)
         Else
             iTimeInterval = iTimeout
             iTimeout = NET_DEVICE_DETECT_COUNT_INFINITE

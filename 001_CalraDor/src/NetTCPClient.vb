@@ -227,18 +227,18 @@ Friend Class NetTCPClient
     Public Function AsyncConnect(szAddress As String) As Boolean
         Dim bReturn As Boolean = False
         Try
-            Dim iPort As Integer = 1001
-            Dim iPostStart As Integer = szAddress.IndexOf("]:")
-            If iPostStart > 0 Then
-                iPostStart += 1
+            Dim iPort As Integer = NetCommPort.DEFAULT_PORT
+            Dim iPortSeparator As Integer = szAddress.IndexOf("]:")
+            If iPortSeparator > 0 Then
+                iPortSeparator += 1
             Else
-                iPostStart = szAddress.IndexOf(":"c)
+                iPortSeparator = szAddress.IndexOf(":"c)
             End If
-            If iPostStart > 0 Then
-                If Integer.TryParse(szAddress.Substring(iPostStart + 1), iPort) Then
-                    szAddress = szAddress.Substring(0, iPostStart)
+            If iPortSeparator > 0 Then
+                If Integer.TryParse(szAddress.Substring(iPortSeparator + 1), iPort) Then
+                    szAddress = szAddress.Substring(0, iPortSeparator)
                 Else
-                    iPort = 1001
+                    iPort = NetCommPort.DEFAULT_PORT
                 End If
             End If
             Dim oIPAdd As System.Net.IPAddress = Nothing
