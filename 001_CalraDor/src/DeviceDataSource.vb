@@ -324,16 +324,16 @@ Friend Class DeviceDataSource
     Private Sub DoubleToByteBit(ByRef dblValue As Double, _
                                 ByRef iByte As Integer, _
                                 ByRef iBit As Integer)
-        Dim iIntValue As Double = Int(dblValue)
-        iByte = CInt(iIntValue)
-        If iIntValue = dblValue Then
+        Dim dblWholePart As Double = Int(dblValue)
+        iByte = CInt(dblWholePart)
+        If dblWholePart = dblValue Then
             iBit = 0
         Else
             ' The fraction after the point is the bit number, read as one decimal digit. 4.5 gives
             ' (0.5 + 0.09) * 10 = 5.9, truncated to 5. The added 0.09 stops a fraction stored just
             ' under its tenth (0.29999 for 4.3) from truncating to the digit below. And 7 wraps 8
             ' and 9 to bits 0 and 1, so 4.8 addresses bit 0 of register 4.
-            iBit = CInt(Int((dblValue - iIntValue + 0.09) * 10)) And 7
+            iBit = CInt(Int((dblValue - dblWholePart + 0.09) * 10)) And 7
         End If
     End Sub
 

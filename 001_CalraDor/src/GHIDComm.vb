@@ -23,7 +23,7 @@ Friend Class GHIDComm
 	Private m_szPortNameFormat As String = Nothing
 	Private m_bIsCommInPS2 As Boolean
 	Private m_szSettings As String
-	Private m_szPorNameList As New Dictionary(Of String, String)
+	Private m_oPortNameList As New Dictionary(Of String, String)
 	Public Event OnComm As IMSComm.OnCommEventHandler Implements IMSComm.OnComm
 	Public Event OnPort As IMSComm.OnPortEventHandler Implements IMSComm.OnPort
 
@@ -98,7 +98,7 @@ Friend Class GHIDComm
 					' The pair is stored so a later removal can report the same display name.
 					' An earlier entry for the port is replaced, so Add cannot fail on a
 					' duplicate key.
-					With m_szPorNameList
+					With m_oPortNameList
 						If (0 < .Count AndAlso .ContainsKey(szPortName)) Then
 							.Remove(szPortName)
 						End If
@@ -439,7 +439,7 @@ Friend Class GHIDComm
 				szPortName = e.DeviceName
 				' On removal the remembered display name is reported and its entry dropped. A
 				' port never named is reported by its raw name.
-				With m_szPorNameList
+				With m_oPortNameList
 					If (0 < .Count AndAlso .ContainsKey(szPortName)) Then
 						Dim sz As String
 						sz = szPortName

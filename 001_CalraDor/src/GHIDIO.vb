@@ -2076,7 +2076,7 @@ Friend Class GHIDIO
             Dim bResults() As Byte
             Dim bCommand(0 To 2) As Byte
             Dim iCmdLen As Integer
-            Dim iOffsetSF As Integer
+            Dim iChunkAddress As Integer
             Dim I As Integer
 
             For I = 0 To iLength - 1 Step iMaxReadLen
@@ -2084,9 +2084,9 @@ Friend Class GHIDIO
                 If iCmdLen > iMaxReadLen Then
                     iCmdLen = iMaxReadLen
                 End If
-                iOffsetSF = iRegister + I
-                bCommand(0) = CByte(iOffsetSF And &HFF)
-                bCommand(1) = CByte(iOffsetSF >> 8 And &HFF)
+                iChunkAddress = iRegister + I
+                bCommand(0) = CByte(iChunkAddress And &HFF)
+                bCommand(1) = CByte(iChunkAddress >> 8 And &HFF)
                 bCommand(2) = CByte(iCmdLen)
                 bResults = Nothing
                 bResult = SendHIDCMD(&H9, bCommand, bResults)
@@ -2118,7 +2118,7 @@ Friend Class GHIDIO
             Dim iMaxSendLen As Integer = m_iMaxCommandDataSize - 3
             Dim bCommand(0 To iMaxSendLen + 3 - 1) As Byte
             Dim iCmdLen As Integer
-            Dim iOffsetSF As Integer
+            Dim iChunkAddress As Integer
             Dim I As Integer
 
             For I = 0 To iLength - 1 Step iMaxSendLen
@@ -2136,9 +2136,9 @@ Friend Class GHIDIO
                     bResult = False
                     Exit For
                 End If
-                iOffsetSF = iRegister + I
-                bCommand(0) = CByte(iOffsetSF And &HFF)
-                bCommand(1) = CByte(iOffsetSF >> 8 And &HFF)
+                iChunkAddress = iRegister + I
+                bCommand(0) = CByte(iChunkAddress And &HFF)
+                bCommand(1) = CByte(iChunkAddress >> 8 And &HFF)
                 bCommand(2) = CByte(iCmdLen)
 
                 Array.Copy(bBuffer, iOffset + I, bCommand, 3, iCmdLen)

@@ -111,17 +111,13 @@ Friend Class UHF860DeviceSettings
         Public Overrides Function ToOriginal( _
                     ByVal Value As Long) As Long
 
-            Dim iValue As Integer = CInt(Value)
-
-            Return Me.ToOriginal(iValue)
+            Return Me.ToOriginal(CInt(Value))
         End Function
 
         Public Overrides Function ToValue( _
                     ByVal RegisterValue As Long) As Long
 
-            Dim iRegisterValue As Integer = CInt(RegisterValue)
-
-            Return Me.ToValue(iRegisterValue)
+            Return Me.ToValue(CInt(RegisterValue))
         End Function
 
     End Class

@@ -768,7 +768,7 @@ Friend MustInherit Class UHFDeviceSettingsBase
         ''' Signed values come only from the Integer and Long overloads.
         ''' </summary>
         Public Overrides Function ToValue(ByVal Original As Byte) As Byte
-            Return CByte(CInt(SByteToInteger(Original)) And Byte.MaxValue)
+            Return CByte(SByteToInteger(Original) And Byte.MaxValue)
         End Function
         ''' <summary>
         ''' CByte throws OverflowException when Original is outside 0..255, so the raw value must
@@ -1520,7 +1520,7 @@ Friend MustInherit Class UHFDeviceSettingsBase
                     ' {&HF6,0,0,0} = 246 and converted to -10.
                     iResult = BitConverter.ToInt32(.Bytes(iIndex, 4), 0)
                 End With
-                iResult = CInt(Me.ValueConverter.ToValue(iResult))
+                iResult = Me.ValueConverter.ToValue(iResult)
                 With Me.ValueInfo
                     If (iResult < .MinValue) OrElse (iResult > .MaxValue) Then
                         iResult = BitConverter.ToInt32(BitConverter.GetBytes(.DefaultValue), 0)
@@ -1534,7 +1534,7 @@ Friend MustInherit Class UHFDeviceSettingsBase
                         Value = BitConverter.ToInt32(BitConverter.GetBytes(.DefaultValue), 0)
                     End If
                 End With
-                Value = CInt(Me.ValueConverter.ToOriginal(Value))
+                Value = Me.ValueConverter.ToOriginal(Value)
                 Dim oBytes As Byte() = System.BitConverter.GetBytes(Value)
                 Me.Bytes(iIndex, oBytes.Length) = oBytes
             End Set
@@ -1545,7 +1545,7 @@ Friend MustInherit Class UHFDeviceSettingsBase
                 With Me
                     lResult = BitConverter.ToInt64(.Bytes(iIndex, 8), 0)
                 End With
-                lResult = CLng(Me.ValueConverter.ToValue(lResult))
+                lResult = Me.ValueConverter.ToValue(lResult)
                 With Me.ValueInfo
                     ' Unlike the narrower widths, the default is used unmasked here.
                     If (lResult < .MinValue) OrElse (lResult > .MaxValue) Then
@@ -1560,7 +1560,7 @@ Friend MustInherit Class UHFDeviceSettingsBase
                         Value = .DefaultValue
                     End If
                 End With
-                Value = CLng(Me.ValueConverter.ToOriginal(Value))
+                Value = Me.ValueConverter.ToOriginal(Value)
                 Dim oBytes As Byte() = System.BitConverter.GetBytes(Value)
                 Me.Bytes(iIndex, oBytes.Length) = oBytes
             End Set

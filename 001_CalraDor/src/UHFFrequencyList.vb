@@ -492,16 +492,16 @@ Friend Class UHFFrequencyList
             Dim iGroupIndex1 As Integer, iGroupIndex2 As Integer
             Dim oUHFFrequency1 As UHFFrequency, oUHFFrequency2 As UHFFrequency
             Dim bIsChanged As Boolean
-            Dim iTempGroupIndex As Integer
+            Dim iCount As Integer
             With oUHFFrequencyList
-                iTempGroupIndex = .Count
+                iCount = .Count
                 If iSortOrder = SortOrderConstants.Random Then
-                    For iGroupIndex1 = 0 To iTempGroupIndex - 1
-                        iGroupIndex2 = Int(iTempGroupIndex * Rnd(DateAndTime.Timer))
+                    For iGroupIndex1 = 0 To iCount - 1
+                        iGroupIndex2 = Int(iCount * Rnd(DateAndTime.Timer))
                         If iGroupIndex1 = iGroupIndex2 Then
                             ' A second draw makes it less likely, but still possible, that an
                             ' entry stays in place.
-                            iGroupIndex2 = Int(iTempGroupIndex * Rnd(DateAndTime.Timer))
+                            iGroupIndex2 = Int(iCount * Rnd(DateAndTime.Timer))
                         End If
 
                         If iGroupIndex1 <> iGroupIndex2 Then
@@ -524,8 +524,8 @@ Friend Class UHFFrequencyList
                 Else
                     ' After each outer pass, position iGroupIndex1 holds the lowest (or
                     ' highest) remaining frequency.
-                    For iGroupIndex1 = 0 To iTempGroupIndex - 2
-                        For iGroupIndex2 = iGroupIndex1 + 1 To iTempGroupIndex - 1
+                    For iGroupIndex1 = 0 To iCount - 2
+                        For iGroupIndex2 = iGroupIndex1 + 1 To iCount - 1
                             oUHFFrequency1 = .Item(iGroupIndex1)
                             oUHFFrequency2 = .Item(iGroupIndex2)
                             bIsChanged = False
