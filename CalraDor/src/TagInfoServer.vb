@@ -365,7 +365,7 @@ Friend Class TagInfoServer
 
                             iTagDataLen = 0
 
-                        ElseIf iTagDataLen >= 3 Then
+                        Else
 
                             ' The byte after the content is the data block length. It is used
                             ' only when it is smaller than what remains; otherwise the content
