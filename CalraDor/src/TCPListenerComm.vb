@@ -112,6 +112,21 @@ Friend Class TCPListenerComm
 
     Protected Overridable Sub OnPortEventProc(sender As Object, iAction As IMSComm.CommPortEventConstants, CommPort As String)
         fireOnPort(sender, iAction, CommPort)
+        ' A client reports this once its connection is gone for good; it is released and dropped
+        ' from the list, as Close does for all of them.
+        If iAction = IMSComm.CommPortEventConstants.comEvRemoveClosed Then
+            Dim oTCPClient As TCPClientComm = DirectCast(sender, TCPClientComm)
+            SyncLock m_szCommLock
+                RemoveHandler oTCPClient.OnError, m_oOnErrorHandler
+                RemoveHandler oTCPClient.OnComm, m_oOnCommEventHandler
+                RemoveHandler oTCPClient.OnPort, m_oOnPortEventHandler
+                RemoveHandler oTCPClient.OnReceive, m_oOnReceiveHandler
+                RemoveHandler oTCPClient.OnConnectStatusChanged, m_oOnConnectStatusChangedHandler
+                m_oTCPClientList.Remove(oTCPClient)
+                If m_oTCPClient Is oTCPClient Then m_oTCPClient = Nothing
+            End SyncLock
+            oTCPClient.Close()
+        End If
     End Sub
 
     Protected Overridable Sub fireOnPort(sender As Object, iAction As IMSComm.CommPortEventConstants, CommPort As String)
